@@ -353,7 +353,7 @@ Partial Public Class NetworkSecurity
     End Sub
 
 
-    Private Shared Sub LogError(ByVal ex As Exception, ByVal sErrorMessage As String)
+    Private Shared Sub LogError(ByVal ex As Exception, Optional ByVal sErrorMessage As String = "")
         Dim oData As KHData = Nothing
         Try
             oData = New KHData()

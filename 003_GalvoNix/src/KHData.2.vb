@@ -121,7 +121,7 @@ Partial Public Class KHData : Implements IDisposable
                 End Try
 
                 If (Not String.IsNullOrEmpty(sEncrypted)) Then
-                    msAzureServer = KDEncryption.Decrypt(sEncrypted)
+                    msAzureServer = Encryption.Decrypt(sEncrypted)
                     msEvlavelServer = msAzureServer
                 End If
 
@@ -137,7 +137,7 @@ Partial Public Class KHData : Implements IDisposable
                 End Try
 
                 If (Not String.IsNullOrEmpty(sEncrypted)) Then
-                    msAzureDBName = KDEncryption.Decrypt(sEncrypted)
+                    msAzureDBName = Encryption.Decrypt(sEncrypted)
                     msGalvoNixbase = msAzureDBName
                 End If
 
@@ -152,7 +152,7 @@ Partial Public Class KHData : Implements IDisposable
                 End Try
 
                 If (Not String.IsNullOrEmpty(sEncrypted)) Then
-                    msAzureDBUserName = KDEncryption.Decrypt(sEncrypted)
+                    msAzureDBUserName = Encryption.Decrypt(sEncrypted)
                 End If
 
                 SetKHError(KHErrorCodes.NoConnectionInfo, "Check Azure User Password")
@@ -166,7 +166,7 @@ Partial Public Class KHData : Implements IDisposable
                 End Try
 
                 If (Not String.IsNullOrEmpty(sEncrypted)) Then
-                    msAzureDBUserPwd = KDEncryption.Decrypt(sEncrypted)
+                    msAzureDBUserPwd = Encryption.Decrypt(sEncrypted)
                 End If
 
             Else
@@ -193,9 +193,9 @@ Partial Public Class KHData : Implements IDisposable
                     sBuffer = String.Empty
                 End Try
                 If String.IsNullOrEmpty(sBuffer) Then
-                    msEvlavelUser = KDEncryption.Decrypt("") ' Evlavel User ID
+                    msEvlavelUser = Encryption.Decrypt("") ' Evlavel User ID
                 Else
-                    msEvlavelUser = KDEncryption.Decrypt(sBuffer) ' Evlavel User ID
+                    msEvlavelUser = Encryption.Decrypt(sBuffer) ' Evlavel User ID
                 End If
 
                 ' <Step 6> Next lets try to get the tdf, and decrypt the same
@@ -209,9 +209,9 @@ Partial Public Class KHData : Implements IDisposable
                     sBuffer = String.Empty ' set the password to blank
                 End Try                 ' ... and ignore the fact that we cannot retrieve it
                 If String.IsNullOrEmpty(sBuffer) Then
-                    msEvlavelPassword = KDEncryption.Decrypt("<ENCRYPTED_DEFAULT_PASSWORD>") ' default Evlavel password
+                    msEvlavelPassword = Encryption.Decrypt("<ENCRYPTED_DEFAULT_PASSWORD>") ' default Evlavel password
                 Else
-                    msEvlavelPassword = KDEncryption.Decrypt(sBuffer) ' Evlavel password
+                    msEvlavelPassword = Encryption.Decrypt(sBuffer) ' Evlavel password
                 End If
 
                 '<Step 7> Now we will try to get the evlavel database or instance

@@ -349,7 +349,7 @@ Partial Public Class KHData
     ''' Runs a parameterless stored procedure inside a transaction at moIsolationLevel and returns
     ''' the first column of the first row. Nothing can mean either no connection or an empty result.
     ''' </summary>
-    Public Function ExecuteScalar(ByVal procedureName As String, Optional ByVal bKeepConnectionOpen As Boolean = True) As Object
+    Public Overloads Function ExecuteScalar(ByVal procedureName As String, Optional ByVal bKeepConnectionOpen As Boolean = True) As Object
 
         Dim oCommand As OleDbCommand
 

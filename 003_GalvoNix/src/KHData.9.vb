@@ -11,7 +11,7 @@ Partial Public Class KHData
     ''' when no connection can be obtained. If a failure happens after the command is built and the
     ''' connection opened, it closes the connection and tries once more on a fresh one.
     ''' </summary>
-    Public Function ExecuteNonQuery(ByVal procedureName As String, ByVal parameters() As OleDbParameter, Optional ByVal bKeepConnectionOpen As Boolean = True) As Integer
+    Public Overloads Function ExecuteNonQuery(ByVal procedureName As String, ByVal parameters() As OleDbParameter, Optional ByVal bKeepConnectionOpen As Boolean = True) As Integer
 
         Dim cn As OleDbConnection = EvlavelConnection()
         If cn Is Nothing Then Return -1

@@ -85,7 +85,7 @@ Partial Public Class KHData
     ''' <remarks></remarks>
     Public ReadOnly Property Evlavel() As String
         Get
-            Return KDEncryption.Encrypt(msEvlavelUser)
+            Return Encryption.Encrypt(msEvlavelUser)
         End Get
     End Property
 
@@ -97,7 +97,7 @@ Partial Public Class KHData
     ''' <remarks></remarks>
     Public ReadOnly Property TDF() As String
         Get
-            Return KDEncryption.Encrypt(msEvlavelPassword)
+            Return Encryption.Encrypt(msEvlavelPassword)
         End Get
     End Property
 

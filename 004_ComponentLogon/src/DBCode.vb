@@ -20,7 +20,7 @@ Friend Class DBCode
         End If
         Dim cn As OleDbConnection
         Try
-            cn = moKHD.KeyhouseConnection()
+            cn = moKHD.EvlavelConnection()
         Catch ex As Exception
             Return False
         End Try

@@ -90,12 +90,12 @@ Public Class LogonHandler
         ' created.
         oLocalRegKey = Nothing
         Try
-            oLocalRegKey = oRegKey.OpenSubKey(DBCode.moKHD.KeyhouseServer, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+            oLocalRegKey = oRegKey.OpenSubKey(DBCode.moKHD.EvlavelServer, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
         Catch ex As Exception
         End Try
         If oLocalRegKey Is Nothing Then
             Try
-                oLocalRegKey = oRegKey.CreateSubKey(DBCode.moKHD.KeyhouseServer, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+                oLocalRegKey = oRegKey.CreateSubKey(DBCode.moKHD.EvlavelServer, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
             End Try
 
@@ -290,12 +290,12 @@ CheckPasswordDesktop:
 
         oLocalRegKey = Nothing
         Try
-            oLocalRegKey = oRegKey.OpenSubKey(DBCode.moKHD.KeyhouseServer, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+            oLocalRegKey = oRegKey.OpenSubKey(DBCode.moKHD.EvlavelServer, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
         Catch ex As Exception
         End Try
         If oLocalRegKey Is Nothing Then
             Try
-                oLocalRegKey = oRegKey.CreateSubKey(DBCode.moKHD.KeyhouseServer, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+                oLocalRegKey = oRegKey.CreateSubKey(DBCode.moKHD.EvlavelServer, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
             End Try
 
