@@ -23,7 +23,7 @@ Public Class DBCode
         Try
             ' Open a connection to the database
             If IsConnected() Then
-                Conn = oKHD.KeyhouseConnection()
+                Conn = oKHD.EvlavelConnection()
             End If
         Catch
             Try
@@ -191,7 +191,7 @@ Public Class DBCode
         Try
             ' Open a connection to the database
             If IsConnected() Then
-                Conn = oKHD.KeyhouseConnection
+                Conn = oKHD.EvlavelConnection
             End If
         Catch
             Try
@@ -273,7 +273,7 @@ Public Class DBCode
         Try
             ' Open a connection to the database
             If IsConnected() Then
-                Conn = oKHD.KeyhouseConnection()
+                Conn = oKHD.EvlavelConnection()
             End If
         Catch
             Try

@@ -670,7 +670,7 @@ Public Class DocumentListItem
         Dim oDT As DataTable = Nothing
         Dim oDR As DataRow
         Try
-            sSQL = ResCode.GetSQLStatement("GetDocumentsIM", New String() {sMatterCode, "0", nDocFolderID.ToString, "<IMDocs/>"})
+            sSQL = ResCode.GetSQLStatement("GetDocumentsIM", New String() {sMatterCode, "0", nDocFolderID.ToString, If(xmlDoc Is Nothing, "<IMDocs/>", xmlDoc.OuterXml)})
             oDT = DBCode.FillDataSetFromSQLStatement(sSQL).Tables(0)
         Catch
             Return New List(Of DocumentListItem)

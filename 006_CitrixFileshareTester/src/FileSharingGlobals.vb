@@ -751,7 +751,7 @@ Public Class FileSharingGlobals
                                                 ' Only link records that belong to this document
                                                 ' folder mark the document as previously shared.
                                                 If oRow.Item("FileSharingDocFoldersID") = oFSMF.DocFolderID Then
-                                                    sDocID = dsDoc.Tables(0).Rows(0)("FileSharingDocumentID").ToString
+                                                    sDocID = oRow("FileSharingDocumentID").ToString
                                                 End If
                                             Next
                                         End If

@@ -47,7 +47,7 @@ Public Class IManageHandler
             Dim sIManageDefaultClass As String = String.Empty
             ' A failed settings read is treated like an empty one and falls back to "LEGAL".
             Try
-                sIManageDefaultClass = CommonMethods.GetSystemSettings("IManageDefaultClass")
+                sIManageDefaultClass = Globals.GetConfigurationSetting("IManageDefaultClass")
             Catch
             End Try
             If String.IsNullOrEmpty(sIManageDefaultClass) Then
@@ -62,7 +62,7 @@ Public Class IManageHandler
             If String.IsNullOrEmpty(value) Then
                 value = "LEGAL"
             End If
-            CommonMethods.SetSystemSettings("IManageDefaultClass", value)
+            Globals.SetConfigurationSetting("IManageDefaultClass", value)
             msDefaultIManageClass = value
         End Set
     End Property
@@ -76,7 +76,7 @@ Public Class IManageHandler
             Dim sIManageDefaultFolder As String = String.Empty
             ' A failed read is treated like an empty one and falls back to "Documents\Legal".
             Try
-                sIManageDefaultFolder = CommonMethods.GetSystemSettings("IManageDefaultFolder")
+                sIManageDefaultFolder = Globals.GetConfigurationSetting("IManageDefaultFolder")
             Catch
             End Try
             If String.IsNullOrEmpty(sIManageDefaultFolder) Then
@@ -92,7 +92,7 @@ Public Class IManageHandler
             If String.IsNullOrEmpty(value) Then
                 value = "Documents\Legal"
             End If
-            CommonMethods.SetSystemSettings("IManageDefaultFolder", value)
+            Globals.SetConfigurationSetting("IManageDefaultFolder", value)
             msDefaultIManageFolder = value
         End Set
     End Property
@@ -785,7 +785,7 @@ Public Class IManageHandler
             End Try
         End If
         ' Class resolution: a class folder whose IManageClass equals the tracked IMCLASS keeps
-        ' that class. Otherwise a class reference with an empty KeyhouseClass supplies it, and if
+        ' that class. Otherwise a class reference with an empty EvlavelClass supplies it, and if
         ' several match, the last one listed wins. Otherwise the class is "DOC".
         sDocClass = sIManageClass
         sThisClass = String.Empty
@@ -804,7 +804,7 @@ Public Class IManageHandler
         Next
         If bFoundClass = False Then
             For Each coClassReference In cIManageClassReference.ListIManageClassReferences()
-                If coClassReference.KeyhouseClass = String.Empty Then
+                If coClassReference.EvlavelClass = String.Empty Then
                     sDocClass = coClassReference.IManageClass
                     bFoundClass = True
                 End If
