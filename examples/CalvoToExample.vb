@@ -1,14 +1,12 @@
 Imports CalvoTo
 
 ''' <summary>
-''' Logs in to the document-management server, lists its databases, searches workspaces by text
-''' and by client and matter, and walks the first workspace's folders.
+''' Logs in to the document-management server, lists its databases, searches workspaces by the text
+''' given and by client and matter, and walks the first workspace's folders.
 ''' </summary>
 Module CalvoToExample
 
-    Private Const msSearchText As String = "smith"
-
-    Public Sub Run(ByVal sServer As String, ByVal sUser As String, ByVal sPassword As String)
+    Public Sub Run(ByVal sServer As String, ByVal sUser As String, ByVal sPassword As String, ByVal sSearchText As String)
         Dim oLogin As New cIM2Login
         oLogin.user_id = sUser
         oLogin.password = sPassword
@@ -23,8 +21,8 @@ Module CalvoToExample
         Dim oDatabases As cIM2Databases = cIM2Databases.GetDatabases
         Console.WriteLine("Databases: " & String.Join(", ", oDatabases.data.Select(Function(oDatabase) oDatabase.id & " (" & oDatabase.type & ")")) & oDatabases.GetErrorText)
 
-        Dim oWorkspaces As cIM2WorkSpaces = cIM2WorkSpaces.GetWorkspaces(msSearchText, 10, 0)
-        PrintWorkspaces("Workspaces with """ & msSearchText & """", oWorkspaces)
+        Dim oWorkspaces As cIM2WorkSpaces = cIM2WorkSpaces.GetWorkspaces(sSearchText, 10, 0)
+        PrintWorkspaces("Workspaces with """ & sSearchText & """", oWorkspaces)
         If oWorkspaces.data.Count = 0 Then Exit Sub
 
         ' The first workspace found gives the client and matter to search by.

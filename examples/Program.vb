@@ -9,9 +9,9 @@ Module Program
             Case "labels" : CommonControlsExample.Run()
             Case "networksecurity" : NetworkSecurityExample.Run(args(1))
             Case "logon" : ComponentLogonExample.Run(args(1))
-            Case "calvoto" : CalvoToExample.Run(args(1), args(2), args(3))
+            Case "calvoto" : CalvoToExample.Run(args(1), args(2), args(3), args(4))
             Case Else
-                Console.WriteLine("Usage: Examples.exe galvonix | labels | networksecurity FOLDER | logon APPLICATION | calvoto SERVERURL USER PASSWORD")
+                Console.WriteLine("Usage: Examples.exe galvonix | labels | networksecurity FOLDER | logon APPLICATION | calvoto SERVERURL USER PASSWORD TEXT")
                 Return 1
         End Select
         Return 0

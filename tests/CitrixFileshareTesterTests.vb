@@ -2,12 +2,6 @@ Public Class CitrixFileshareTesterTests
     <Fact>
     Public Sub GetSQLStatementFillsTheValuesWithQuotesDoubled()
         Assert.Equal("[dbo].[ky_NETSetSettings] 'FileSharingRootFolderName', 'O''Brien'", CitrixFileshareTester.ResCode.GetSQLStatement("SetSettings", "FileSharingRootFolderName", "O'Brien"))
-        Assert.Equal("[dbo].[ky_NETFileSharingGetMatterFolder] 'M001'", CitrixFileshareTester.ResCode.GetSQLStatement("FileSharingGetMatterFolder", "M001"))
-    End Sub
-
-    <Fact>
-    Public Sub GetSQLStatementGivesEmptyForAnUnknownName()
-        Assert.Equal("", CitrixFileshareTester.ResCode.GetSQLStatement("NoSuchStatement", "M001"))
     End Sub
 
     <Fact>

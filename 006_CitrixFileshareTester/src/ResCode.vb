@@ -31,7 +31,6 @@ Public Class ResCode
         Catch e As Exception
             Return ""
         End Try
-        If (sSQL Is Nothing) Then Return ""
 
         Dim lBoundFirst As Integer = sValues.Length
         For i = lBoundFirst To 1 Step -1

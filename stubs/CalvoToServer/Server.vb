@@ -31,7 +31,7 @@ Public Class Server
     Private moSerializer As New JavaScriptSerializer
     Private moContent As Dictionary(Of String, Object)
     ''' <summary>
-    ''' Workspaces and folders by id. Each folder is given its parent_id and workspace_id here.
+    ''' Workspaces and folders by id. Each folder is given its parent_id here.
     ''' </summary>
     Private moItems As New Dictionary(Of String, Dictionary(Of String, Object))
     Private moTokens As New Dictionary(Of String, Date)
@@ -39,17 +39,16 @@ Public Class Server
     Public Sub New(ByVal nPort As Integer, ByVal sContentFolder As String)
         moContent = moSerializer.DeserializeObject(File.ReadAllText(Path.Combine(sContentFolder, "content.json")))
         For Each oWorkspace As Dictionary(Of String, Object) In moContent("workspaces")
-            AddItem(oWorkspace, oWorkspace)
+            AddItem(oWorkspace)
         Next
         moListener.Prefixes.Add("http://127.0.0.1:" & nPort & "/")
     End Sub
 
-    Private Sub AddItem(ByVal oItem As Dictionary(Of String, Object), ByVal oWorkspace As Dictionary(Of String, Object))
+    Private Sub AddItem(ByVal oItem As Dictionary(Of String, Object))
         moItems(oItem("id")) = oItem
         For Each oFolder As Dictionary(Of String, Object) In Children(oItem)
             oFolder("parent_id") = oItem("id")
-            oFolder("workspace_id") = oWorkspace("id")
-            AddItem(oFolder, oWorkspace)
+            AddItem(oFolder)
         Next
     End Sub
 
@@ -159,8 +158,8 @@ Public Class Server
     ''' </summary>
     Private Shared Function Page(ByVal oItems As IEnumerable(Of Object), ByVal oQuery As NameValueCollection) As Dictionary(Of String, Object)
         Dim oAll As List(Of Object) = oItems.ToList
-        Dim nOffset As Integer = If(oQuery("offset") Is Nothing, 0, CInt(oQuery("offset")))
-        Dim nLimit As Integer = If(oQuery("limit") Is Nothing, oAll.Count, CInt(oQuery("limit")))
+        Dim nOffset As Integer = CInt(oQuery("offset"))
+        Dim nLimit As Integer = CInt(oQuery("limit"))
         Dim oResult As New Dictionary(Of String, Object)
         oResult("data") = oAll.Skip(nOffset).Take(nLimit).Select(
             Function(oItem)

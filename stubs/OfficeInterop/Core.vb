@@ -2,7 +2,7 @@
 ' custom document properties that DocItem uses, plus the open file shared by the Word, Excel and
 ' PowerPoint stand-ins. No host program is started: opening a document reads the file's bytes,
 ' SaveAs writes those bytes to the new path unchanged, and custom properties live only while the
-' document is open (they are not written into the file).
+' document is open (they are not written into the file). Closing and quitting have nothing to do.
 Imports System.IO
 
 Namespace Microsoft.Office.Core
@@ -10,17 +10,11 @@ Namespace Microsoft.Office.Core
     Public Enum MsoTriState
         msoTrue = -1
         msoFalse = 0
-        msoCTrue = 1
         msoTriStateMixed = -2
-        msoTriStateToggle = -3
     End Enum
 
     Public Enum MsoDocProperties
-        msoPropertyTypeNumber = 1
-        msoPropertyTypeBoolean = 2
-        msoPropertyTypeDate = 3
         msoPropertyTypeString = 4
-        msoPropertyTypeFloat = 5
     End Enum
 
     ''' <summary>
@@ -30,23 +24,19 @@ Namespace Microsoft.Office.Core
     Public Class DocumentProperties
         Private ReadOnly moItems As New List(Of DocumentProperty)
 
-        ''' <summary>The property with this name (case ignored) or 1-based index; throws when there is none.</summary>
+        ''' <summary>The property with this name (case ignored); throws when there is none.</summary>
         Default Public ReadOnly Property Item(ByVal Index As Object) As DocumentProperty
             Get
-                If TypeOf Index Is String Then
-                    For Each oProp As DocumentProperty In moItems
-                        If String.Equals(oProp.Name, CStr(Index), StringComparison.OrdinalIgnoreCase) Then Return oProp
-                    Next
-                ElseIf IsNumeric(Index) AndAlso CInt(Index) >= 1 AndAlso CInt(Index) <= moItems.Count Then
-                    Return moItems(CInt(Index) - 1)
-                End If
+                For Each oProp As DocumentProperty In moItems
+                    If String.Equals(oProp.Name, CStr(Index), StringComparison.OrdinalIgnoreCase) Then Return oProp
+                Next
                 Throw New ArgumentException("There is no document property " & CStr(Index) & ".")
             End Get
         End Property
 
         ''' <summary>Adds a property; throws when one of this name exists.</summary>
         Public Function Add(ByVal Name As String, ByVal LinkToContent As Boolean, Optional ByVal [Type] As Object = Nothing,
-                            Optional ByVal Value As Object = Nothing, Optional ByVal LinkSource As Object = Nothing) As DocumentProperty
+                            Optional ByVal Value As Object = Nothing) As DocumentProperty
             If String.IsNullOrEmpty(Name) Then Throw New ArgumentException("A property name is required.")
             If moItems.Exists(Function(oProp) String.Equals(oProp.Name, Name, StringComparison.OrdinalIgnoreCase)) Then
                 Throw New ArgumentException("The document property " & Name & " already exists.")
@@ -72,7 +62,6 @@ Namespace Microsoft.Office.Core
     ''' <summary>A file opened by one of the stand-in programs.</summary>
     Friend Class OpenFile
         Private ReadOnly moBytes() As Byte
-        Private mbClosed As Boolean = False
 
         Friend ReadOnly Properties As New DocumentProperties
 
@@ -81,16 +70,7 @@ Namespace Microsoft.Office.Core
         End Sub
 
         Friend Sub SaveAs(ByVal sPath As String)
-            CheckOpen()
             File.WriteAllBytes(sPath, moBytes)
-        End Sub
-
-        Friend Sub Close()
-            mbClosed = True
-        End Sub
-
-        Friend Sub CheckOpen()
-            If mbClosed Then Throw New InvalidOperationException("The document is closed.")
         End Sub
     End Class
 

@@ -1,7 +1,7 @@
 ' Stand-in for the PowerPoint interop types (namespace Microsoft.Office.Interop.PowerPoint) that
 ' DocItem uses. Application is a plain creatable class and starts no program; a presentation is the
 ' file's bytes (see Core.vb). The open flags and the save format are accepted and not used: SaveAs
-' writes the file as it was read.
+' writes the file as it was read. Nothing is kept open, so Close and Quit have nothing to do.
 Imports Microsoft.Office.Core
 
 Namespace Microsoft.Office.Interop.PowerPoint
@@ -13,40 +13,22 @@ Namespace Microsoft.Office.Interop.PowerPoint
     Public Class Application
         Public ReadOnly Property Presentations As New Presentations
 
-        ''' <summary>Closes every open presentation without saving.</summary>
         Public Sub Quit()
-            Presentations.CloseAll()
         End Sub
     End Class
 
     Public Class Presentations
-        Private ReadOnly moOpen As New List(Of Presentation)
-
         Public Function Open(ByVal FileName As String, Optional ByVal [ReadOnly] As MsoTriState = MsoTriState.msoFalse,
                              Optional ByVal Untitled As MsoTriState = MsoTriState.msoFalse,
                              Optional ByVal WithWindow As MsoTriState = MsoTriState.msoTrue) As Presentation
-            Dim oPres As New Presentation(Me, New OpenFile(FileName))
-            moOpen.Add(oPres)
-            Return oPres
+            Return New Presentation(New OpenFile(FileName))
         End Function
-
-        Friend Sub Remove(ByVal oPres As Presentation)
-            moOpen.Remove(oPres)
-        End Sub
-
-        Friend Sub CloseAll()
-            For Each oPres As Presentation In moOpen.ToArray()
-                oPres.Close()
-            Next
-        End Sub
     End Class
 
     Public Class Presentation
-        Private ReadOnly moOwner As Presentations
         Private ReadOnly moFile As OpenFile
 
-        Friend Sub New(ByVal oOwner As Presentations, ByVal oFile As OpenFile)
-            moOwner = oOwner
+        Friend Sub New(ByVal oFile As OpenFile)
             moFile = oFile
         End Sub
 
@@ -63,8 +45,6 @@ Namespace Microsoft.Office.Interop.PowerPoint
         End Sub
 
         Public Sub Close()
-            moFile.Close()
-            moOwner.Remove(Me)
         End Sub
     End Class
 

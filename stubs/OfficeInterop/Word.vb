@@ -1,6 +1,7 @@
 ' Stand-in for the Word interop types (namespace Microsoft.Office.Interop.Word) that DocItem uses.
 ' Application is a plain creatable class and starts no program. A document is the file's bytes
 ' (see Core.vb); it has one story, the main text, and no fields, so Fields.Update has nothing to do.
+' Nothing is kept open, so Close and Quit have nothing to do.
 Imports Microsoft.Office.Core
 
 Namespace Microsoft.Office.Interop.Word
@@ -12,38 +13,20 @@ Namespace Microsoft.Office.Interop.Word
     Public Class Application
         Public ReadOnly Property Documents As New Documents
 
-        ''' <summary>Closes every open document without saving.</summary>
         Public Sub Quit(Optional ByVal SaveChanges As Object = Nothing)
-            Documents.CloseAll()
         End Sub
     End Class
 
     Public Class Documents
-        Private ReadOnly moOpen As New List(Of Document)
-
         Public Function Open(ByVal FileName As Object) As Document
-            Dim oDoc As New Document(Me, New OpenFile(CStr(FileName)))
-            moOpen.Add(oDoc)
-            Return oDoc
+            Return New Document(New OpenFile(CStr(FileName)))
         End Function
-
-        Friend Sub Remove(ByVal oDoc As Document)
-            moOpen.Remove(oDoc)
-        End Sub
-
-        Friend Sub CloseAll()
-            For Each oDoc As Document In moOpen.ToArray()
-                oDoc.Close(False)
-            Next
-        End Sub
     End Class
 
     Public Class Document
-        Private ReadOnly moOwner As Documents
         Private ReadOnly moFile As OpenFile
 
-        Friend Sub New(ByVal oOwner As Documents, ByVal oFile As OpenFile)
-            moOwner = oOwner
+        Friend Sub New(ByVal oFile As OpenFile)
             moFile = oFile
             StoryRanges = New StoryRanges(New Range())
         End Sub
@@ -61,10 +44,7 @@ Namespace Microsoft.Office.Interop.Word
             moFile.SaveAs(CStr(FileName))
         End Sub
 
-        ''' <summary>Closes the document; nothing is saved (the stand-in never changes the file).</summary>
         Public Sub Close(Optional ByVal SaveChanges As Object = Nothing)
-            moFile.Close()
-            moOwner.Remove(Me)
         End Sub
     End Class
 

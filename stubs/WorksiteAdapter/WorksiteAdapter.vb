@@ -10,7 +10,7 @@
 ' when one is given), ignoring case; Custom13, Custom14, Custom15 and Custom21 are read from the
 ' profile when someone has written them there. There is one version of each document. GetCopy copies
 ' the document into the folder asked for and fails when a file of that name is already there.
-' CheckOutDocument copies it, overwriting, into <temp>\WorksiteAdapterCheckOut, and notes CheckedOut and CheckOutPath in the profile.
+' CheckOutDocument copies it, overwriting, into <temp>\WorksiteAdapterCheckOut.
 Imports System.IO
 
 Public Class WorksiteAdapter
@@ -111,12 +111,6 @@ Public Class WorksiteAdapter
     Public Function CheckOutDocument(ByVal oInput As Domain.CheckOutDocumentInput) As Domain.CheckOutDocumentOutput
         Dim oOutput As New Domain.CheckOutDocumentOutput
         oOutput.FilePath = CopyDocument(oInput.DocumentId, Path.Combine(Path.GetTempPath(), "WorksiteAdapterCheckOut"), True)
-
-        Dim sDocFolder As String = Path.Combine(msFolder, oInput.DocumentId.Trim)
-        Dim oProfile As Dictionary(Of String, String) = ReadProfile(sDocFolder)
-        oProfile.Item("CheckedOut") = "True"
-        oProfile.Item("CheckOutPath") = oOutput.FilePath
-        WriteProfile(sDocFolder, oProfile)
         Return oOutput
     End Function
 
