@@ -85,6 +85,8 @@ Friend Class DBCode
                 Return Nothing
             End If
         Catch ex As Exception
+            mnLastErrorCode = ex.HResult
+            msLastError = ex.Message
             Return Nothing
         Finally
 

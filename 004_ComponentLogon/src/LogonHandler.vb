@@ -116,11 +116,11 @@ Public Class LogonHandler
         ' The lookup order is CURRENTLYRUNNING, database key, server key, application key, and the
         ' first non-empty value wins. A value found at server or application level is copied down
         ' to the database key, so later lookups find it there.
+        ' A handler left from an earlier call is not reused.
+        sHandler = ""
         If Not oLocalRegKey1 Is Nothing Then
             sHandler = oLocalRegKey1.GetValue("KHDesktopHandler", "")
         End If
-        ' sHandler is not cleared when a logon starts. A value left from an earlier call is kept
-        ' unless CURRENTLYRUNNING supplies one.
         If sHandler = "" Then
             sHandler = oDatabaseKey.GetValue("KHDesktopHandler", "")
             If sHandler = "" Then
@@ -313,6 +313,7 @@ CheckPasswordDesktop:
             End Try
         End If
 
+        sHandler = ""
         If Not oLocalRegKey1 Is Nothing Then
             sHandler = oLocalRegKey1.GetValue("KHDesktopHandler", "")
         End If
