@@ -64,6 +64,12 @@ Public NotInheritable Class Encryption
         Dim plainTextBytes As Byte() = New Byte(cipherTextBytes.Length - 1) {}
 
         Dim decryptedByteCount As Integer = cryptoStream.Read(plainTextBytes, 0, plainTextBytes.Length)
+        ' A read may return only part of the text, so reading goes on until the stream ends.
+        Dim readByteCount As Integer = decryptedByteCount
+        Do While readByteCount > 0
+            readByteCount = cryptoStream.Read(plainTextBytes, decryptedByteCount, plainTextBytes.Length - decryptedByteCount)
+            decryptedByteCount += readByteCount
+        Loop
         memoryStream.Close()
         cryptoStream.Close()
 

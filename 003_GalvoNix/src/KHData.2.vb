@@ -169,6 +169,9 @@ Partial Public Class KHData : Implements IDisposable
                     msAzureDBUserPwd = Encryption.Decrypt(sEncrypted)
                 End If
 
+                ' Builds the Azure connection string from the values read above.
+                If GetEvlavelConnectionString() Then ClearKHError()
+
             Else
                 Dim sValue As String = "0"
                 SetKHError(KHErrorCodes.NoConnectionInfo, "Check Windows Logon Setting")
@@ -329,6 +332,8 @@ Partial Public Class KHData : Implements IDisposable
 
                 If bConnectionChecked Then
                     ClearKHError()
+                Else
+                    SetKHError(KHErrorCodes.UnableToBuildConnectionString, "Unable to build connection string")
                 End If
 
 

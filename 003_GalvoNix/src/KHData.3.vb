@@ -49,9 +49,9 @@ Partial Public Class KHData : Implements IDisposable
         Dim bError As Boolean = False
         Try
             ' The error is set before the attempt, so every path that returns Nothing leaves this
-            ' message, including the connection string. It is cleared only after a connection is
-            ' stored.
-            SetKHError(KHErrorCodes.ConnectionFailure, "Connection failed: " & msConnectionString)
+            ' message. The connection string is left out, as it may hold the password. It is
+            ' cleared only after a connection is stored.
+            SetKHError(KHErrorCodes.ConnectionFailure, "Connection failed")
             oConn = New System.Data.OleDb.OleDbConnection
             oConn.ConnectionString = msConnectionString
             oConn.Open()
@@ -169,7 +169,7 @@ Partial Public Class KHData : Implements IDisposable
                     oDataAdapter = New System.Data.OleDb.OleDbDataAdapter(strSQL, oConn)
                     oDataSet = New System.Data.DataSet
                 Catch ex2 As Exception
-                    msError = msError & vbNewLine & ex.ToString & " - " & ex.Message & vbNewLine & vbNewLine & strSQL
+                    msError = msError & vbNewLine & ex2.ToString & " - " & ex2.Message & vbNewLine & vbNewLine & strSQL
                     Try
                         oDataSet.Dispose()
                     Catch exTemp As Exception
@@ -244,7 +244,7 @@ Partial Public Class KHData : Implements IDisposable
                             oDataAdapter = New System.Data.OleDb.OleDbDataAdapter(strSQL, oConn)
                             oDataSet = New System.Data.DataSet
                         Catch ex3 As Exception
-                            msError = msError & vbNewLine & ex2.ToString & " - " & ex2.Message & vbNewLine & vbNewLine & strSQL
+                            msError = msError & vbNewLine & ex3.ToString & " - " & ex3.Message & vbNewLine & vbNewLine & strSQL
                             Try
                                 oDataSet.Dispose()
                             Catch ex4 As Exception
@@ -278,7 +278,7 @@ Partial Public Class KHData : Implements IDisposable
                 oDataAdapter.MissingMappingAction = MissingMappingAction.Passthrough
                 oDataAdapter.Fill(oDataSet)
             Catch ex2 As Exception
-                msError = msError & vbNewLine & ex.ToString & " - " & ex.Message & vbNewLine & vbNewLine & strSQL
+                msError = msError & vbNewLine & ex2.ToString & " - " & ex2.Message & vbNewLine & vbNewLine & strSQL
                 oDataSet = Nothing
                 oDataAdapter.Dispose()
                 oDataAdapter = Nothing
@@ -460,6 +460,19 @@ Partial Public Class KHData : Implements IDisposable
             oCmd.ExecuteNonQuery()
         Catch ex As Exception
 
+            ' A failure on a connection that is still open, such as a constraint error or a
+            ' timeout, is not run again, as part of the command may already be applied. It goes
+            ' to the caller as a failed retry does.
+            If (oConn.State = ConnectionState.Open) Then
+                Try
+                    LogError(ex, strSQL)
+                Catch exTemp As Exception
+                End Try
+                msError = msError & vbNewLine & ex.ToString & " - " & ex.Message
+                oCmd.Dispose()
+                Throw ex
+            End If
+
             'Try Reconnect
             Try
                 ' CloseConnection also drops the current table and row. A retried command
@@ -468,8 +481,9 @@ Partial Public Class KHData : Implements IDisposable
             Catch exTemp As Exception
 
             End Try
-            ' One retry only. The whole command text runs a second time on the new connection, so
-            ' anything the first run applied before failing is applied again.
+            ' One retry only, after the connection broke. The whole command text runs a second
+            ' time on the new connection, so anything the first run applied before failing is
+            ' applied again.
             oConn = EvlavelConnection()
             If (oConn Is Nothing) Then
                 Return False

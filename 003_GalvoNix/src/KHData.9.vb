@@ -302,12 +302,16 @@ Partial Public Class KHData
         If GetConnection.State <> ConnectionState.Open Then GetConnection.Open()
         Try
 
-            Using (GetConnection.BeginTransaction(moIsolationLevel))
+            Using transaction As OleDbTransaction = GetConnection.BeginTransaction(moIsolationLevel)
                 Try
-                    GetConnection.Open()
-                    cmd.ExecuteReader()
+                    If GetConnection.State <> ConnectionState.Open Then GetConnection.Open()
+                    If Not parameters Is Nothing Then cmd.Parameters.AddRange(parameters)
+                    cmd.Transaction = transaction
+                    ' Output parameters get their values only once the reader is closed.
+                    cmd.ExecuteReader().Close()
                     '2768 get the value for IsMessageChanged and IsLogoChanged only
                     sIsLogoChanged = cmd.Parameters("@IsLogoChanged").Value.ToString
+                    transaction.Commit()
                     Return sIsLogoChanged
                 Finally
                     If Not bKeepConnectionOpen Then
@@ -318,6 +322,9 @@ Partial Public Class KHData
                     End If
 
                     Try
+                        ' Detaches the caller's parameters, so the retry or a later call can add
+                        ' the same array again.
+                        cmd.Parameters.Clear()
                         cmd.Dispose()
                     Catch
                     End Try
@@ -369,15 +376,17 @@ Partial Public Class KHData
                 GetConnection.Open()
             End If
             'Create a transaction
-            Using (GetConnection.BeginTransaction(moIsolationLevel))
+            Using transaction As OleDbTransaction = GetConnection.BeginTransaction(moIsolationLevel)
                 Try
-                    GetConnection.Open()
-                    cmd.ExecuteReader()
+                    If GetConnection.State <> ConnectionState.Open Then GetConnection.Open()
+                    If Not parameters Is Nothing Then cmd.Parameters.AddRange(parameters)
+                    cmd.Transaction = transaction
+                    cmd.ExecuteReader().Close()
 
                     '2768 get the value for IsMessageChanged and IsLogoChanged only
                     sIsLogoChanged = cmd.Parameters("@IsLogoChanged").Value.ToString
 
-
+                    transaction.Commit()
                     Return sIsLogoChanged
                 Finally
                     If Not bKeepConnectionOpen Then
@@ -387,6 +396,7 @@ Partial Public Class KHData
                         End Try
                     End If
                     Try
+                        cmd.Parameters.Clear()
                         cmd.Dispose()
                     Catch
                     End Try
