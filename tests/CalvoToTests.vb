@@ -96,4 +96,24 @@ Public Class CalvoToTests
         Assert.Null(oFolders.data(1).SubFolders)
     End Sub
 
+    <Fact>
+    Public Sub ADocumentIsUploadedToAFolder()
+        Login(StartServer(60), "secret")
+        Dim oFolder As cIM2Folder = cIM2Folders.GetFolders(cIM2WorkSpaces.GetWorkspaces("jones", 10, 0).data(0)).data(0)
+        Dim sDocument As String = Path.Combine(msFolder, "Letter.pdf")
+        File.WriteAllBytes(sDocument, New Byte() {37, 80, 68, 70, 0, 200, 13, 10, 45, 45})
+        ' The document that the server returns has WPF-typed members and cannot load under Mono,
+        ' so the file that the server stored is what is checked.
+        cIM2Documents.UploadDocument(oFolder, sDocument)
+        Assert.Equal(File.ReadAllBytes(sDocument), File.ReadAllBytes(Path.Combine(msFolder, "documents", "F1", "Letter.pdf")))
+    End Sub
+
+    <Fact>
+    Public Sub AnUploadRefusedInPlainTextReportsTheServersReason()
+        Login(StartServer(60), "secret")
+        Dim sDocument As String = Path.Combine(msFolder, "Letter.pdf")
+        File.WriteAllText(sDocument, "letter")
+        Assert.Equal("Error performing request: No folder F9", cIM2Documents.UploadDocument(New cIM2Folder With {.id = "F9"}, sDocument).GetErrorText)
+    End Sub
+
 End Class

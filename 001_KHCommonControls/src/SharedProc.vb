@@ -44,6 +44,9 @@ Public Class SharedProc
             ' Empty values are ignored, neither cached nor saved.
             If Not String.IsNullOrEmpty(value) Then
                 msFeeEarnerLabel = value
+                ' The abbreviations are made again from the new label.
+                msFELabel = Nothing
+                msFSlashELabel = Nothing
                 SetConfigurationSetting("FeeEarnerLabel", value)
             End If
         End Set
@@ -219,16 +222,19 @@ Public Class SharedProc
         ReDim params(1)
         params(0) = New OleDbParameter("@KeyName", sKeyName)
         params(1) = New OleDbParameter("@KeyValue", sKeyValue)
-        khData.ExecuteNonQuery("[dbo].[ky_NETSetSettings]", params, True)
-        ' Updates the cache only after the stored procedure call returns, so the cache matches the
-        ' saved value.
-        If mcolSettings.ContainsKey(sKeyName) Then
-            mcolSettings.Item(sKeyName) = sKeyValue
-        Else
-            mcolSettings.Add(sKeyName, sKeyValue)
-        End If
-        khData.Dispose()
-        khData = Nothing
+        Try
+            khData.ExecuteNonQuery("[dbo].[ky_NETSetSettings]", params, True)
+            ' Updates the cache only after the stored procedure call returns, so the cache matches
+            ' the saved value.
+            If mcolSettings.ContainsKey(sKeyName) Then
+                mcolSettings.Item(sKeyName) = sKeyValue
+            Else
+                mcolSettings.Add(sKeyName, sKeyValue)
+            End If
+        Finally
+            khData.Dispose()
+            khData = Nothing
+        End Try
     End Sub
     ''' <summary>
     ''' Only the settings cache is cleared; labels already computed stay cached.

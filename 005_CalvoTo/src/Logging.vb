@@ -28,6 +28,12 @@ Friend Class Logging
             i += 1
         End While
 
+        Dim sFile As String = DateTime.Now.ToString("yyyyMMddHHmmss") & ".log"
+
+        GetLogFile = IO.Path.Combine(sPath, sFile)
+        ' Set before the deletes, so Log can record a file that cannot be deleted.
+        sLogFile = GetLogFile
+
         i = 0
         While (i < oFiles.Count)
             Try
@@ -40,11 +46,6 @@ Friend Class Logging
             End Try
             i = i + 1
         End While
-
-
-        Dim sFile As String = DateTime.Now.ToString("yyyyMMddHHmmss") & ".log"
-
-        GetLogFile = IO.Path.Combine(sPath, sFile)
 
     End Function
 

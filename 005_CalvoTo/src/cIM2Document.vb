@@ -285,6 +285,9 @@ Public Class cIM2Document
             End If
         Catch ex As Exception
 
+        Finally
+            ' Closing the response also closes its stream and frees the connection.
+            If oResponse IsNot Nothing Then oResponse.Close()
         End Try
 
         Download = String.Empty
@@ -306,7 +309,7 @@ Friend Class cIM2DocumentComparewstypeasc
             sx = x.wstype.ToLower
         End If
         If Not String.IsNullOrEmpty(x.extension) Then
-            sx = sx & x.type.ToLower
+            sx = sx & LCase(x.type)
         End If
         Dim sy As String
         If String.IsNullOrEmpty(y.wstype) Then
@@ -315,7 +318,7 @@ Friend Class cIM2DocumentComparewstypeasc
             sy = y.wstype.ToLower
         End If
         If Not String.IsNullOrEmpty(y.extension) Then
-            sy = sy & y.type.ToLower
+            sy = sy & LCase(y.type)
         End If
         ' Ascending order: -1 puts x before y.
         If sx < sy Then
@@ -343,7 +346,7 @@ Friend Class cIM2DocumentComparewstypedesc
             sx = x.wstype.ToLower
         End If
         If Not String.IsNullOrEmpty(x.extension) Then
-            sx = sx & x.type.ToLower
+            sx = sx & LCase(x.type)
         End If
         Dim sy As String
         If String.IsNullOrEmpty(y.wstype) Then
@@ -352,7 +355,7 @@ Friend Class cIM2DocumentComparewstypedesc
             sy = y.wstype.ToLower
         End If
         If Not String.IsNullOrEmpty(y.extension) Then
-            sy = sy & y.type.ToLower
+            sy = sy & LCase(y.type)
         End If
         If sx < sy Then
             Return 1

@@ -453,7 +453,7 @@ Friend Class cIM2Documents
         Dim oStream As MemoryStream = New MemoryStream()
         Dim oWriter As StreamWriter = New StreamWriter(oStream)
         oWriter.Write(vbCrLf)
-        oWriter.Write(boundary)
+        oWriter.Write("--" & boundary)
         oWriter.Write(vbCrLf)
         oWriter.Write("Content-Disposition: form-data; name=""profile""; Content-Type=""application/json""")
         oWriter.Write(vbCrLf)
@@ -464,7 +464,7 @@ Friend Class cIM2Documents
         oWriter.Write(vbCrLf)
         oWriter.Write(jsontext)
         oWriter.Write(vbCrLf)
-        oWriter.Write(boundary)
+        oWriter.Write("--" & boundary)
         oWriter.Write(vbCrLf)
 
         Dim template As String = "Content-Disposition: form-data; name=""myFile""; filename=""{0}""" & vbCrLf & "Content-Type: application/octet-stream; charset=ISO-8859-1" & vbCrLf & vbCrLf
@@ -506,11 +506,11 @@ Friend Class cIM2Documents
                 oReadStream = New System.IO.StreamReader(oResponse.GetResponseStream())
                 sException = oReadStream.ReadToEnd()
                 oReadStream.Dispose()
-                Dim oSerializer As New System.Web.Script.Serialization.JavaScriptSerializer
-                Dim oResult As Object = oSerializer.Deserialize(Of Object)(sException)
                 Try
-                    ' Prefers the server's error.message. If the body lacks that shape, the raw
-                    ' response text stays as the message.
+                    Dim oSerializer As New System.Web.Script.Serialization.JavaScriptSerializer
+                    Dim oResult As Object = oSerializer.Deserialize(Of Object)(sException)
+                    ' Prefers the server's error.message. If the body is not JSON or lacks that
+                    ' shape, the raw response text stays as the message.
                     sException = CStr(oResult.item("error").item("message"))
 
                 Catch

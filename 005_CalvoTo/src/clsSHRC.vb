@@ -100,11 +100,11 @@ Public Class cIM2Authentication
         Dim dLogoff As Date = DateAdd(DateInterval.Second, max_age, mdLoggedInAt)
         Dim dNow As Date = Date.Now
         If dNow >= dLogoff Then Return "logged off"
-        ' Formatting as a time of day wraps past 24 hours. For example, 5400 seconds shows
-        ' "01:30:00", but 90000 seconds also shows "01:00:00".
+        ' Whole hours are counted past 24, so no days are lost. For example, 5400 seconds shows
+        ' "01:30:00" and 90000 seconds shows "25:00:00".
         Dim nSeconds As Integer = CInt(DateDiff(DateInterval.Second, dNow, dLogoff))
         dTime = DateAdd(DateInterval.Second, nSeconds, Date.MinValue)
-        Return dTime.ToString("HH:mm:ss")
+        Return (nSeconds \ 3600).ToString("00") & dTime.ToString(":mm:ss")
     End Function
 
 

@@ -3,7 +3,8 @@
 ' folder: max_age (seconds a session lasts), users (user_id, password, full_name, email),
 ' databases (id, type) and workspaces (id, name, custom1 = client, custom2 = matter, folders).
 ' Each folder has id and name and may hold folders of its own. Other keys of a workspace or
-' folder are passed through as they are.
+' folder are passed through as they are. A document uploaded to a folder is stored as
+' documents/<folder id>/<file name> in the content folder.
 
 Imports System.Collections.Specialized
 Imports System.IO
@@ -35,8 +36,10 @@ Public Class Server
     ''' </summary>
     Private moItems As New Dictionary(Of String, Dictionary(Of String, Object))
     Private moTokens As New Dictionary(Of String, Date)
+    Private msContentFolder As String
 
     Public Sub New(ByVal nPort As Integer, ByVal sContentFolder As String)
+        msContentFolder = sContentFolder
         moContent = moSerializer.DeserializeObject(File.ReadAllText(Path.Combine(sContentFolder, "content.json")))
         For Each oWorkspace As Dictionary(Of String, Object) In moContent("workspaces")
             AddItem(oWorkspace)
@@ -110,6 +113,17 @@ Public Class Server
             If moItems.ContainsKey(sId) AndAlso moItems(sId).ContainsKey("parent_id") = (aPath(3) = "folders") Then
                 oResult = Page(Children(moItems(sId)), oRequest.QueryString)
             End If
+        ElseIf sCall.StartsWith("POST /api/v1/folders/") AndAlso aPath.Length = 6 AndAlso aPath(5) = "documents" Then
+            Dim sId As String = Uri.UnescapeDataString(aPath(4))
+            If Not (moItems.ContainsKey(sId) AndAlso moItems(sId).ContainsKey("parent_id")) Then
+                Refuse(oContext, 404, "No folder " & sId)
+                Exit Sub
+            End If
+            oResult = Upload(sId, oRequest)
+            If oResult Is Nothing Then
+                Refuse(oContext, 400, "The body has no profile part and file part")
+                Exit Sub
+            End If
         End If
 
         If oResult Is Nothing Then
@@ -137,6 +151,51 @@ Public Class Server
             End If
         Next
         Return Nothing
+    End Function
+
+    ''' <summary>
+    ''' Refuses an upload with a plain-text reason, not JSON.
+    ''' </summary>
+    Private Shared Sub Refuse(ByVal oContext As HttpListenerContext, ByVal nStatus As Integer, ByVal sReason As String)
+        Dim aBytes() As Byte = System.Text.Encoding.UTF8.GetBytes(sReason)
+        oContext.Response.StatusCode = nStatus
+        oContext.Response.ContentType = "text/plain"
+        oContext.Response.OutputStream.Write(aBytes, 0, aBytes.Length)
+    End Sub
+
+    ''' <summary>
+    ''' Reads a multipart/form-data body, where each part opens with "--" and the boundary on a
+    ''' line of its own and the last delimiter has "--" after the boundary. The myFile part is
+    ''' stored in the folder's documents folder, and the profile part's doc_profile, with the new
+    ''' id, is returned as data. Nothing when the body lacks either part.
+    ''' </summary>
+    Private Function Upload(ByVal sFolderId As String, ByVal oRequest As HttpListenerRequest) As Object
+        ' Latin-1 maps each byte to one character, so the file bytes come back unchanged.
+        Dim oLatin1 As System.Text.Encoding = System.Text.Encoding.GetEncoding(28591)
+        Dim sBoundary As String = oRequest.ContentType.Substring(oRequest.ContentType.IndexOf("boundary=") + 9)
+        Dim sBody As String = oLatin1.GetString(New BinaryReader(oRequest.InputStream).ReadBytes(CInt(oRequest.ContentLength64)))
+        ' The first piece is the preamble, and the last one follows the closing delimiter.
+        Dim aParts() As String = (vbCrLf & sBody).Split({vbCrLf & "--" & sBoundary}, StringSplitOptions.None)
+        If Not aParts(aParts.Length - 1).StartsWith("--") Then Return Nothing
+        Dim oProfile As Dictionary(Of String, Object) = Nothing
+        Dim sFile As String = Nothing
+        For i As Integer = 1 To aParts.Length - 2
+            Dim nContent As Integer = aParts(i).IndexOf(vbCrLf & vbCrLf)
+            If nContent < 0 Then Return Nothing
+            Dim sHeaders As String = aParts(i).Substring(0, nContent)
+            Dim sContent As String = aParts(i).Substring(nContent + 4)
+            Dim oFileName As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(sHeaders, "name=""myFile""; filename=""([^""]+)""")
+            If sHeaders.Contains("name=""profile""") Then
+                oProfile = moSerializer.DeserializeObject(System.Text.Encoding.UTF8.GetString(oLatin1.GetBytes(sContent)))("doc_profile")
+            ElseIf oFileName.Success Then
+                sFile = Path.Combine(msContentFolder, "documents", sFolderId, Path.GetFileName(oFileName.Groups(1).Value))
+                Directory.CreateDirectory(Path.GetDirectoryName(sFile))
+                File.WriteAllBytes(sFile, oLatin1.GetBytes(sContent))
+            End If
+        Next
+        If oProfile Is Nothing OrElse sFile Is Nothing Then Return Nothing
+        oProfile("id") = sFolderId & "/" & Path.GetFileName(sFile)
+        Return New Dictionary(Of String, Object) From {{"data", oProfile}}
     End Function
 
     ''' <summary>
