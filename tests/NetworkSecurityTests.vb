@@ -87,4 +87,16 @@ Public Class NetworkSecurityTests
         Assert.Equal("", GalvoNix.Encryption.Decrypt(NetworkSecurity.GetClientDocumentsSecurityUserName(GalvoNix.Encryption.Encrypt("KHFramework42GetClientDocumentSecurityUserName" & sToday))))
         Assert.Equal("", GalvoNix.Encryption.Decrypt(NetworkSecurity.GetPrecedentsSecurityPassword(GalvoNix.Encryption.Encrypt("KHFramework42GetPrecedentsSecurityPassword" & sToday))))
     End Sub
+
+    <Fact>
+    Public Sub FolderAccessOnALocalPathWithoutFolderSecurityRaisesNoError()
+        Dim sFile As String = Path.Combine(msFolder, "local.txt")
+        NetworkSecurity.LocalPath = msFolder
+        Try
+            NetworkSecurity.FileGetFolderAccess(sFile)
+            NetworkSecurity.FileRevokeFolderAccess(sFile)
+        Finally
+            NetworkSecurity.LocalPath = String.Empty
+        End Try
+    End Sub
 End Class

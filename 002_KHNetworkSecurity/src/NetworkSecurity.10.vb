@@ -160,6 +160,13 @@ Partial Public Class NetworkSecurity
             Catch
             End Try
         Catch ex As Exception
+            ' An error after the impersonation started must still end it.
+            If cImp IsNot Nothing Then
+                Try
+                    cImp.Dispose()
+                Catch
+                End Try
+            End If
             RaiseEvent LogDebugError(ex, "Globals.CheckoutDocument", "Copy Local")
             Dim nCheckoutResponse As Integer
             RaiseEvent CannotCheckoutDocumentLocalCopyFail(oOwnerWindow, sLocalPath, ex.Message, nCheckoutResponse)
@@ -245,6 +252,8 @@ Partial Public Class NetworkSecurity
                             Try
                                 Call FileSaveNewVersion(r.Item("TrackReference"), r.Item("FilePath"), r.Item("LocalPath"), sCurrentHandler, "Modified")
                             Catch
+                                ' The edits could not be saved, so the local copy is kept.
+                                Continue For
                             End Try
                         End If
                         'Delete the local checkout

@@ -382,9 +382,8 @@ Partial Public Class NetworkSecurity
     ''' <param name="sPath">The relative or absolute path to the directory to search. This string is not case-sensitive.</param> 
     ''' <returns>An enumerable collection of the names of files (including their paths) in the specified directory.</returns> 
     ''' <remarks> 
-    ''' When you use EnumerateFiles, you can start enumerating the collection of names before the whole collection is returned; 
-    ''' when you use GetFiles, you must wait for the whole array of names to be returned before you can access the array. 
-    ''' Therefore, when you are working with many files and directories, EnumerateFiles can be more efficient. 
+    ''' Unlike the other overloads, this one reads the whole collection before it returns, so that subfolders are read 
+    ''' under the impersonated account. 
     ''' </remarks> 
     Public Shared Function DirectoryEnumerateFiles(ByVal sPath As String, ByVal searchPattern As String, ByVal searchOption As SearchOption) As IEnumerable(Of String)
 
@@ -425,9 +424,10 @@ Partial Public Class NetworkSecurity
 
         Try
 
-            ' With AllDirectories, the caller's iteration walks every subfolder. Any error in a
-            ' deep folder surfaces in the caller's loop, not in this method.
-            lstFiles = IO.Directory.EnumerateFiles(sPath, searchPattern, searchOption)
+            ' The whole listing is read here, while the impersonation is held, so with
+            ' AllDirectories every subfolder is read under that account and an error in a deep
+            ' folder is rethrown by this method.
+            lstFiles = New List(Of String)(IO.Directory.EnumerateFiles(sPath, searchPattern, searchOption))
 
         Catch ex As Exception
             oException = ex
@@ -835,9 +835,9 @@ Partial Public Class NetworkSecurity
 
         Try
 
-            ' Same rule as the overloads above: only creating the sequence is inside the Try, even
-            ' when searchOption reaches into subfolders.
-            lstDirs = IO.Directory.EnumerateDirectories(sPath, searchPattern, searchOption)
+            ' Unlike the overloads above, the whole listing is read here, while the impersonation
+            ' is held, so subfolders reached through searchOption are read under that account.
+            lstDirs = New List(Of String)(IO.Directory.EnumerateDirectories(sPath, searchPattern, searchOption))
 
         Catch ex As Exception
             oException = ex

@@ -460,7 +460,7 @@ Partial Public Class NetworkSecurity
                 ' The two rules together give full control everywhere. This first one covers only
                 ' the folder itself, and the second is inherit-only, so it reaches subfolders and
                 ' files without applying to the folder.
-                oSecurity.AddAccessRule(New FileSystemAccessRule(ClientDocumentsSecurityUserName, FileSystemRights.FullControl, InheritanceFlags.None, PropagationFlags.NoPropagateInherit, AccessControlType.Allow))
+                oSecurity.AddAccessRule(New FileSystemAccessRule(ClientDocumentsSecurityUserName, FileSystemRights.FullControl, InheritanceFlags.None, PropagationFlags.None, AccessControlType.Allow))
                 oSecurity.AddAccessRule(New FileSystemAccessRule(ClientDocumentsSecurityUserName, FileSystemRights.FullControl, InheritanceFlags.ContainerInherit Or InheritanceFlags.ObjectInherit, PropagationFlags.InheritOnly, AccessControlType.Allow))
                 oInfo.SetAccessControl(oSecurity)
             Catch ex As Exception

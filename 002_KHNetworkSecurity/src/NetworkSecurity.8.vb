@@ -174,7 +174,9 @@ Partial Public Class NetworkSecurity
             Dim di As DirectoryInfo = Nothing
             Dim ds As Security.AccessControl.DirectorySecurity = Nothing
             Try
-                If oImpersonateDomainUser.IsImpersonated = True Then
+                ' A local path with client-document folder security off has no impersonation
+                ' object, and nothing is granted for it.
+                If oImpersonateDomainUser IsNot Nothing AndAlso oImpersonateDomainUser.IsImpersonated = True Then
                     ' Errors in this block are swallowed, so a folder that cannot be read or
                     ' written is not reported to the caller.
                     Try
@@ -390,7 +392,7 @@ Partial Public Class NetworkSecurity
             Dim di As DirectoryInfo = Nothing
             Dim ds As Security.AccessControl.DirectorySecurity = Nothing
             Try
-                If oImpersonateDomainUser.IsImpersonated = True Then
+                If oImpersonateDomainUser IsNot Nothing AndAlso oImpersonateDomainUser.IsImpersonated = True Then
                     ' As in FileGetFolderAccess, errors in this block are swallowed and do not
                     ' reach the caller.
                     Try

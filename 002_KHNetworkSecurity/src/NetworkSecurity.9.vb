@@ -178,6 +178,19 @@ Partial Public Class NetworkSecurity
                 End Try
                 oDataSet = Nothing
             End If
+            If oData IsNot Nothing Then
+                Try
+                    oData.CloseConnection()
+                Catch ex As Exception
+
+                End Try
+                Try
+                    oData.Dispose()
+                Catch ex As Exception
+
+                End Try
+                oData = Nothing
+            End If
             Return FileGetLocal(sFile, oOwnerWindow, sCurrentHandler)
         End If
 
@@ -221,11 +234,18 @@ Partial Public Class NetworkSecurity
 
                 End Try
             End If
-            ' Errors here are swallowed and leave oDataSet as Nothing. bFoundFile then stays False
-            ' and the original path is returned, the same as for an untracked document.
+            ' An error here is logged and String.Empty is returned, so the original is not opened
+            ' as if it were untracked.
             oDataSet = oData.FillDataSet("[dbo].[ky_NETSPCheckoutDocument]", oParameters, True)
         Catch ex As Exception
+            RaiseEvent LogHandledError(ex)
+            Try
+                oData.CloseConnection()
+                oData.Dispose()
+            Catch e As Exception
 
+            End Try
+            Return String.Empty
         End Try
         ' bFlag starts True and is cleared only when the returned row shows a conflicting
         ' checkout.
@@ -516,8 +536,8 @@ Partial Public Class NetworkSecurity
 
                 End Try
             End If
-            ' As before, a failed call leaves oDataSet as Nothing, so bFlag stays False and
-            ' String.Empty is returned.
+            ' A failed call leaves oDataSet as Nothing, so bFlag stays False, the checkout is
+            ' undone and String.Empty is returned.
             oDataSet = oData.FillDataSet("[dbo].[ky_NETSPCheckoutDocumentSetLocalPath]", oParameters, True)
         Catch ex As Exception
 
@@ -565,6 +585,13 @@ Partial Public Class NetworkSecurity
             Return sLocalPath
         End If
 
+        ' The checkout made above is undone, so the document is not left checked out with no
+        ' local path recorded.
+        Try
+            UndoCheckoutByTrackReference(nTrackReference, sCurrentHandler)
+        Catch ex As Exception
+
+        End Try
         Return String.Empty
     End Function
 

@@ -204,7 +204,7 @@ Partial Public Class NetworkSecurity
     Friend Shared Property ClientDocumentsSecurityUserName() As String
         Get
             ' Nothing means not loaded yet. Loading also fills the user and domain fields, so
-            ' those two are only valid after this getter has run once.
+            ' those two are only valid after this getter or the setter has run once.
             If msClientDocumentsSecurityUserName Is Nothing Then
                 Dim sValue As String = KHCommonControls.SharedProc.GetConfigurationSetting("ClientDocumentsSecurityUserName")
                 msClientDocumentsSecurityDomain = String.Empty
@@ -236,6 +236,11 @@ Partial Public Class NetworkSecurity
                 KHCommonControls.SharedProc.SetConfigurationSetting("ClientDocumentsSecurityUserName", Encryption.Encrypt(value))
                 msClientDocumentsSecurityUserName = value
             End If
+            ' The user and domain fields are split again from the new name, the same way the
+            ' getter splits a loaded one.
+            Dim nSlash As Integer = msClientDocumentsSecurityUserName.IndexOf("\")
+            msClientDocumentsSecurityDomain = msClientDocumentsSecurityUserName.Substring(0, Math.Max(nSlash, 0))
+            msClientDocumentsSecurityUser = msClientDocumentsSecurityUserName.Substring(nSlash + 1)
         End Set
     End Property
 
@@ -459,6 +464,11 @@ Partial Public Class NetworkSecurity
                 KHCommonControls.SharedProc.SetConfigurationSetting("PrecedentsSecurityUserName", Encryption.Encrypt(value))
                 msPrecedentsSecurityUserName = value
             End If
+            ' The user and domain fields are split again from the new name, the same way the
+            ' getter splits a loaded one.
+            Dim nSlash As Integer = msPrecedentsSecurityUserName.IndexOf("\")
+            msPrecedentsSecurityDomain = msPrecedentsSecurityUserName.Substring(0, Math.Max(nSlash, 0))
+            msPrecedentsSecurityUser = msPrecedentsSecurityUserName.Substring(nSlash + 1)
         End Set
     End Property
 
