@@ -61,7 +61,7 @@ Public Class NetworkSecurityTests
     End Sub
 
     <Fact>
-    Public Sub AnExistingTargetIsReplacedWithOverwriteAndWrittenOverWithout()
+    Public Sub AnExistingTargetIsReplacedWithOverwriteAndRefusedWithout()
         NetworkSecurity.DirectoryCreate(msFolder)
         Dim sSource As String = NewFile("source.txt", "new")
         Dim sTarget As String = NewFile("target.txt", "old longer text")
@@ -70,8 +70,8 @@ Public Class NetworkSecurityTests
         Dim sLargeTarget As String = NewFile("large.txt", "old longer text")
         NetworkSecurity.LargeFileCopy(sSource, sLargeTarget, True)
         Assert.Equal("new", File.ReadAllText(sLargeTarget))
-        NetworkSecurity.FileCopy(NewFile("next.txt", "NEXT"), sTarget, False)
-        Assert.StartsWith("NEXT", File.ReadAllText(sTarget))
+        Assert.Throws(Of IOException)(Sub() NetworkSecurity.FileCopy(NewFile("next.txt", "NEXT"), sTarget, False))
+        Assert.Equal("new", File.ReadAllText(sTarget))
         NetworkSecurity.DirectoryDelete(msFolder, True)
     End Sub
 
@@ -86,5 +86,109 @@ Public Class NetworkSecurityTests
         NetworkSecurity.SetPrecedentsSecurityPassword("wrong", GalvoNix.Encryption.Encrypt("intruder"))
         Assert.Equal("", GalvoNix.Encryption.Decrypt(NetworkSecurity.GetClientDocumentsSecurityUserName(GalvoNix.Encryption.Encrypt("KHFramework42GetClientDocumentSecurityUserName" & sToday))))
         Assert.Equal("", GalvoNix.Encryption.Decrypt(NetworkSecurity.GetPrecedentsSecurityPassword(GalvoNix.Encryption.Encrypt("KHFramework42GetPrecedentsSecurityPassword" & sToday))))
+    End Sub
+
+    ' Copies onto an existing target, and copies that cannot be completed.
+
+    <Fact>
+    Public Sub TheTimedCopyReplacesAnExistingLongerTarget()
+        NetworkSecurity.DirectoryCreate(msFolder)
+        Dim sTarget As String = NewFile("target.txt", "old longer text")
+        NetworkSecurity.FastCopyThread = Threading.Thread.CurrentThread
+        Try
+            NetworkSecurity.FileCopy(NewFile("source.txt", "new"), sTarget, True, TimeSpan.FromSeconds(30), True)
+        Finally
+            NetworkSecurity.FastCopyThread = Nothing
+        End Try
+        Assert.Equal("new", File.ReadAllText(sTarget))
+        NetworkSecurity.DirectoryDelete(msFolder, True)
+    End Sub
+
+    <Fact>
+    Public Sub TheTimedAndTheLargeCopyRefuseAnExistingTargetWithoutOverwrite()
+        NetworkSecurity.DirectoryCreate(msFolder)
+        Dim sSource As String = NewFile("source.txt", "new")
+        Dim sTarget As String = NewFile("target.txt", "old longer text")
+        NetworkSecurity.FastCopyThread = Threading.Thread.CurrentThread
+        Try
+            Assert.Throws(Of IOException)(Sub() NetworkSecurity.FileCopy(sSource, sTarget, False, TimeSpan.FromSeconds(30), True))
+        Finally
+            NetworkSecurity.FastCopyThread = Nothing
+        End Try
+        Assert.Throws(Of IOException)(Sub() NetworkSecurity.LargeFileCopy(sSource, sTarget))
+        Assert.Equal("old longer text", File.ReadAllText(sTarget))
+        NetworkSecurity.DirectoryDelete(msFolder, True)
+    End Sub
+
+    <Fact>
+    Public Sub CopiesAndTheMoveOfALockedSourceRaiseAndLeaveNoTarget()
+        NetworkSecurity.DirectoryCreate(msFolder)
+        Dim sSource As String = NewFile("source.txt", "content")
+        Dim sTarget As String = Path.Combine(msFolder, "target.txt")
+        Using oLock As New FileStream(sSource, FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+            NetworkSecurity.FastCopyThread = Threading.Thread.CurrentThread
+            Try
+                Assert.Throws(Of IOException)(Sub() NetworkSecurity.FileCopy(sSource, sTarget, False, TimeSpan.FromSeconds(30), True))
+            Finally
+                NetworkSecurity.FastCopyThread = Nothing
+            End Try
+            Assert.Throws(Of IOException)(Sub() NetworkSecurity.LargeFileCopy(sSource, sTarget))
+            Assert.Throws(Of IOException)(Sub() NetworkSecurity.FileMove(sSource, sTarget))
+        End Using
+        Assert.False(File.Exists(sTarget))
+        Assert.Equal("content", File.ReadAllText(sSource))
+        NetworkSecurity.DirectoryDelete(msFolder, True)
+    End Sub
+
+    <Fact>
+    Public Sub CopiesAndTheMoveIntoAMissingFolderRaiseAndKeepTheSource()
+        NetworkSecurity.DirectoryCreate(msFolder)
+        Dim sSource As String = NewFile("source.txt", "content")
+        Dim sTarget As String = Path.Combine(msFolder, "missing", "target.txt")
+        NetworkSecurity.FastCopyThread = Threading.Thread.CurrentThread
+        Try
+            Assert.ThrowsAny(Of IOException)(Sub() NetworkSecurity.FileCopy(sSource, sTarget, False, TimeSpan.FromSeconds(30), True))
+        Finally
+            NetworkSecurity.FastCopyThread = Nothing
+        End Try
+        Assert.ThrowsAny(Of IOException)(Sub() NetworkSecurity.LargeFileCopy(sSource, sTarget))
+        Assert.ThrowsAny(Of IOException)(Sub() NetworkSecurity.FileMove(sSource, sTarget))
+        Assert.Equal("content", File.ReadAllText(sSource))
+        NetworkSecurity.DirectoryDelete(msFolder, True)
+    End Sub
+
+    Private mnStopwatchCalls As Integer = 0
+
+    Private Sub FiveSecondsPassAfterTheRead(ByRef nMilliSeconds As Integer)
+        mnStopwatchCalls += 1
+        If mnStopwatchCalls > 1 Then nMilliSeconds = 5000
+    End Sub
+
+    <Fact>
+    Public Sub AStoppedTimedCopyRaises()
+        NetworkSecurity.DirectoryCreate(msFolder)
+        Dim sSource As String = NewFile("source.txt", "content")
+        Dim sTarget As String = Path.Combine(msFolder, "target.txt")
+        Assert.Throws(Of OperationCanceledException)(Sub() NetworkSecurity.FileCopy(sSource, sTarget, False, TimeSpan.FromSeconds(30), True))
+        Assert.False(File.Exists(sTarget))
+        NetworkSecurity.FastCopyThread = Threading.Thread.CurrentThread
+        AddHandler NetworkSecurity.GetStopwatchMilliseconds, AddressOf FiveSecondsPassAfterTheRead
+        Try
+            Assert.Throws(Of OperationCanceledException)(Sub() NetworkSecurity.FileCopy(sSource, sTarget, False, TimeSpan.FromSeconds(30), True))
+        Finally
+            RemoveHandler NetworkSecurity.GetStopwatchMilliseconds, AddressOf FiveSecondsPassAfterTheRead
+            NetworkSecurity.FastCopyThread = Nothing
+        End Try
+        Assert.Equal("", File.ReadAllText(sTarget))
+        NetworkSecurity.DirectoryDelete(msFolder, True)
+    End Sub
+
+    <Fact>
+    Public Sub TheLargeCopyOfAnEmptySourceGivesAnEmptyTarget()
+        NetworkSecurity.DirectoryCreate(msFolder)
+        Dim sSource As String = NewFile("empty.txt", "")
+        NetworkSecurity.LargeFileCopy(sSource, sSource & ".copy")
+        Assert.Equal("", File.ReadAllText(sSource & ".copy"))
+        NetworkSecurity.DirectoryDelete(msFolder, True)
     End Sub
 End Class

@@ -159,6 +159,7 @@ Partial Public Class NetworkSecurity
         Dim dsResults As DataSet = Nothing
         Dim bSavedAsNewVersion As Boolean = False
         Dim nDocVersion As Integer = 0
+        Dim oSaveError As Exception = Nothing
 
         Try
             'Create parameters and add them to the parameters array
@@ -216,12 +217,13 @@ Partial Public Class NetworkSecurity
                         FileSetLastWriteTime(sOriginalLocation, FileGetLastWriteTime(sModifiedLocation))
                         bSavedAsNewVersion = True
                     End If
-                Catch
+                Catch ex As Exception
+                    oSaveError = ex
                 End Try
             End If
 
             ' Any failure in the copy sequence leaves bSavedAsNewVersion False. The reserved
-            ' version row is then deleted.
+            ' version row is then deleted, and the failure is raised below.
             If Not bSavedAsNewVersion Then
                 ' Zero means no id was read, so there is no row to remove.
                 If nDocVersion > 0 Then
@@ -267,6 +269,7 @@ Partial Public Class NetworkSecurity
             Catch
             End Try
             dsResults = Nothing
+            If oSaveError IsNot Nothing Then Throw oSaveError
         End If
 
 
@@ -349,7 +352,8 @@ Partial Public Class NetworkSecurity
             Else
                 Try
                     oStream = New System.IO.FileStream(sSource, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
-                Catch
+                Catch ex As Exception
+                    oE = ex
                 End Try
                 If oStream IsNot Nothing Then
                     Try
@@ -364,8 +368,8 @@ Partial Public Class NetworkSecurity
                         Try
                             ' Each pass checks four stop conditions before reading: the overall
                             ' oTimeOut, FastCopyThread cleared, FastCopyThread pointing at another
-                            ' thread, and the stopwatch reaching 5000 ms. Any stop empties bytes.
-                            ' The write phase then writes no bytes and raises nothing.
+                            ' thread, and the stopwatch reaching 5000 ms. Any stop empties bytes
+                            ' and is raised once the source is closed.
                             While Length > 0
                                 Dim n1 As Long = DateTime.Now.Ticks
                                 Dim t1 As TimeSpan = TimeSpan.FromTicks(n1 - nStart)
@@ -380,8 +384,8 @@ Partial Public Class NetworkSecurity
                                 End If
 
                                 ' The caller must set FastCopyThread to its own thread before
-                                ' calling. Otherwise any non-empty source is dropped at the first
-                                ' chunk.
+                                ' calling. Otherwise the copy of any non-empty source stops at the
+                                ' first chunk.
                                 If FastCopyThread IsNot Threading.Thread.CurrentThread() Then
                                     bytes = New Byte() {}
                                     Exit Try
@@ -408,8 +412,10 @@ Partial Public Class NetworkSecurity
                                     Length = 0
                                 End If
                             End While
-                        Catch
-                            ' A read error also empties bytes instead of throwing.
+                        Catch ex As Exception
+                            ' A read error also empties bytes, and is raised once the source
+                            ' is closed.
+                            oE = ex
                             bytes = New Byte() {}
                         End Try
 
@@ -446,6 +452,8 @@ Partial Public Class NetworkSecurity
             End If
 
             oFIL = Nothing
+            ' Length is left above 0 when the source was not read in full.
+            If Length > 0 Then Throw If(oE, New OperationCanceledException("The copy of " & sSource & " was stopped before the source was read."))
         Catch ex As Exception
             Try
                 oE = ex
@@ -524,7 +532,7 @@ Partial Public Class NetworkSecurity
 
 
         Dim bExists As Boolean = False
-        If Not bOverwrite Then
+        If bOverwrite Then
             Try
                 bExists = System.IO.File.Exists(sTarget)
             Catch ex3 As Exception
@@ -595,18 +603,20 @@ Partial Public Class NetworkSecurity
         End If
 
         Try
+            ' Without overwrite an existing target is refused and left as it is.
+            If Not bOverwrite AndAlso System.IO.File.Exists(sTarget) Then Throw New IOException("The file '" & sTarget & "' already exists.")
             ' The target is opened up to three times, 50 ms apart. Once it opens, t is zeroed, so
-            ' a failed write is never retried. If all three opens fail, the sub ends without an
-            ' error.
+            ' a failed write is never retried. If all three opens fail, the last error is raised.
             Dim t As Integer = 3
             While t > 0
                 Dim bCopySuccessful As Boolean = False
 
                 Dim oFS As FileStream = Nothing
                 Try
-                    oFS = IO.File.Open(sTarget, FileMode.OpenOrCreate, FileAccess.Write, FileShare.ReadWrite)
+                    oFS = IO.File.Open(sTarget, FileMode.Create, FileAccess.Write, FileShare.ReadWrite)
                     bCopySuccessful = True
                 Catch
+                    If t = 1 Then Throw
                 End Try
                 If oFS IsNot Nothing Then
                     Try
@@ -669,6 +679,7 @@ Partial Public Class NetworkSecurity
                             End If
                         End If
                     Catch ex As Exception
+                        oE = ex
                         bCopySuccessful = False
                     End Try
 
@@ -688,9 +699,10 @@ Partial Public Class NetworkSecurity
                     If Not bCopySuccessful Then
 
                         ' A stopped or failed write truncates the target to zero length so no
-                        ' partial content is left. An error here goes to the outer Catch.
+                        ' partial content is left, and is then raised through the outer Catch,
+                        ' as is an error of the truncation itself.
                         IO.File.WriteAllText(sTarget, String.Empty)
-                        Exit While
+                        Throw If(oE, New OperationCanceledException("The copy to " & sTarget & " was stopped before the target was written."))
                     Else
                         t = 0
                     End If

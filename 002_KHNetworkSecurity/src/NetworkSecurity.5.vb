@@ -120,8 +120,7 @@ Partial Public Class NetworkSecurity
 
         'we don't work with previous versions into a history sub-folder
         Dim bTargetExists As Boolean = False
-        ' With bOverwrite False, no existence check or delete happens, and an existing target is
-        ' opened in place by OpenOrCreate.
+        ' With bOverwrite False, no delete happens here, and an existing target is refused below.
         If bOverwrite Then
             Try
                 bTargetExists = File.Exists(sTarget)
@@ -194,11 +193,13 @@ Partial Public Class NetworkSecurity
 
         'Read source and write to destination
         Try
+            ' Without overwrite an existing target is refused and left as it is.
+            If Not bOverwrite AndAlso File.Exists(sTarget) Then Throw New IOException("The file '" & sTarget & "' already exists.")
 
             Dim fsSource As FileStream = Nothing
             Dim brReader As BinaryReader = Nothing
             Dim oSourceInfo As FileInfo = Nothing
-            Dim iSourceLength As Integer = 0
+            Dim iSourceLength As Long = 0
             Try
                 oSourceInfo = New FileInfo(sSource)
             Catch
@@ -206,33 +207,31 @@ Partial Public Class NetworkSecurity
             End Try
             If oSourceInfo IsNot Nothing Then
                 ' FileInfo.Length throws FileNotFoundException for a missing source, which lands
-                ' in the outer Catch and is rethrown. CInt throws OverflowException above
-                ' 2,147,483,647 bytes, so sources of 2 GB and up take the same path.
-                iSourceLength = CInt(oSourceInfo.Length)
+                ' in the outer Catch and is rethrown.
+                iSourceLength = oSourceInfo.Length
             End If
-            ' A zero length, or a FileInfo that could not be built, means no target is ever opened
-            ' here. If bOverwrite deleted an existing target earlier, the call ends with no target
-            ' file at all.
+            ' A zero length, or a FileInfo that could not be built, gives an empty target.
             If iSourceLength = 0 Then
                 fbBuffer = New Byte() {}
+                File.Open(sTarget, FileMode.Create, FileAccess.Write, FileShare.ReadWrite).Dispose()
             Else
                 Try
                     ' FileShare.ReadWrite lets the copy proceed while another process still has
-                    ' the source open for writing. An open failure is swallowed and leaves
-                    ' fsSource as Nothing.
+                    ' the source open for writing. An open failure leaves fsSource as Nothing
+                    ' and is raised once the streams are closed.
                     fsSource = New FileStream(sSource, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
-                Catch
-
+                Catch ex As System.Exception
+                    eEx = ex
                 End Try
                 Dim bResult As Boolean = False
                 Dim fsTarget As FileStream = Nothing
                 Try
-                    ' OpenOrCreate writes from position 0. FileShare.ReadWrite keeps other readers
-                    ' and writers of the target from blocking this open.
-                    fsTarget = File.Open(sTarget, FileMode.OpenOrCreate, FileAccess.Write, FileShare.ReadWrite)
+                    ' Create writes from position 0 into an emptied file. FileShare.ReadWrite keeps
+                    ' other readers and writers of the target from blocking this open.
+                    fsTarget = File.Open(sTarget, FileMode.Create, FileAccess.Write, FileShare.ReadWrite)
                     bResult = True
-                Catch
-
+                Catch ex As System.Exception
+                    eEx = ex
                 End Try
 
                 Try
@@ -260,11 +259,15 @@ Partial Public Class NetworkSecurity
                                         fbBuffer = brReader.ReadBytes(20000000) ' 20MB chunks (Readbytes handles larger than integer)
                                         iSourceLength -= 20000000
                                     Else
-                                        fbBuffer = brReader.ReadBytes(iSourceLength)
+                                        fbBuffer = brReader.ReadBytes(CInt(iSourceLength))
                                         iSourceLength = 0
                                     End If
-                                Catch
+                                Catch ex As System.Exception
                                     fbBuffer = New Byte() {}
+                                    ' A failed read ends the copy, and the target is deleted below.
+                                    eEx = ex
+                                    bResult = False
+                                    Exit Do
                                 End Try
                                 If fsTarget IsNot Nothing Then
                                     Try
@@ -273,6 +276,7 @@ Partial Public Class NetworkSecurity
                                         ' The loop keeps reading after a failed write so the
                                         ' source is consumed to the end. bResult False then
                                         ' triggers the delete below.
+                                        eEx = ex
                                         bResult = False
                                     End Try
                                 End If
@@ -296,8 +300,9 @@ Partial Public Class NetworkSecurity
                 End Try
                 fsTarget = Nothing
                 ' The target is removed when it could not be opened, the source stream or reader
-                ' is missing, or any chunk write failed, so a failed copy leaves no file behind. A
-                ' failure of this delete is swallowed.
+                ' is missing, or any chunk read or write failed, so a failed copy leaves no file
+                ' behind. A failure of this delete is swallowed; the failure of the copy is raised
+                ' once the streams are closed.
                 If Not bResult Then
                     Try
                         If File.Exists(sTarget) Then
@@ -337,6 +342,7 @@ Partial Public Class NetworkSecurity
                 fsSource = Nothing
             End If
             oSourceInfo = Nothing
+            If eEx IsNot Nothing Then Throw eEx
         Catch ex As System.Exception
             Try
                 eEx = ex
@@ -469,15 +475,15 @@ Partial Public Class NetworkSecurity
             If oSourceInfo IsNot Nothing Then
                 iSourceLength = CInt(oSourceInfo.Length)
             End If
-            ' Unlike LargeFileCopy, an empty buffer still reaches the write loop, so a zero-length
-            ' source produces a zero-length target.
+            ' An empty buffer still reaches the write loop, so a zero-length source produces a
+            ' zero-length target.
             If iSourceLength = 0 Then
                 fbBuffer = New Byte() {}
             Else
                 Try
                     fsSource = New FileStream(sSource, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
-                Catch
-
+                Catch ex As System.Exception
+                    eEx = ex
                 End Try
                 If fsSource IsNot Nothing Then
                     Try
@@ -488,10 +494,11 @@ Partial Public Class NetworkSecurity
                     If brReader IsNot Nothing Then
                         Try
                             ' The whole file is held in one buffer, bounded by Integer and by
-                            ' available memory. A read failure leaves an empty buffer, which is
-                            ' then written as a zero-length target without raising.
+                            ' available memory. An open or read failure is raised once the
+                            ' streams are closed, before the target is touched.
                             fbBuffer = brReader.ReadBytes(iSourceLength)
-                        Catch
+                        Catch ex As System.Exception
+                            eEx = ex
                             fbBuffer = New Byte() {}
                         End Try
                     End If
@@ -524,6 +531,7 @@ Partial Public Class NetworkSecurity
                 fsSource = Nothing
             End If
             oSourceInfo = Nothing
+            If eEx IsNot Nothing Then Throw eEx
         Catch ex As System.Exception
             Try
                 eEx = ex
@@ -677,6 +685,8 @@ Partial Public Class NetworkSecurity
 
         ' should avoid network file locking issues
         Try
+            ' Without overwrite an existing target is refused and left as it is.
+            If Not bOverwrite AndAlso File.Exists(sTarget) Then Throw New IOException("The file '" & sTarget & "' already exists.")
             ' Up to three opens and writes, with a 50 ms pause after each failure, including the
             ' last one, so about 150 ms of waiting at most. A failed write reopens the file and
             ' writes again from position 0.
@@ -685,16 +695,17 @@ Partial Public Class NetworkSecurity
                 Dim bResult As Boolean = False
                 Dim fsTarget As FileStream = Nothing
                 Try
-                    fsTarget = File.Open(sTarget, FileMode.OpenOrCreate, FileAccess.Write, FileShare.ReadWrite)
+                    fsTarget = File.Open(sTarget, FileMode.Create, FileAccess.Write, FileShare.ReadWrite)
                     bResult = True
-                Catch
-
+                Catch ex As System.Exception
+                    eEx = ex
                 End Try
                 If fsTarget IsNot Nothing Then
                     ' did open so write out
                     Try
                         fsTarget.Write(fbBuffer, 0, fbBuffer.Length)
                     Catch ex As System.Exception
+                        eEx = ex
                         bResult = False
                     End Try
                     Try
@@ -709,14 +720,16 @@ Partial Public Class NetworkSecurity
                     End Try
                     fsTarget = Nothing
                 End If
-                ' After three failed attempts the loop ends without setting eEx, so the method
-                ' returns normally.
+                ' A success clears the error of an earlier attempt. After three failed attempts
+                ' the last error is raised below the loop.
                 If bResult Then
+                    eEx = Nothing
                     Exit Do
                 End If
                 iAttempts -= 1
                 System.Threading.Thread.Sleep(50)
             Loop
+            If eEx IsNot Nothing Then Throw eEx
         Catch ex As System.Exception
             eEx = ex
             Try
@@ -836,12 +849,12 @@ Partial Public Class NetworkSecurity
     End Sub
 
     Public Shared Sub FileCopy(ByVal sSource As String, ByVal sTarget As String)
-        ' bOverwrite False: an existing target is neither checked nor deleted before writing.
+        ' bOverwrite False: an existing target is refused and left as it is.
         FileCopy(sSource, sTarget, False)
     End Sub
 
     Public Shared Sub LargeFileCopy(ByVal sSource As String, ByVal sTarget As String)
-        ' bOverwrite False: an existing target is neither checked nor deleted before writing.
+        ' bOverwrite False: an existing target is refused and left as it is.
         LargeFileCopy(sSource, sTarget, False)
     End Sub
 
