@@ -19,4 +19,23 @@ Public Class CitrixFileshareTesterTests
         Assert.Equal("", oLogon.EncryptedPassword)
         Assert.Equal("", oLogon.Password)
     End Sub
+
+    <Fact>
+    Public Sub AFailedLogonLoadIsNotKeptForTheFolder()
+        ' With no practice database the logon query fails, as on a lost connection.
+        Dim oFirst As Collections.Generic.Dictionary(Of Integer, CitrixFileshareTester.KHFSHandlerLogon) = CitrixFileshareTester.KHFSHandlerLogon.GetKHFSHandlerLogons(9001)
+        Assert.Empty(oFirst)
+        Assert.False(CitrixFileshareTester.KHFSHandlerLogon.AreThereKHFSHandlerLogons(9001))
+        Assert.NotSame(oFirst, CitrixFileshareTester.KHFSHandlerLogon.GetKHFSHandlerLogons(9001))
+    End Sub
+
+    <Fact>
+    Public Sub CheckAndCreatePathCreatesTheLastFolderAfterADottedOne()
+        Dim sRoot As String = Path.Combine(Path.GetTempPath(), "CheckAndCreatePath" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(sRoot)
+        Dim sFolder As String = Path.Combine(sRoot, "Case") & "\Matter.1\Letters"
+        Assert.True(CitrixFileshareTester.Globals.CheckAndCreatePath(sFolder))
+        Assert.True(Directory.Exists(sFolder))
+        Directory.Delete(sRoot, True)
+    End Sub
 End Class

@@ -268,7 +268,7 @@ Public Class DocumentListItem
                     Try
                         ' sFileType keeps the full upper-cased extension and sType only its first
                         ' three letters: "Report.docx" gives "DOCX" and "DOC".
-                        sFileType = sNewFilePath.Substring(sNewFilePath.LastIndexOf(".") + 1).ToUpper
+                        sFileType = IO.Path.GetExtension(sNewFilePath).TrimStart("."c).ToUpper
                         If sFileType.Length > 3 Then
                             sType = sFileType.Substring(0, 3)
                         Else
@@ -470,7 +470,7 @@ Public Class DocumentListItem
         'look for the same trackreference as one already used in this paste
         For Each eleChild As Xml.XmlElement In eleParent.ChildNodes
             eleAtt = eleChild.Attributes.GetNamedItem("trackreference")
-            If String.IsNullOrEmpty(eleAtt.Value) = True Then
+            If eleAtt Is Nothing OrElse String.IsNullOrEmpty(eleAtt.Value) = True Then
             ElseIf eleAtt.Value = "0" Then
             Else
                 Dim sSQL As String
@@ -545,7 +545,7 @@ Public Class DocumentListItem
                     If eleParent.ChildNodes.Count = 1 Then
                         Dim eleChild As Xml.XmlElement = eleParent.ChildNodes.Item(0)
                         eleAtt = eleChild.Attributes.GetNamedItem("trackreference")
-                        Dim value As String = eleAtt.Value
+                        Dim value As String = If(eleAtt Is Nothing, "", eleAtt.Value)
                         If String.IsNullOrEmpty(value) Then
                             value = "0"
                         End If
@@ -584,8 +584,8 @@ Public Class DocumentListItem
                             End If
                             If oDT Is Nothing = False Then
                                 With oDT.Rows(0)
-                                    sDocument = CStr(.Item("DOCUMENT"))
-                                    sTopic = CStr(.Item("SUBJECT"))
+                                    sDocument = .Item("DOCUMENT").ToString
+                                    sTopic = .Item("SUBJECT").ToString
                                 End With
                                 oDT.Dispose()
                                 oDT = Nothing

@@ -65,7 +65,7 @@ Public Class FileSharingGlobals
 
                 If FileSharingLoggedIn(oFSRF.ServerDocFolderID) Then
                     'make sure root folder exists
-                    If String.IsNullOrEmpty(oFSRF.ServerFolderID) Then
+                    If String.IsNullOrEmpty(oFSRF.ServerFolderID) AndAlso oKHFS IsNot Nothing Then
                         Dim sRootFolderName As String
                         ' An empty setting is filled with the default name and saved, so every
                         ' later run looks for the same folder.
@@ -165,8 +165,10 @@ Public Class FileSharingGlobals
                                 Catch
                                 End Try
                             End If
-                            If oClientFolder IsNot Nothing Then oFCM.ServerFolderID = oClientFolder.KHFolderId
-                            oFCM.Save()
+                            If oFCM IsNot Nothing Then
+                                If oClientFolder IsNot Nothing Then oFCM.ServerFolderID = oClientFolder.KHFolderId
+                                oFCM.Save()
+                            End If
                         End If
 
                         'create matter folder
@@ -207,6 +209,7 @@ Public Class FileSharingGlobals
         For Each oFSMF As FileShareMatterFolder In oFSMatterFolders
             If oFSMF.IsShared Then
                 Dim oFSRF As FileShareRootFolder = FileShareRootFolder.GetFileShareServer(oFSMF.ServerID)
+                If oFSRF Is Nothing Then Continue For
                 Dim sServerName As String = oFSRF.ServerName
                 Dim sSiteID As String = oFSRF.SiteID
 
@@ -217,8 +220,9 @@ Public Class FileSharingGlobals
                 Dim oKHFS As KHFileShare.iKHShare
                 Dim oKHFolder As KHFileShare.iKHShareFolder
 
-                ' The server must already be registered in FileShares, because Item throws
-                ' otherwise; unlike phase one, there is no ContainsKey check here.
+                ' A folder whose server has no root folder record, or is not registered in
+                ' FileShares, is skipped.
+                If Not KHFileShare.FileShareHandler.FileShares.ContainsKey(sServerName) Then Continue For
                 oFSS = KHFileShare.FileShareHandler.FileShares.Item(sServerName)
                 oKHFS = oFSS.FileShareConnection
 
@@ -270,7 +274,8 @@ Public Class FileSharingGlobals
                     End If
                 End If
 
-                If oFSMF.IsShared Then
+                ' A shared folder with no server folder ID has no folder to read and is skipped.
+                If oFSMF.IsShared AndAlso oKHFolder IsNot Nothing Then
                     'start synching
                     Dim oKHFiles As Generic.List(Of KHFileShare.iKHShareFile)
 
@@ -570,11 +575,13 @@ Public Class FileSharingGlobals
                                         End If
                                     Else 'If oExistingDoc.LastWriteTime < oKHFile.KHModificationDate
                                         oKHFiles = Nothing
-                                        ' The upload repeats until the server returns the same
-                                        ' file ID as the existing remote file. Exit While is the
-                                        ' only other way out, taken when the copy is refused or
+                                        ' The upload is tried once more if the server does not
+                                        ' return the same file ID as the existing remote file.
+                                        ' Exit While ends it early when the copy is refused or
                                         ' UploadFile returns Nothing.
-                                        While oKHFiles Is Nothing
+                                        Dim nUploads As Integer = 0
+                                        While oKHFiles Is Nothing AndAlso nUploads < 2
+                                            nUploads += 1
                                             Dim bCanCopy As Boolean = True
                                             Dim sUploadDirectory As String = IO.Path.Combine(EvlavelTempFolderPath, "FileShareUploads")
                                             Dim sUploadFilePath As String = String.Empty
@@ -651,9 +658,8 @@ Public Class FileSharingGlobals
                                                         End If
                                                     Next
                                                     ' An emptied list is set back to Nothing, so the
-                                                    ' While loop uploads again. Only a Nothing result
-                                                    ' from UploadFile, or a list that still holds the
-                                                    ' matching file ID, ends the loop.
+                                                    ' While loop uploads again if this was the first
+                                                    ' try.
                                                     If oKHFiles.Count = 0 Then
                                                         oKHFiles = Nothing
                                                     End If

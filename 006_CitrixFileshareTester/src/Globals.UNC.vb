@@ -73,7 +73,7 @@ Partial Public Class Globals
         End Try
 
         For Each oDriveInfo As System.IO.DriveInfo In drives
-            If oDriveInfo.Name = sDriveRequested Then
+            If oDriveInfo.Name.ToLower() = sDriveRequested.ToLower() Then
                 nDriveType = oDriveInfo.DriveType
                 Exit For
             End If
@@ -139,6 +139,9 @@ Partial Public Class Globals
             If nPos2 > nPos1 Then
                 ' we do seem to have a file name
                 sPath = sPath.Substring(0, nPos1) & "\"
+            ElseIf nPos1 < sPath.Length - 1 Then
+                ' The period is in an earlier folder name, so the last folder needs its end slash.
+                sPath &= "\"
             End If
         Else
             ' lets just ensure we have an end slash

@@ -64,6 +64,7 @@ Public Class Globals
         End If
         If oEvlavelUserkey Is Nothing Then
             WriteEventLogEntry("Reading Current User's software\Evlavel Registry Key returned Nothing", EventLogEntryType.Error)
+            oSoftwareUserkey.Close()
             Return Nothing
         End If
         oKHSyncServicekey = Nothing
@@ -81,6 +82,8 @@ Public Class Globals
                 oKHSyncServicekey = Nothing
             End Try
         End If
+        oEvlavelUserkey.Close()
+        oSoftwareUserkey.Close()
         Return oKHSyncServicekey
     End Function
 

@@ -188,6 +188,7 @@ Public Class IManageHandler
                     sClient = ds.Tables(0).Rows(0)("IManageClient").ToString()
                     sIManageMatterNumber = ds.Tables(0).Rows(0)("IManageMatterNumber").ToString()
                     sIManageMatter2 = ds.Tables(0).Rows(0)("IManageMatter").ToString()
+                    sIManageMatter = sIManageMatter2
                 End If
             End If
             ds.Dispose()
@@ -663,8 +664,10 @@ Public Class IManageHandler
                         sDocClass = oDRTrackDoc("DOCCLASS").ToString()
                         sSQL = "Reading IMClass"
                         sIManageClass = oDRTrackDoc("IMCLASS").ToString()
+                        If sIManageClass = "" Then sIManageClass = IManageHandler.DefaultIManageClass
                         sSQL = "Reading IMLOCATION"
                         sIManageLocation = oDRTrackDoc("IMLOCATION").ToString()
+                        If sIManageLocation = "" Then sIManageLocation = IManageHandler.DefaultIManageFolder
 
                         oDRTrackDoc = Nothing
                     End If

@@ -163,6 +163,7 @@ Public Class KHFSHandlerLogon
                 oTable = DBCode.FillDataSetFromSQLStatement(sSQL).Tables(0)
             Catch ex As Exception
                 WriteEventLogError("KHFSHandlerLogon.GetKHFSHandlerLogons", ex)
+                moKHFSHandlerLogons.Remove(nDocFolderID)
                 Return oKHFSHandlerLogons
             End Try
 
@@ -251,7 +252,7 @@ Public Class KHFSHandlerLogon
         End If
     End Function
     Public Shared Function AreThereKHFSHandlerLogons(nDocFolderID As Integer) As Boolean
-        If moKHFSHandlerLogons Is Nothing = False AndAlso moKHFSHandlerLogons.ContainsKey(nDocFolderID) = True Then
+        If moKHFSHandlerLogons Is Nothing = False AndAlso moKHFSHandlerLogons.ContainsKey(nDocFolderID) = True AndAlso moKHFSHandlerLogons(nDocFolderID).Count > 0 Then
             Return True
         Else
             Dim oTable As DataTable = Nothing

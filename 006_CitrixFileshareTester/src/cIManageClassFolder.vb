@@ -32,8 +32,8 @@ Public Class cIManageClassFolder
                                 If dsClasses.Tables(0).Rows.Count > 0 Then
                                     For Each drRow In dsClasses.Tables(0).Rows
                                         oClass = New cIManageClassFolder()
-                                        oClass.IManageClass = CStr(drRow.Item("IManageClass"))
-                                        oClass.IManageFolder = CStr(drRow.Item("IManageFolder"))
+                                        oClass.IManageClass = drRow.Item("IManageClass").ToString()
+                                        oClass.IManageFolder = drRow.Item("IManageFolder").ToString()
                                         listClasses.Add(oClass)
                                     Next
 

@@ -36,10 +36,10 @@ Public Class cIManageClassReference
                                 If dsClasses.Tables(0).Rows.Count > 0 Then
                                     For Each drRow In dsClasses.Tables(0).Rows
                                         oClass = New cIManageClassReference()
-                                        oClass.EvlavelClass = CStr(drRow.Item("EvlavelClass"))
-                                        oClass.EvlavelClassDescription = CStr(drRow.Item("EvlavelClassDescription"))
-                                        oClass.IManageClass = CStr(drRow.Item("IManageClass"))
-                                        oClass.IManageFolder = CStr(drRow.Item("IManageFolder"))
+                                        oClass.EvlavelClass = drRow.Item("EvlavelClass").ToString()
+                                        oClass.EvlavelClassDescription = drRow.Item("EvlavelClassDescription").ToString()
+                                        oClass.IManageClass = drRow.Item("IManageClass").ToString()
+                                        oClass.IManageFolder = drRow.Item("IManageFolder").ToString()
                                         listClasses.Add(oClass)
                                     Next
 
