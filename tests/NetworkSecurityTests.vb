@@ -9,6 +9,18 @@ Public Class NetworkSecurityTests
         Return sPath
     End Function
 
+    ''' <summary>
+    ''' The timed copy runs only while FastCopyThread is the calling thread.
+    ''' </summary>
+    Private Shared Sub TimedCopy(ByVal sSource As String, ByVal sTarget As String, ByVal bOverwrite As Boolean)
+        NetworkSecurity.FastCopyThread = Threading.Thread.CurrentThread
+        Try
+            NetworkSecurity.FileCopy(sSource, sTarget, bOverwrite, TimeSpan.FromSeconds(30), True)
+        Finally
+            NetworkSecurity.FastCopyThread = Nothing
+        End Try
+    End Sub
+
     <Fact>
     Public Sub DirectoryAndFileOperationsWorkOnPlainPaths()
         Assert.False(NetworkSecurity.DirectoryExists(msFolder))
@@ -32,9 +44,7 @@ Public Class NetworkSecurityTests
         NetworkSecurity.FileCopy(sSource, sSource & ".1")
         NetworkSecurity.FileCopy(sSource, sSource & ".2", False)
         NetworkSecurity.FileCopy(sSource, sSource & ".3", False, True)
-        NetworkSecurity.FastCopyThread = Threading.Thread.CurrentThread
-        NetworkSecurity.FileCopy(sSource, sSource & ".4", False, TimeSpan.FromSeconds(30), True)
-        NetworkSecurity.FastCopyThread = Nothing
+        TimedCopy(sSource, sSource & ".4", False)
         NetworkSecurity.LargeFileCopy(sSource, sSource & ".5")
         NetworkSecurity.LargeFileCopy(sSource, sSource & ".6", False)
         For nCopy As Integer = 1 To 6
@@ -70,7 +80,12 @@ Public Class NetworkSecurityTests
         Dim sLargeTarget As String = NewFile("large.txt", "old longer text")
         NetworkSecurity.LargeFileCopy(sSource, sLargeTarget, True)
         Assert.Equal("new", File.ReadAllText(sLargeTarget))
+        Dim sTimedTarget As String = NewFile("timed.txt", "old longer text")
+        TimedCopy(sSource, sTimedTarget, True)
+        Assert.Equal("new", File.ReadAllText(sTimedTarget))
         Assert.Throws(Of IOException)(Sub() NetworkSecurity.FileCopy(NewFile("next.txt", "NEXT"), sTarget, False))
+        Assert.Throws(Of IOException)(Sub() TimedCopy(NewFile("next.txt", "NEXT"), sTarget, False))
+        Assert.Throws(Of IOException)(Sub() NetworkSecurity.LargeFileCopy(NewFile("next.txt", "NEXT"), sTarget))
         Assert.Equal("new", File.ReadAllText(sTarget))
         NetworkSecurity.DirectoryDelete(msFolder, True)
     End Sub
@@ -100,37 +115,7 @@ Public Class NetworkSecurityTests
         End Try
     End Sub
 
-    ' Copies onto an existing target, and copies that cannot be completed.
-
-    <Fact>
-    Public Sub TheTimedCopyReplacesAnExistingLongerTarget()
-        NetworkSecurity.DirectoryCreate(msFolder)
-        Dim sTarget As String = NewFile("target.txt", "old longer text")
-        NetworkSecurity.FastCopyThread = Threading.Thread.CurrentThread
-        Try
-            NetworkSecurity.FileCopy(NewFile("source.txt", "new"), sTarget, True, TimeSpan.FromSeconds(30), True)
-        Finally
-            NetworkSecurity.FastCopyThread = Nothing
-        End Try
-        Assert.Equal("new", File.ReadAllText(sTarget))
-        NetworkSecurity.DirectoryDelete(msFolder, True)
-    End Sub
-
-    <Fact>
-    Public Sub TheTimedAndTheLargeCopyRefuseAnExistingTargetWithoutOverwrite()
-        NetworkSecurity.DirectoryCreate(msFolder)
-        Dim sSource As String = NewFile("source.txt", "new")
-        Dim sTarget As String = NewFile("target.txt", "old longer text")
-        NetworkSecurity.FastCopyThread = Threading.Thread.CurrentThread
-        Try
-            Assert.Throws(Of IOException)(Sub() NetworkSecurity.FileCopy(sSource, sTarget, False, TimeSpan.FromSeconds(30), True))
-        Finally
-            NetworkSecurity.FastCopyThread = Nothing
-        End Try
-        Assert.Throws(Of IOException)(Sub() NetworkSecurity.LargeFileCopy(sSource, sTarget))
-        Assert.Equal("old longer text", File.ReadAllText(sTarget))
-        NetworkSecurity.DirectoryDelete(msFolder, True)
-    End Sub
+    ' Copies that cannot be completed.
 
     <Fact>
     Public Sub CopiesAndTheMoveOfALockedSourceRaiseAndLeaveNoTarget()
@@ -138,12 +123,7 @@ Public Class NetworkSecurityTests
         Dim sSource As String = NewFile("source.txt", "content")
         Dim sTarget As String = Path.Combine(msFolder, "target.txt")
         Using oLock As New FileStream(sSource, FileMode.Open, FileAccess.ReadWrite, FileShare.None)
-            NetworkSecurity.FastCopyThread = Threading.Thread.CurrentThread
-            Try
-                Assert.Throws(Of IOException)(Sub() NetworkSecurity.FileCopy(sSource, sTarget, False, TimeSpan.FromSeconds(30), True))
-            Finally
-                NetworkSecurity.FastCopyThread = Nothing
-            End Try
+            Assert.Throws(Of IOException)(Sub() TimedCopy(sSource, sTarget, False))
             Assert.Throws(Of IOException)(Sub() NetworkSecurity.LargeFileCopy(sSource, sTarget))
             Assert.Throws(Of IOException)(Sub() NetworkSecurity.FileMove(sSource, sTarget))
         End Using
@@ -157,12 +137,7 @@ Public Class NetworkSecurityTests
         NetworkSecurity.DirectoryCreate(msFolder)
         Dim sSource As String = NewFile("source.txt", "content")
         Dim sTarget As String = Path.Combine(msFolder, "missing", "target.txt")
-        NetworkSecurity.FastCopyThread = Threading.Thread.CurrentThread
-        Try
-            Assert.ThrowsAny(Of IOException)(Sub() NetworkSecurity.FileCopy(sSource, sTarget, False, TimeSpan.FromSeconds(30), True))
-        Finally
-            NetworkSecurity.FastCopyThread = Nothing
-        End Try
+        Assert.ThrowsAny(Of IOException)(Sub() TimedCopy(sSource, sTarget, False))
         Assert.ThrowsAny(Of IOException)(Sub() NetworkSecurity.LargeFileCopy(sSource, sTarget))
         Assert.ThrowsAny(Of IOException)(Sub() NetworkSecurity.FileMove(sSource, sTarget))
         Assert.Equal("content", File.ReadAllText(sSource))
@@ -183,13 +158,11 @@ Public Class NetworkSecurityTests
         Dim sTarget As String = Path.Combine(msFolder, "target.txt")
         Assert.Throws(Of OperationCanceledException)(Sub() NetworkSecurity.FileCopy(sSource, sTarget, False, TimeSpan.FromSeconds(30), True))
         Assert.False(File.Exists(sTarget))
-        NetworkSecurity.FastCopyThread = Threading.Thread.CurrentThread
         AddHandler NetworkSecurity.GetStopwatchMilliseconds, AddressOf FiveSecondsPassAfterTheRead
         Try
-            Assert.Throws(Of OperationCanceledException)(Sub() NetworkSecurity.FileCopy(sSource, sTarget, False, TimeSpan.FromSeconds(30), True))
+            Assert.Throws(Of OperationCanceledException)(Sub() TimedCopy(sSource, sTarget, False))
         Finally
             RemoveHandler NetworkSecurity.GetStopwatchMilliseconds, AddressOf FiveSecondsPassAfterTheRead
-            NetworkSecurity.FastCopyThread = Nothing
         End Try
         Assert.Equal("", File.ReadAllText(sTarget))
         NetworkSecurity.DirectoryDelete(msFolder, True)
