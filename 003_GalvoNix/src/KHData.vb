@@ -450,10 +450,12 @@ Partial Public Class KHData
             Try
 
                 ' Caches the console path for later calls such as CurrentLogon.
-                ' EvlavelConsole clears and sets its own error state while running.
+                ' EvlavelConsole clears and sets its own error state while running, so a
+                ' console that is found gets this stage's error back.
                 If String.IsNullOrEmpty(msEvlavelConsole) Then msEvlavelConsole = EvlavelConsole()
 
                 If Not String.IsNullOrEmpty(msEvlavelConsole) Then
+                    SetKHError(KHErrorCodes.NoSamOnConsoleExePath, "Failed to retrieve sam.ini from Console Exe Path")
                     SWDData = Space(256)
                     nLen = 256
                     ' The [console] section's ExePath key must point at a folder that contains

@@ -120,19 +120,23 @@ Public Class DocItem
 
             Case "XLS", "XLSX"
                 Dim oExcel As Microsoft.Office.Interop.Excel.Application
+                Dim oWorkbooks As Microsoft.Office.Interop.Excel.Workbooks
                 Dim oWorkbook As Microsoft.Office.Interop.Excel.Workbook
                 oExcel = Nothing
+                oWorkbooks = Nothing
                 oWorkbook = Nothing
                 Try
                     sMessage = "Open and save Excel"
                     oExcel = New Microsoft.Office.Interop.Excel.Application
-                    oWorkbook = oExcel.Workbooks.Open(sOldPath)
+                    oWorkbooks = oExcel.Workbooks
+                    oWorkbook = oWorkbooks.Open(sOldPath)
                     DocItem.SaveEvlavelProperties(oWorkbook.CustomDocumentProperties, nTrackRef, sMatter, 1)
                     oWorkbook.SaveAs(sNewPath)
                     ' The workbook was just saved to sNewPath, so closing without saving leaves
                     ' the source file as it was.
                     oWorkbook.Close(False) ' Close Workbook (without saving again)
                     System.Runtime.InteropServices.Marshal.ReleaseComObject(oWorkbook) ' Release Memory
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(oWorkbooks)
                     oExcel.Quit() ' Close Application
                     System.Runtime.InteropServices.Marshal.ReleaseComObject(oExcel) ' Release Memory
                     oWorkbook = Nothing
@@ -152,6 +156,12 @@ Public Class DocItem
                         Catch
                         End Try
                         oWorkbook = Nothing
+                    End If
+                    If Not oWorkbooks Is Nothing Then
+                        Try
+                            System.Runtime.InteropServices.Marshal.ReleaseComObject(oWorkbooks)
+                        Catch
+                        End Try
                     End If
                     If Not oExcel Is Nothing Then
                         Try
