@@ -17,7 +17,6 @@ Public Class LogonHandler
     ''' </summary>
     Public Shared Function LogonToKeyhouse(ByVal sApplicationName As String) As Boolean
         Dim oRegKey As Microsoft.Win32.RegistryKey = GetAppRegistryKey(sApplicationName)
-        Dim oLocalRegKey As Microsoft.Win32.RegistryKey
         Dim oServerKey As Microsoft.Win32.RegistryKey
         Dim oDatabaseKey As Microsoft.Win32.RegistryKey
         Dim sDesktopConfirmation As String = ""
@@ -77,25 +76,25 @@ Public Class LogonHandler
                 End If
             Next p
         End If
-        Dim oLocalRegKey1 As Microsoft.Win32.RegistryKey = Nothing
+        Dim oCurrentlyRunningKey As Microsoft.Win32.RegistryKey = Nothing
         If bCurrentlyRunning = True Then
 
             Try
-                oLocalRegKey1 = oRegKey.OpenSubKey("CURRENTLYRUNNING", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+                oCurrentlyRunningKey = oRegKey.OpenSubKey("CURRENTLYRUNNING", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
             End Try
         End If
 
         ' The layout is Software\Keyhouse\<application>\<server>\<database>. Missing levels are
         ' created.
-        oLocalRegKey = Nothing
+        oServerKey = Nothing
         Try
-            oLocalRegKey = oRegKey.OpenSubKey(DBCode.moKHD.EvlavelServer, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+            oServerKey = oRegKey.OpenSubKey(DBCode.moKHD.EvlavelServer, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
         Catch ex As Exception
         End Try
-        If oLocalRegKey Is Nothing Then
+        If oServerKey Is Nothing Then
             Try
-                oLocalRegKey = oRegKey.CreateSubKey(DBCode.moKHD.EvlavelServer, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+                oServerKey = oRegKey.CreateSubKey(DBCode.moKHD.EvlavelServer, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
             End Try
 
@@ -103,12 +102,12 @@ Public Class LogonHandler
 
         oDatabaseKey = Nothing
         Try
-            oDatabaseKey = oLocalRegKey.OpenSubKey(DBCode.moKHD.GalvoNixbase, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+            oDatabaseKey = oServerKey.OpenSubKey(DBCode.moKHD.GalvoNixbase, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
         Catch ex As Exception
         End Try
         If oDatabaseKey Is Nothing Then
             Try
-                oDatabaseKey = oLocalRegKey.CreateSubKey(DBCode.moKHD.GalvoNixbase, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+                oDatabaseKey = oServerKey.CreateSubKey(DBCode.moKHD.GalvoNixbase, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
             End Try
         End If
@@ -118,13 +117,13 @@ Public Class LogonHandler
         ' to the database key, so later lookups find it there.
         ' A handler left from an earlier call is not reused.
         sHandler = ""
-        If Not oLocalRegKey1 Is Nothing Then
-            sHandler = oLocalRegKey1.GetValue("KHDesktopHandler", "")
+        If Not oCurrentlyRunningKey Is Nothing Then
+            sHandler = oCurrentlyRunningKey.GetValue("KHDesktopHandler", "")
         End If
         If sHandler = "" Then
             sHandler = oDatabaseKey.GetValue("KHDesktopHandler", "")
             If sHandler = "" Then
-                sHandler = oLocalRegKey.GetValue("KHDesktopHandler", "")
+                sHandler = oServerKey.GetValue("KHDesktopHandler", "")
                 If sHandler = "" Then
                     sHandler = oRegKey.GetValue("KHDesktopHandler", "")
                     If sHandler <> "" Then
@@ -182,14 +181,14 @@ CheckPasswordDesktop:
         End If
         sDBDesktopConfirmation = ""
 
-        If Not oLocalRegKey1 Is Nothing Then
-            sDBDesktopConfirmation = oLocalRegKey1.GetValue("KHDesktopConfirmation", "")
+        If Not oCurrentlyRunningKey Is Nothing Then
+            sDBDesktopConfirmation = oCurrentlyRunningKey.GetValue("KHDesktopConfirmation", "")
         End If
 
         If sDBDesktopConfirmation = "" Then
             sDBDesktopConfirmation = oDatabaseKey.GetValue("KHDesktopConfirmation", "")
             If sDBDesktopConfirmation = "" Then
-                sDBDesktopConfirmation = oLocalRegKey.GetValue("KHDesktopConfirmation", "")
+                sDBDesktopConfirmation = oServerKey.GetValue("KHDesktopConfirmation", "")
                 If sDBDesktopConfirmation = "" Then
                     sDBDesktopConfirmation = oRegKey.GetValue("KHDesktopConfirmation", "")
                     If sDBDesktopConfirmation <> "" Then
@@ -225,7 +224,6 @@ CheckPasswordDesktop:
     ''' </summary>
     Public Shared Function LogonToKeyhouse(ByVal sApplicationName As String, ByVal sSetApplicationName As String) As Boolean
         Dim oRegKey As Microsoft.Win32.RegistryKey = GetAppRegistryKey(sApplicationName)
-        Dim oLocalRegKey As Microsoft.Win32.RegistryKey
         Dim oServerKey As Microsoft.Win32.RegistryKey
         Dim oDatabaseKey As Microsoft.Win32.RegistryKey
         Dim sDesktopConfirmation As String = ""
@@ -279,23 +277,23 @@ CheckPasswordDesktop:
                 End If
             Next p
         End If
-        Dim oLocalRegKey1 As Microsoft.Win32.RegistryKey = Nothing
+        Dim oCurrentlyRunningKey As Microsoft.Win32.RegistryKey = Nothing
         If bCurrentlyRunning = True Then
 
             Try
-                oLocalRegKey1 = oRegKey.OpenSubKey("CURRENTLYRUNNING", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+                oCurrentlyRunningKey = oRegKey.OpenSubKey("CURRENTLYRUNNING", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
             End Try
         End If
 
-        oLocalRegKey = Nothing
+        oServerKey = Nothing
         Try
-            oLocalRegKey = oRegKey.OpenSubKey(DBCode.moKHD.EvlavelServer, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+            oServerKey = oRegKey.OpenSubKey(DBCode.moKHD.EvlavelServer, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
         Catch ex As Exception
         End Try
-        If oLocalRegKey Is Nothing Then
+        If oServerKey Is Nothing Then
             Try
-                oLocalRegKey = oRegKey.CreateSubKey(DBCode.moKHD.EvlavelServer, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+                oServerKey = oRegKey.CreateSubKey(DBCode.moKHD.EvlavelServer, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
             End Try
 
@@ -303,24 +301,24 @@ CheckPasswordDesktop:
 
         oDatabaseKey = Nothing
         Try
-            oDatabaseKey = oLocalRegKey.OpenSubKey(DBCode.moKHD.GalvoNixbase, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+            oDatabaseKey = oServerKey.OpenSubKey(DBCode.moKHD.GalvoNixbase, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
         Catch ex As Exception
         End Try
         If oDatabaseKey Is Nothing Then
             Try
-                oDatabaseKey = oLocalRegKey.CreateSubKey(DBCode.moKHD.GalvoNixbase, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+                oDatabaseKey = oServerKey.CreateSubKey(DBCode.moKHD.GalvoNixbase, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
             End Try
         End If
 
         sHandler = ""
-        If Not oLocalRegKey1 Is Nothing Then
-            sHandler = oLocalRegKey1.GetValue("KHDesktopHandler", "")
+        If Not oCurrentlyRunningKey Is Nothing Then
+            sHandler = oCurrentlyRunningKey.GetValue("KHDesktopHandler", "")
         End If
         If sHandler = "" Then
             sHandler = oDatabaseKey.GetValue("KHDesktopHandler", "")
             If sHandler = "" Then
-                sHandler = oLocalRegKey.GetValue("KHDesktopHandler", "")
+                sHandler = oServerKey.GetValue("KHDesktopHandler", "")
                 If sHandler = "" Then
                     sHandler = oRegKey.GetValue("KHDesktopHandler", "")
                     If sHandler <> "" Then
@@ -373,14 +371,14 @@ CheckPasswordDesktop:
         End If
         sDBDesktopConfirmation = ""
 
-        If Not oLocalRegKey1 Is Nothing Then
-            sDBDesktopConfirmation = oLocalRegKey1.GetValue("KHDesktopConfirmation", "")
+        If Not oCurrentlyRunningKey Is Nothing Then
+            sDBDesktopConfirmation = oCurrentlyRunningKey.GetValue("KHDesktopConfirmation", "")
         End If
 
         If sDBDesktopConfirmation = "" Then
             sDBDesktopConfirmation = oDatabaseKey.GetValue("KHDesktopConfirmation", "")
             If sDBDesktopConfirmation = "" Then
-                sDBDesktopConfirmation = oLocalRegKey.GetValue("KHDesktopConfirmation", "")
+                sDBDesktopConfirmation = oServerKey.GetValue("KHDesktopConfirmation", "")
                 If sDBDesktopConfirmation = "" Then
                     sDBDesktopConfirmation = oRegKey.GetValue("KHDesktopConfirmation", "")
                     If sDBDesktopConfirmation <> "" Then
@@ -475,7 +473,6 @@ CheckPasswordDesktop:
     ''' arguments or changing the encoding changes every stored value.
     ''' </summary>
     Private Shared Function HashString(ByVal StringToHash As String, ByVal sPrefix As String, ByVal CK As String) As String
-        Dim HashValw As String
         Dim utf32 As System.Text.UTF32Encoding
         utf32 = New System.Text.UTF32Encoding
         Dim byteSource As Byte() = utf32.GetBytes(sPrefix & CK)
@@ -484,13 +481,12 @@ CheckPasswordDesktop:
 
         byteSource = hash512.ComputeHash(byteHash)
 
-        HashValw = Convert.ToBase64String(byteSource)
-        Return HashValw
+        Return Convert.ToBase64String(byteSource)
     End Function
     ''' <summary>
     ''' Produces, for example, "CORP-PC1" for domain CORP and machine PC1.
     ''' </summary>
     Private Shared Function CKName() As String
-        Return System.Environment.UserDomainName.ToString() & "-" & System.Environment.MachineName.ToString()
+        Return System.Environment.UserDomainName & "-" & System.Environment.MachineName
     End Function
 End Class
