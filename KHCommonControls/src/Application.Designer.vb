@@ -9,8 +9,7 @@ Partial Class Application
     <Global.System.Diagnostics.DebuggerHiddenAttribute()>  _
     Friend ReadOnly Property Info() As Global.Microsoft.VisualBasic.ApplicationServices.AssemblyInfo
         Get
-            Dim mp As New Global.Microsoft.VisualBasic.ApplicationServices.AssemblyInfo(Global.System.Reflection.Assembly.GetExecutingAssembly)
-            Return mp
+            Return New Global.Microsoft.VisualBasic.ApplicationServices.AssemblyInfo(Global.System.Reflection.Assembly.GetExecutingAssembly)
         End Get
     End Property
 End Class

@@ -118,8 +118,7 @@ Public Class SharedProc
                 Return String.Empty
             End Try
 
-            If khData Is Nothing Then
-            Else
+            If khData IsNot Nothing Then
                 Dim settingsDataTable As DataTable = Nothing
                 Try
                     settingsDataTable = khData.FillDataSetWithoutTransaction("[dbo].[spGetSettings]", True).Tables(0)
@@ -186,8 +185,7 @@ Public Class SharedProc
                     Next
                 End If
             End If
-            If khData Is Nothing Then
-            Else
+            If khData IsNot Nothing Then
                 Try
                     khData.CloseConnection()
                 Catch 
@@ -211,7 +209,7 @@ Public Class SharedProc
     Public Shared Sub SetConfigurationSetting(ByVal sKeyName As String, ByVal sKeyValue As String)
         ' Loads the cache first; if it cannot be loaded, nothing is saved.
         If mcolSettings Is Nothing Then
-            Dim sCurrentValue As String = SharedProc.GetConfigurationSetting(sKeyName)
+            SharedProc.GetConfigurationSetting(sKeyName)
         End If
         If mcolSettings Is Nothing Then
             Return
