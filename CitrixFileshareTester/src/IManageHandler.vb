@@ -172,7 +172,7 @@ Public Class IManageHandler
         Dim sSQL As String
         Dim ds As DataSet = Nothing
         Dim sClient As String = String.Empty
-        Dim sIManageMatter2 As String = String.Empty
+        Dim sFoundIManageMatter As String = String.Empty
         Dim sIManageMatterNumber As String = String.Empty
         Try
 
@@ -187,15 +187,15 @@ Public Class IManageHandler
                 If ds.Tables(0).Rows.Count > 0 Then
                     sClient = ds.Tables(0).Rows(0)("IManageClient").ToString()
                     sIManageMatterNumber = ds.Tables(0).Rows(0)("IManageMatterNumber").ToString()
-                    sIManageMatter2 = ds.Tables(0).Rows(0)("IManageMatter").ToString()
-                    sIManageMatter = sIManageMatter2
+                    sFoundIManageMatter = ds.Tables(0).Rows(0)("IManageMatter").ToString()
+                    sIManageMatter = sFoundIManageMatter
                 End If
             End If
             ds.Dispose()
             ds = Nothing
         End If
 
-        If String.IsNullOrEmpty(sIManageMatter2) Then
+        If String.IsNullOrEmpty(sFoundIManageMatter) Then
             Return False
         Else
             Return True
@@ -292,7 +292,7 @@ Public Class IManageHandler
 
             Dim oDocs As PbsKeyhouseIntegration.Domain.Documents
             Dim oDoc As PbsKeyhouseIntegration.Domain.Document
-            Dim nDocCount As Integer
+            Dim nDocIndex As Integer
 
             Dim sDescription As String = ""
             Dim sDocDate As String = ""
@@ -339,12 +339,12 @@ Public Class IManageHandler
             End Try
             oIMAdapter = Nothing
 
-            For nDocCount = 0 To oDocs.Count - 1
+            For nDocIndex = 0 To oDocs.Count - 1
                 ' A failure on one document is swallowed and the loop moves on. The Doc element is
                 ' appended before its attributes, so a failure partway leaves it with only the
                 ' attributes set so far.
                 Try
-                    oDoc = oDocs(nDocCount)
+                    oDoc = oDocs(nDocIndex)
                     sDescription = ""
 
                     sEmailFrom = ""
@@ -616,7 +616,7 @@ Public Class IManageHandler
         Dim sIManageLocation As String = ""
         Dim sDocument As String = ""
         Dim sDocClass As String = ""
-        Dim sDocFileExists As String = ""
+        Dim sDocFilePath As String = ""
         Dim sIMDocID As String = ""
         Dim oDRTrackDoc As DataRow = Nothing
         Dim oDS As DataSet = Nothing
@@ -630,7 +630,7 @@ Public Class IManageHandler
         sIMDocID = ""
         sIManageClass = IManageHandler.DefaultIManageClass
         sIManageLocation = IManageHandler.DefaultIManageFolder
-        sDocFileExists = ""
+        sDocFilePath = ""
         sClientMatter = ""
         sIMDocID = ""
         sDocument = ""
@@ -653,7 +653,7 @@ Public Class IManageHandler
                 Try
                     If Not oDRTrackDoc Is Nothing Then
                         sSQL = "Reading FilePath"
-                        sDocFileExists = oDRTrackDoc("FilePath").ToString()
+                        sDocFilePath = oDRTrackDoc("FilePath").ToString()
                         sSQL = "Reading IMatter"
                         sClientMatter = oDRTrackDoc("IMatter").ToString()
                         sSQL = "Reading IMDocID"
@@ -682,9 +682,9 @@ Public Class IManageHandler
                 End Try
                 Dim bFileExists As Boolean = False
 
-                If Not String.IsNullOrEmpty(sDocFileExists) Then
+                If Not String.IsNullOrEmpty(sDocFilePath) Then
                     Try
-                        bFileExists = File.Exists(sDocFileExists)
+                        bFileExists = File.Exists(sDocFilePath)
                     Catch
                     End Try
                 End If
@@ -718,7 +718,7 @@ Public Class IManageHandler
             Return sIMDocID
         End If
 
-        If sDocFileExists = "" Then
+        If sDocFilePath = "" Then
             Return ""
         End If
 
@@ -742,45 +742,45 @@ Public Class IManageHandler
         ' The tracked file is copied into the temp folder under the same file name, overwriting
         ' any earlier copy there, and the import then uses that copy. A path with no "\" skips the
         ' copy and is imported from where it is.
-        If (sDocFileExists.LastIndexOf("\") >= 0) Then
-            Dim k As Integer
+        If (sDocFilePath.LastIndexOf("\") >= 0) Then
+            Dim nFailedCopies As Integer
 
-            k = 0
-            ' Only a failed copy advances k. Each failure waits 500 ms, so ten failures take about
+            nFailedCopies = 0
+            ' Only a failed copy advances nFailedCopies. Each failure waits 500 ms, so ten failures take about
             ' five seconds before the existence check below decides the result.
-            While k < 10
+            While nFailedCopies < 10
                 Try
-                    System.IO.File.Copy(sDocFileExists, sTempFolder & "\" & sDocFileExists.Substring((sDocFileExists.LastIndexOf("\") + 1)), True)
-                    If System.IO.File.Exists(sTempFolder & "\" & sDocFileExists.Substring((sDocFileExists.LastIndexOf("\") + 1))) Then
+                    System.IO.File.Copy(sDocFilePath, sTempFolder & "\" & sDocFilePath.Substring((sDocFilePath.LastIndexOf("\") + 1)), True)
+                    If System.IO.File.Exists(sTempFolder & "\" & sDocFilePath.Substring((sDocFilePath.LastIndexOf("\") + 1))) Then
                         Exit While
                     End If
                 Catch ex As Exception
-                    k = k + 1
+                    nFailedCopies = nFailedCopies + 1
                     Sleep(500)
                 End Try
             End While
-            If Not System.IO.File.Exists(sTempFolder & "\" & sDocFileExists.Substring(sDocFileExists.LastIndexOf("\") + 1)) Then
+            If Not System.IO.File.Exists(sTempFolder & "\" & sDocFilePath.Substring(sDocFilePath.LastIndexOf("\") + 1)) Then
                 Return ""
             Else
-                sDocFileExists = sTempFolder & "\" & sDocFileExists.Substring(sDocFileExists.LastIndexOf("\") + 1)
+                sDocFilePath = sTempFolder & "\" & sDocFilePath.Substring(sDocFilePath.LastIndexOf("\") + 1)
             End If
         End If
 
         Dim sThisDescription As String
         Dim sThisClass As String
-        Dim sThisClassID As String
+        Dim sThisAuthor As String
         Dim sThisExtension As String
-        Dim sExtension As String
-        Dim sFilename As String
+        Dim sIMMatterID As String
+        Dim sIMClientID As String
         sThisDescription = sDocument
 
         ' With no Document text, the description is the file name without its folder or last
         ' extension. For example, "C:\Work\Letter.v2.docx" gives "Letter.v2".
         If sThisDescription = "" Then
             Try
-                sThisDescription = sDocFileExists.Substring(0, sDocFileExists.LastIndexOf("."))
+                sThisDescription = sDocFilePath.Substring(0, sDocFilePath.LastIndexOf("."))
             Catch
-                sThisDescription = sDocFileExists
+                sThisDescription = sDocFilePath
             End Try
             Try
                 sThisDescription = sThisDescription.Substring(sThisDescription.LastIndexOf("\") + 1)
@@ -818,12 +818,12 @@ Public Class IManageHandler
         End If
 
         ' Author and operator are both the Windows user name of the running process.
-        sThisClassID = System.Environment.UserName
+        sThisAuthor = System.Environment.UserName
 
         Try
             ' The extension is taken after the last dot and lower-cased. With no dot, the whole
             ' path is used, which maps to an empty profile type.
-            sThisExtension = sDocFileExists.Substring(sDocFileExists.LastIndexOf(".") + 1).ToLower()
+            sThisExtension = sDocFilePath.Substring(sDocFilePath.LastIndexOf(".") + 1).ToLower()
         Catch
             sThisExtension = ""
         End Try
@@ -834,19 +834,19 @@ Public Class IManageHandler
         Try
             ' The matter is split at its last dot. For example, "1234.0005" puts "1234" in Custom4
             ' and "0005" in Custom5, while "A.B.C" gives "A.B" and "C".
-            sExtension = sClientMatter.Substring(sClientMatter.LastIndexOf(".") + 1)
+            sIMMatterID = sClientMatter.Substring(sClientMatter.LastIndexOf(".") + 1)
         Catch
-            sExtension = ""
+            sIMMatterID = ""
         End Try
         Try
-            sFilename = sClientMatter.Substring(0, sClientMatter.LastIndexOf("."))
+            sIMClientID = sClientMatter.Substring(0, sClientMatter.LastIndexOf("."))
         Catch
-            sFilename = sClientMatter
+            sIMClientID = sClientMatter
         End Try
 
         Dim oIMAdapter As PbsKeyhouseIntegration.WorksiteAdapter = Nothing
         Dim oProfile As PbsKeyhouseIntegration.Domain.ProfileDataItems
-        Dim oFileInfo As PbsKeyhouseIntegration.Domain.ImportDocumentInput
+        Dim oImportInput As PbsKeyhouseIntegration.Domain.ImportDocumentInput
         Dim sImportResponse As String
 
         Try
@@ -883,8 +883,8 @@ Public Class IManageHandler
         Try
             oProfile.Add(PbsKeyhouseIntegration.Domain.ProfileAttribute.Type, sThisProfileType)
             oProfile.Add(PbsKeyhouseIntegration.Domain.ProfileAttribute.ClassId, sDocClass)
-            oProfile.Add(PbsKeyhouseIntegration.Domain.ProfileAttribute.Author, sThisClassID)
-            oProfile.Add(PbsKeyhouseIntegration.Domain.ProfileAttribute.[Operator], sThisClassID)
+            oProfile.Add(PbsKeyhouseIntegration.Domain.ProfileAttribute.Author, sThisAuthor)
+            oProfile.Add(PbsKeyhouseIntegration.Domain.ProfileAttribute.[Operator], sThisAuthor)
         Catch
             oProfile = Nothing
             oIMAdapter.Disconnect()
@@ -894,8 +894,8 @@ Public Class IManageHandler
 
         Try
             oProfile.Add(PbsKeyhouseIntegration.Domain.ProfileAttribute.Description, sThisDescription)
-            oProfile.Add(PbsKeyhouseIntegration.Domain.ProfileAttribute.Custom4, sFilename)
-            oProfile.Add(PbsKeyhouseIntegration.Domain.ProfileAttribute.Custom5, sExtension)
+            oProfile.Add(PbsKeyhouseIntegration.Domain.ProfileAttribute.Custom4, sIMClientID)
+            oProfile.Add(PbsKeyhouseIntegration.Domain.ProfileAttribute.Custom5, sIMMatterID)
         Catch
             oProfile = Nothing
             oIMAdapter.Disconnect()
@@ -903,28 +903,28 @@ Public Class IManageHandler
             Return ""
         End Try
 
-        oFileInfo = Nothing
+        oImportInput = Nothing
         Try
-            oFileInfo = New PbsKeyhouseIntegration.Domain.ImportDocumentInput
+            oImportInput = New PbsKeyhouseIntegration.Domain.ImportDocumentInput
         Catch
             oProfile = Nothing
             oIMAdapter.Disconnect()
             oIMAdapter = Nothing
             Return ""
         End Try
-        If oFileInfo Is Nothing Then
+        If oImportInput Is Nothing Then
             oProfile = Nothing
             oIMAdapter.Disconnect()
             oIMAdapter = Nothing
             Return ""
         End If
         Try
-            oFileInfo.DatabaseName = IManageDatabase
-            oFileInfo.FilePath = sDocFileExists
-            oFileInfo.ProfileAttributes = oProfile
-            oFileInfo.DestinationFolderPath = sIManageLocation
+            oImportInput.DatabaseName = IManageDatabase
+            oImportInput.FilePath = sDocFilePath
+            oImportInput.ProfileAttributes = oProfile
+            oImportInput.DestinationFolderPath = sIManageLocation
         Catch
-            oFileInfo = Nothing
+            oImportInput = Nothing
             oProfile = Nothing
             oIMAdapter.Disconnect()
             oIMAdapter = Nothing
@@ -932,7 +932,7 @@ Public Class IManageHandler
         End Try
         sImportResponse = ""
         Try
-            sImportResponse = oIMAdapter.ImportDocument(oFileInfo)
+            sImportResponse = oIMAdapter.ImportDocument(oImportInput)
         Catch
         End Try
 
@@ -940,13 +940,13 @@ Public Class IManageHandler
         ' dialog enabled and a window handle of 0. A throw on this second attempt ends the call
         ' with "".
         If sImportResponse = "" Then
-            oFileInfo.ShowFileSaveDialog = True
-            oFileInfo.WindowHandle = 0
+            oImportInput.ShowFileSaveDialog = True
+            oImportInput.WindowHandle = 0
             Try
-                sImportResponse = oIMAdapter.ImportDocument(oFileInfo)
+                sImportResponse = oIMAdapter.ImportDocument(oImportInput)
             Catch EX As Exception
                 sImportResponse = "Import failed." & EX.ToString() & ": " & EX.Message
-                oFileInfo = Nothing
+                oImportInput = Nothing
                 oProfile = Nothing
                 oIMAdapter.Disconnect()
                 oIMAdapter = Nothing
@@ -954,7 +954,7 @@ Public Class IManageHandler
             End Try
         End If
 
-        oFileInfo = Nothing
+        oImportInput = Nothing
         oProfile = Nothing
         oIMAdapter.Disconnect()
         oIMAdapter = Nothing
@@ -1034,7 +1034,7 @@ Public Class IManageHandler
     ''' </summary>
     Private Shared Function CreateATempFolder() As String
 
-        Dim sRoot As String
+        Dim sDirName As String
         Dim sDir As String
         Dim sDirs() As String
         Dim sFolder As String
@@ -1055,8 +1055,8 @@ Public Class IManageHandler
             If Directory.GetDirectories(Path.GetTempPath() & "IMHandlerWrk").Length > 0 Then
                 sDirs = Directory.GetDirectories(Path.GetTempPath() & "IMHandlerWrk")
                 For Each sDir In sDirs
-                    sRoot = sDir.Substring(sDir.LastIndexOf("\") + 1)
-                    If sRoot <> sFolder Then
+                    sDirName = sDir.Substring(sDir.LastIndexOf("\") + 1)
+                    If sDirName <> sFolder Then
                         Try
                             If Directory.Exists(sDir) Then
                                 Directory.Delete(sDir, True)
