@@ -248,23 +248,23 @@ Public Class Globals
                 Else
                     sMsg += " " & oKHD.EvlavelExePath()
                     sMsg = sMsg & vbCrLf & "SAM Exists: "
-                    Dim oSAMPath As String = System.IO.Path.Combine(oKHD.EvlavelExePath(), "sam.ini")
+                    Dim sSAMPath As String = System.IO.Path.Combine(oKHD.EvlavelExePath(), "sam.ini")
                     Try
-                        If (System.IO.File.Exists(oSAMPath)) Then
+                        If (System.IO.File.Exists(sSAMPath)) Then
                             sMsg = sMsg & "True"
-                            sMsg = sMsg & vbCrLf & "SAM: " & oSAMPath
+                            sMsg = sMsg & vbCrLf & "SAM: " & sSAMPath
                         Else
                             ' sam.ini is looked for under EvlavelExePath first, then beside this
                             ' assembly. CodeBase is a file URI, so LocalPath turns it into a file
                             ' system path.
-                            Dim oProcessModule As System.Uri = New System.Uri(System.Reflection.Assembly.GetExecutingAssembly().CodeBase)
-                            oSAMPath = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(oProcessModule.LocalPath), "sam.ini")
-                            If (Not (System.IO.File.Exists(oSAMPath))) Then oSAMPath = String.Empty
-                            If String.IsNullOrEmpty(oSAMPath) Then
+                            Dim oCodeBase As System.Uri = New System.Uri(System.Reflection.Assembly.GetExecutingAssembly().CodeBase)
+                            sSAMPath = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(oCodeBase.LocalPath), "sam.ini")
+                            If (Not (System.IO.File.Exists(sSAMPath))) Then sSAMPath = String.Empty
+                            If String.IsNullOrEmpty(sSAMPath) Then
                                 sMsg = sMsg & "False"
                             Else
                                 sMsg = sMsg & "True"
-                                sMsg = sMsg & vbCrLf & "SAM: " & oSAMPath
+                                sMsg = sMsg & vbCrLf & "SAM: " & sSAMPath
                             End If
                         End If
                     Catch ex As Exception
@@ -302,8 +302,8 @@ Public Class Globals
             sMsg = sMsg & "Console: " & oKHD.EvlavelConsole() & vbCrLf
             Dim sSAM As String = System.IO.Path.Combine(oKHD.EvlavelExePath(), "sam.ini")
             If (Not (System.IO.File.Exists(sSAM))) Then
-                Dim oProcessModule As System.Uri = New System.Uri(System.Reflection.Assembly.GetExecutingAssembly().CodeBase)
-                sSAM = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(oProcessModule.LocalPath), "sam.ini")
+                Dim oCodeBase As System.Uri = New System.Uri(System.Reflection.Assembly.GetExecutingAssembly().CodeBase)
+                sSAM = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(oCodeBase.LocalPath), "sam.ini")
                 If (Not (System.IO.File.Exists(sSAM))) Then sSAM = String.Empty
             End If
             sMsg = sMsg & "SAM: " & sSAM & vbCrLf
@@ -482,20 +482,20 @@ Public Class Globals
     '
     Public Shared Function GetMyRunName() As String
         'returns the name of the running assembly without the extension
-        Dim mcProc As System.Diagnostics.Process
-        Dim msProgram As String
+        Dim oProc As System.Diagnostics.Process
+        Dim sProgram As String
         Dim nPos As Integer
 
-        mcProc = System.Diagnostics.Process.GetCurrentProcess()
-        msProgram = mcProc.ProcessName
+        oProc = System.Diagnostics.Process.GetCurrentProcess()
+        sProgram = oProc.ProcessName
         ' ProcessName has no ".exe", so this cuts at the first dot in the name itself:
         ' "Tester.Svc" becomes "Tester".
-        nPos = msProgram.IndexOf(".")
+        nPos = sProgram.IndexOf(".")
         If (nPos > -1) Then
-            msProgram = msProgram.Substring(0, nPos)
+            sProgram = sProgram.Substring(0, nPos)
         End If
 
-        GetMyRunName = msProgram
+        GetMyRunName = sProgram
 
     End Function
 
