@@ -68,7 +68,7 @@ Partial Public Class Globals
     Public Shared Sub SetConfigurationSetting(ByVal sKeyName As String, ByVal sKeyValue As String)
         If (mcolSettings Is Nothing) Then
             ' Ensure we have loaded our current values
-            Dim sCurrentValue As String = GetConfigurationSetting(sKeyName)
+            GetConfigurationSetting(sKeyName)
         End If
         If (mcolSettings Is Nothing) Then Exit Sub
         Dim sSQL As String = ResCode.GetSQLStatement("SetSettings", sKeyName, sKeyValue)

@@ -10,8 +10,8 @@ Partial Public Class Globals
     ''' input. A non-UNC path shorter than three characters makes Substring throw.
     ''' </summary>
     Public Shared Function GetUNCPath(ByVal sFilePath As String) As String
-        Dim lret As Integer
-        Dim s1 As String
+        Dim nResult As Integer
+        Dim sDrive As String
         Dim drives() As System.IO.DriveInfo
         Dim nDriveType As Integer
 
@@ -22,7 +22,7 @@ Partial Public Class Globals
         If sFilePath.StartsWith("\\") Then Return sFilePath
 
 
-        Dim bufr As String = Space(160)
+        Dim sRemoteName As String = Space(160)
         Dim sConvertedUNCPath As String = ""
 
         Dim oDTUNCs As DataTable
@@ -79,19 +79,19 @@ Partial Public Class Globals
             End If
         Next
 
-        ' 4 is DriveType.Network. A drive missing from the list leaves 0, so the path is returned
+        ' A drive missing from the list leaves 0, so the path is returned
         ' unchanged.
-        If (nDriveType = 4) Then
+        If (nDriveType = System.IO.DriveType.Network) Then
 
-            s1 = sFilePath.Substring(0, 2)
-            lret = WNetGetConnection(s1, bufr, bufr.Length)
-            If lret = 0 Then
+            sDrive = sFilePath.Substring(0, 2)
+            nResult = WNetGetConnection(sDrive, sRemoteName, sRemoteName.Length)
+            If nResult = 0 Then
                 'We had a UNC path!!!!
-                bufr = bufr.Trim
+                sRemoteName = sRemoteName.Trim
                 Dim c As Char
                 Dim n As Integer
-                For i = 0 To bufr.Length - 1
-                    c = bufr(i)
+                For i = 0 To sRemoteName.Length - 1
+                    c = sRemoteName(i)
                     n = Asc(c)
                     ' The API ends the name with a NUL, so copying stops there.
                     If n <= 0 Then Exit For
@@ -247,7 +247,7 @@ Partial Public Class Globals
                     oDirs = System.IO.Directory.GetDirectories(sRoamingEquivalent)
                     For Each sDir In oDirs
                         Try
-                            ClearFolder(sDir.ToString(), True)
+                            ClearFolder(sDir, True)
                         Catch
 
                         End Try
@@ -264,7 +264,7 @@ Partial Public Class Globals
                 oDirs = System.IO.Directory.GetDirectories(sBase)
                 For Each sDir In oDirs
                     Try
-                        ClearFolder(sDir.ToString(), True)
+                        ClearFolder(sDir, True)
                     Catch
 
                     End Try
