@@ -257,7 +257,7 @@ Public Class DBCode
     Public Shared Function ExecuteScalarFromSQLStatement(
         ByVal strSQL As String
     ) As Integer
-        Dim iRunningTotal As Integer = 0
+        Dim iScalar As Integer = 0
 
         ' Declare variables
         Dim cmd As OleDbCommand
@@ -293,7 +293,7 @@ Public Class DBCode
             cmd.CommandTimeout = 300
 
             ' Execute the SQL
-            iRunningTotal = CInt(cmd.ExecuteScalar)
+            iScalar = CInt(cmd.ExecuteScalar)
 
             ' If we made it this far, commit all changes
             Tran.Commit()
@@ -331,7 +331,7 @@ Public Class DBCode
         End Try
 
         ' Return count
-        Return iRunningTotal
+        Return iScalar
     End Function
 
 End Class

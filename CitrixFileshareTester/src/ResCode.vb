@@ -32,8 +32,8 @@ Public Class ResCode
             Return ""
         End Try
 
-        Dim lBoundFirst As Integer = sValues.Length
-        For i = lBoundFirst To 1 Step -1
+        Dim nValueCount As Integer = sValues.Length
+        For i = nValueCount To 1 Step -1
             Dim sParamValue As String = sValues(i - 1)
             If (String.IsNullOrEmpty(sParamValue)) Then sParamValue = ""
             ' Single quotes are doubled for SQL string literals, so O'Brien becomes O''Brien.
