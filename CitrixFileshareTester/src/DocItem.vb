@@ -49,8 +49,7 @@ Public Class DocItem
                     ' sMessage records the step in progress so the event log names where Word
                     ' failed.
                     sMessage = "launch word"
-                    Dim WApp As New Microsoft.Office.Interop.Word.Application
-                    oWord = WApp
+                    oWord = New Microsoft.Office.Interop.Word.Application
 
                     sMessage = "open original document"
                     oDocW = oWord.Documents.Open(sOldPath)
