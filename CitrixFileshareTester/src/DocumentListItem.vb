@@ -102,10 +102,10 @@ Public Class DocumentListItem
                         ' A dropped folder is expanded to every file beneath it, in all
                         ' subfolders. The folder itself gets no doc element, and an empty folder
                         ' adds nothing.
-                        Dim myEnumerable As IEnumerable(Of String) = System.IO.Directory.EnumerateFiles(sFilePath, "*.*", System.IO.SearchOption.AllDirectories)
-                        If Not myEnumerable Is Nothing Then
-                            If myEnumerable.Count > 0 Then
-                                For Each DirFile In myEnumerable
+                        Dim oFolderFiles As IEnumerable(Of String) = System.IO.Directory.EnumerateFiles(sFilePath, "*.*", System.IO.SearchOption.AllDirectories)
+                        If Not oFolderFiles Is Nothing Then
+                            If oFolderFiles.Count > 0 Then
+                                For Each DirFile In oFolderFiles
                                     Dim eleDoc As Xml.XmlElement
                                     eleDoc = xmlDoc.CreateElement("doc")
                                     eleParent.AppendChild(eleDoc)
@@ -545,11 +545,11 @@ Public Class DocumentListItem
                     If eleParent.ChildNodes.Count = 1 Then
                         Dim eleChild As Xml.XmlElement = eleParent.ChildNodes.Item(0)
                         eleAtt = eleChild.Attributes.GetNamedItem("trackreference")
-                        Dim value As String = If(eleAtt Is Nothing, "", eleAtt.Value)
-                        If String.IsNullOrEmpty(value) Then
-                            value = "0"
+                        Dim sTrackReference As String = If(eleAtt Is Nothing, "", eleAtt.Value)
+                        If String.IsNullOrEmpty(sTrackReference) Then
+                            sTrackReference = "0"
                         End If
-                        If value = "0" Then
+                        If sTrackReference = "0" Then
                             eleAtt = eleChild.Attributes.GetNamedItem("filepath")
                             'get the filename
                             sPath = eleAtt.Value
@@ -573,7 +573,7 @@ Public Class DocumentListItem
                             End If
                         Else
                             Try
-                                sSQL = ResCode.GetSQLStatement("GetDiaryAttachmentForCopy", New String() {value})
+                                sSQL = ResCode.GetSQLStatement("GetDiaryAttachmentForCopy", New String() {sTrackReference})
                                 oDT = DBCode.FillDataSetFromSQLStatement(sSQL).Tables(0)
                             Catch
                                 oDT = Nothing
@@ -709,7 +709,7 @@ Public Class DocumentListItem
     Private Sub SetDocumentName()
         ' E-mail sources (any case of "e-mail" in Source) with MSG or OFT type are named by
         ' subject when one exists; everything else uses the document column.
-        If ((Source.ToString.ToLower.IndexOf("e-mail") > -1) And ((RowFileType.ToUpper = "MSG") Or (RowFileType.ToUpper = "OFT"))) Then
+        If ((Source.ToLower.IndexOf("e-mail") > -1) And ((RowFileType.ToUpper = "MSG") Or (RowFileType.ToUpper = "OFT"))) Then
             If RowSubject = "" Then
                 DocumentName = RowDocument
             Else
