@@ -103,18 +103,18 @@ Public Class FileSharingGlobals
                     If String.IsNullOrEmpty(oFSM.ServerFolderID) Then
                         'check if folder exists
                         Dim oMatterFolder As KHFileShare.iKHShareFolder = Nothing
-                        Dim oMatterServerFolder As KHFileShare.iKHShareFolder = Nothing
+                        Dim oRootFolder As KHFileShare.iKHShareFolder = Nothing
                         Dim oClientFolder As KHFileShare.iKHShareFolder = Nothing
                         Try
                             If oKHFS IsNot Nothing Then
-                                oMatterServerFolder = oKHFS.GetFolder(oFSRF.ServerFolderID)
+                                oRootFolder = oKHFS.GetFolder(oFSRF.ServerFolderID)
                             End If
                         Catch
                         End Try
 
                         ' Exit Sub ends the whole synchronization: any remaining servers and the
                         ' entire shared-folder phase are skipped.
-                        If oMatterServerFolder Is Nothing Then
+                        If oRootFolder Is Nothing Then
                             WriteEventLogEntry("File Sharing: Insufficient Privileges to get Root Folder for " & oFSRF.ServerName & "(" & oFSRF.ServerID.ToString & ")", EventLogEntryType.Error)
                             Exit Sub
                         Else
@@ -122,7 +122,7 @@ Public Class FileSharingGlobals
                                 If Not String.IsNullOrEmpty(oFCM.ServerFolderID) Then
                                     oClientFolder = oKHFS.GetFolder(oFCM.ServerFolderID)
                                 Else
-                                    For Each oFolder As KHFileShare.iKHShareFolder In oMatterServerFolder.KHChildFolders
+                                    For Each oFolder As KHFileShare.iKHShareFolder In oRootFolder.KHChildFolders
                                         ' Client folders are named "Name (Code)". Both sides pass
                                         ' through MakeFilePathEvenSafer so the comparison matches
                                         ' the name used at creation.
@@ -136,7 +136,7 @@ Public Class FileSharingGlobals
                                 End If
                             End If
 
-                            For Each oFolder As KHFileShare.iKHShareFolder In oMatterServerFolder.KHChildFolders
+                            For Each oFolder As KHFileShare.iKHShareFolder In oRootFolder.KHChildFolders
                                 ' A ServerCollabMatter name on the root folder replaces the usual
                                 ' "Code - Description" matter folder name.
                                 If Not String.IsNullOrEmpty(oFSRF.ServerCollabMatter) Then
@@ -157,7 +157,7 @@ Public Class FileSharingGlobals
                         ' A client folder is created only when neither the matter folder nor the
                         ' client folder was found.
                         If oMatterFolder Is Nothing AndAlso oClientFolder Is Nothing Then
-                            'create root folder
+                            'create client folder
                             oClientFolder = oKHFS.CreateFolder(oFSRF.ServerFolderID, MakeFilePathEvenSafer(sClientName) & " (" & MakeFilePathEvenSafer(sClientCode) & ")", MakeFilePathEvenSafer(sClientName) & " (" & MakeFilePathEvenSafer(sClientCode) & ")")
                             If oClientFolder Is Nothing Then
                                 Try
@@ -260,16 +260,16 @@ Public Class FileSharingGlobals
                             oFSMF.ServerFolderID = oKHFolder.KHFolderId
                         End If
 
-                        Dim oFSFoldMapp As FileShareFolderMapping = Nothing
+                        Dim oFSFolderMapping As FileShareFolderMapping = Nothing
                         Try
-                            oFSFoldMapp = FileShareFolderMapping.GetFileShareFolderMappings(oFSMF.DocFolderID).Item(oFSMF.ServerID)
+                            oFSFolderMapping = FileShareFolderMapping.GetFileShareFolderMappings(oFSMF.DocFolderID).Item(oFSMF.ServerID)
                         Catch
                         End Try
-                        If Not oFSFoldMapp Is Nothing Then
+                        If Not oFSFolderMapping Is Nothing Then
                             ' The folder mapping receives whatever ID the matter folder now holds,
                             ' whether or not a folder was found.
-                            oFSFoldMapp.ServerFolderID = oFSMF.ServerFolderID
-                            oFSFoldMapp.Save()
+                            oFSFolderMapping.ServerFolderID = oFSMF.ServerFolderID
+                            oFSFolderMapping.Save()
                         End If
                     End If
                 End If
@@ -338,7 +338,7 @@ Public Class FileSharingGlobals
                                 'if documentid is 0, insert file and document into system
                                 If Not bFileDeleted Then
                                     'get file if allowed
-                                    Dim trackref As Integer = 0
+                                    Dim nActionID As Integer = 0
                                     Dim bGetFile As Boolean = True
                                     bGetFile = oKHFile.KHDownload
                                     Dim oFileInfo As System.IO.FileInfo = Nothing
@@ -363,17 +363,14 @@ Public Class FileSharingGlobals
                                         ' The file is handed to CopyDocuments as a file-drop data
                                         ' object, with document type GEN.
                                         Dim oDO As New Windows.DataObject(Windows.DataFormats.FileDrop, arrFilePaths)
-                                        Dim bShowEMail As Boolean = False
-                                        Dim bShowScanning As Boolean = False
                                         Dim sDocType As String = "GEN"
-                                        Dim oDS As DataSet = Nothing
-                                        trackref = DocumentListItem.CopyDocuments(String.Empty, oDO, sMatterCode, DocumentListItem.GoToWhere.Stay, sDocType)
+                                        nActionID = DocumentListItem.CopyDocuments(String.Empty, oDO, sMatterCode, DocumentListItem.GoToWhere.Stay, sDocType)
                                     End If
 
-                                    If trackref > 0 Then
+                                    If nActionID > 0 Then
                                         'update creation date
                                         Dim dt As DataTable = Nothing
-                                        sSql = GetSQLStatement("CASEDIARYFetchAttachments", trackref.ToString)
+                                        sSql = GetSQLStatement("CASEDIARYFetchAttachments", nActionID.ToString)
                                         Dim nTrackReference As Integer = 0
                                         Try
                                             dt = FillDataSetFromSQLStatement(sSql).Tables(0)
@@ -476,18 +473,18 @@ Public Class FileSharingGlobals
                                 'delete file from server
                                 oKHFile.KHDelete()
                             Else
-                                Dim oFiO As IO.FileInfo = New IO.FileInfo(oExistingDoc.FilePath)
+                                Dim oLocalFile As IO.FileInfo = New IO.FileInfo(oExistingDoc.FilePath)
 
                                 ' Times that differ by less than two seconds count as unchanged.
                                 ' For example, local 10:00:01 against remote 10:00:02 gives 1, so
                                 ' nothing happens. Every transfer below stamps the server's
                                 ' modification date onto the local file so that matched files fall
                                 ' inside this window.
-                                If Math.Abs(DateDiff(DateInterval.Second, oFiO.LastWriteTime, oKHFile.KHModificationDate)) >= 2 Then
+                                If Math.Abs(DateDiff(DateInterval.Second, oLocalFile.LastWriteTime, oKHFile.KHModificationDate)) >= 2 Then
                                     ' If the remote copy is newer it is pulled in as a new
                                     ' document version. Otherwise the local copy is newer and is
                                     ' uploaded.
-                                    If oFiO.LastWriteTime < oKHFile.KHModificationDate Then
+                                    If oLocalFile.LastWriteTime < oKHFile.KHModificationDate Then
                                         'change file in db
                                         Dim oDs As DataSet = Nothing
                                         Dim bUpdatedFile As Boolean = False
@@ -517,7 +514,7 @@ Public Class FileSharingGlobals
                                                     ' If the local file is missing, or any copy fails,
                                                     ' bUpdatedFile stays False and the version row
                                                     ' created above is deleted again.
-                                                    If oFiO.Exists Then
+                                                    If oLocalFile.Exists Then
                                                         'copy file
                                                         Try
                                                             If IO.File.Exists(sFilePath) Then
@@ -781,13 +778,13 @@ Public Class FileSharingGlobals
                                 Dim elemDelete As Xml.XmlElement = docsDeleted.CreateElement("remove")
                                 elemRootElem.AppendChild(elemDelete)
 
-                                Dim attMatter As Xml.XmlAttribute = docsDeleted.CreateAttribute("trackreference")
-                                attMatter.Value = oDoc.TrackReference.ToString
-                                elemDelete.Attributes.SetNamedItem(attMatter)
+                                Dim attRemove As Xml.XmlAttribute = docsDeleted.CreateAttribute("trackreference")
+                                attRemove.Value = oDoc.TrackReference.ToString
+                                elemDelete.Attributes.SetNamedItem(attRemove)
 
-                                attMatter = docsDeleted.CreateAttribute("fromfolder")
-                                attMatter.Value = oFSMF.DocFolderID.ToString
-                                elemDelete.Attributes.SetNamedItem(attMatter)
+                                attRemove = docsDeleted.CreateAttribute("fromfolder")
+                                attRemove.Value = oFSMF.DocFolderID.ToString
+                                elemDelete.Attributes.SetNamedItem(attRemove)
 
                                 Dim sSql As String = GetSQLStatement("RemoveDocsFromDocFolder", docsDeleted.OuterXml)
                                 ExecuteNonQueryFromSQLStatement(sSql)
@@ -869,16 +866,16 @@ Public Class FileSharingGlobals
                                 If Not oUploadedFiles Is Nothing Then
                                     ' One link record is saved for each returned file, and the
                                     ' local file takes each one's modification time.
-                                    For Each KHShareFile As KHFileShare.iKHShareFile In oUploadedFiles
+                                    For Each oShareFile As KHFileShare.iKHShareFile In oUploadedFiles
                                         Try
-                                            IO.File.SetLastWriteTime(oDoc.FilePath, KHShareFile.KHModificationDate)
+                                            IO.File.SetLastWriteTime(oDoc.FilePath, oShareFile.KHModificationDate)
                                         Catch
                                         End Try
 
                                         'Create FSD Record
                                         Dim oNewFSD As New FileShareDocument
                                         oNewFSD.DocFolderID = oFSMF.DocFolderID
-                                        oNewFSD.DocumentID = KHShareFile.KHFileId
+                                        oNewFSD.DocumentID = oShareFile.KHFileId
                                         oNewFSD.ServerFolderID = oFSMF.ServerFolderID
                                         oNewFSD.ServerID = oFSMF.ServerID
                                         oNewFSD.TrackReference = oDoc.TrackReference
