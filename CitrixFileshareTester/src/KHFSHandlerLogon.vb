@@ -207,32 +207,32 @@ Public Class KHFSHandlerLogon
                         oKHFSHandler.ProxyPort = 0
                 End Select
 
-                Dim koNewFS As KHFileShare.FileShare = Nothing
+                Dim oNewFS As KHFileShare.FileShare = Nothing
                 Try
-                    koNewFS = FileShareHandler.GetDisconnectedFileShare(oKHFSHandler.Server, oKHFSHandler.Domain, oKHFSHandler.ServerName, oKHFSHandler.ServerType, oKHFSHandler.ServerTypeID, oKHFSHandler.SiteID, oKHFSHandler.ClientID, oKHFSHandler.ClientSecret)
+                    oNewFS = FileShareHandler.GetDisconnectedFileShare(oKHFSHandler.Server, oKHFSHandler.Domain, oKHFSHandler.ServerName, oKHFSHandler.ServerType, oKHFSHandler.ServerTypeID, oKHFSHandler.SiteID, oKHFSHandler.ClientID, oKHFSHandler.ClientSecret)
                 Catch ex As Exception
                     WriteEventLogError("Could not get disconnected fileshare" & vbNewLine & oKHFSHandler.Server & vbNewLine & oKHFSHandler.Domain & vbNewLine & oKHFSHandler.ServerName & vbNewLine & oKHFSHandler.ServerType, ex)
                 End Try
-                If koNewFS Is Nothing Then
+                If oNewFS Is Nothing Then
                     WriteEventLogEntry("Could not get disconnected fileshare (no error raised)" & vbNewLine & oKHFSHandler.Server & vbNewLine & oKHFSHandler.Domain & vbNewLine & oKHFSHandler.ServerName & vbNewLine & oKHFSHandler.ServerType, EventLogEntryType.Error)
                 End If
-                If koNewFS IsNot Nothing AndAlso koNewFS.FileShareConnection IsNot Nothing Then
-                    koNewFS.FileShareConnection.ClientID = oKHFSHandler.ClientID
-                    koNewFS.FileShareConnection.ClientSecret = oKHFSHandler.ClientSecret
-                    koNewFS.FileShareConnection.SiteID = oKHFSHandler.SiteID
-                    koNewFS.FileShareConnection.Hostname = oKHFSHandler.Server
-                    koNewFS.FileShareConnection.Username = oKHFSHandler.UserID
-                    koNewFS.FileShareConnection.Password = oKHFSHandler.Password
-                    koNewFS.FileShareConnection.ProxyType = oKHFSHandler.ProxyType
-                    koNewFS.FileShareConnection.ProxyServer = oKHFSHandler.ProxyServer
-                    koNewFS.FileShareConnection.ProxyPort = oKHFSHandler.ProxyPort
+                If oNewFS IsNot Nothing AndAlso oNewFS.FileShareConnection IsNot Nothing Then
+                    oNewFS.FileShareConnection.ClientID = oKHFSHandler.ClientID
+                    oNewFS.FileShareConnection.ClientSecret = oKHFSHandler.ClientSecret
+                    oNewFS.FileShareConnection.SiteID = oKHFSHandler.SiteID
+                    oNewFS.FileShareConnection.Hostname = oKHFSHandler.Server
+                    oNewFS.FileShareConnection.Username = oKHFSHandler.UserID
+                    oNewFS.FileShareConnection.Password = oKHFSHandler.Password
+                    oNewFS.FileShareConnection.ProxyType = oKHFSHandler.ProxyType
+                    oNewFS.FileShareConnection.ProxyServer = oKHFSHandler.ProxyServer
+                    oNewFS.FileShareConnection.ProxyPort = oKHFSHandler.ProxyPort
 
-                    If koNewFS.FileShareConnection.Login() = False Then
+                    If oNewFS.FileShareConnection.Login() = False Then
                         moKHFSHandlerLogons.Remove(nDocFolderID)
-                        If String.IsNullOrEmpty(koNewFS.FileShareName) = False Then
+                        If String.IsNullOrEmpty(oNewFS.FileShareName) = False Then
                             Try
-                                If FileShareHandler.FileShares.ContainsKey(koNewFS.FileShareName) = True Then
-                                    FileShareHandler.FileShares.Remove(koNewFS.FileShareName)
+                                If FileShareHandler.FileShares.ContainsKey(oNewFS.FileShareName) = True Then
+                                    FileShareHandler.FileShares.Remove(oNewFS.FileShareName)
                                 End If
                             Catch
                             End Try
@@ -241,7 +241,7 @@ Public Class KHFSHandlerLogon
                     End If
                 End If
 
-                If koNewFS IsNot Nothing Then oKHFSHandlerLogons.Add(oKHFSHandler.ServerID, oKHFSHandler)
+                If oNewFS IsNot Nothing Then oKHFSHandlerLogons.Add(oKHFSHandler.ServerID, oKHFSHandler)
             Next
 
             oTable.Dispose()
