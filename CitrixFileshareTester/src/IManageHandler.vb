@@ -247,10 +247,6 @@ Public Class IManageHandler
 
         Dim sIMClientID As String = ""
         Dim sIMMatterID As String = ""
-        Dim dsIM As DataSet = Nothing
-
-
-        Dim drIM As DataRow = Nothing
 
         If sIMReference = "" Then
             Return oIMDocuments
@@ -767,7 +763,6 @@ Public Class IManageHandler
         End If
 
         Dim sThisDescription As String
-        Dim sThisClass As String
         Dim sThisAuthor As String
         Dim sThisExtension As String
         Dim sIMMatterID As String
@@ -791,7 +786,6 @@ Public Class IManageHandler
         ' that class. Otherwise a class reference with an empty EvlavelClass supplies it, and if
         ' several match, the last one listed wins. Otherwise the class is "DOC".
         sDocClass = sIManageClass
-        sThisClass = String.Empty
         Dim bFoundClass As Boolean
         bFoundClass = False
 
