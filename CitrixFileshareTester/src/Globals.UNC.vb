@@ -206,14 +206,14 @@ Partial Public Class Globals
         ' Now the Directories
         Dim DirectoriesList As IEnumerable(Of String) = IO.Directory.EnumerateDirectories(sPath)
         Dim Directories As New List(Of String)
-        Dim nVal As Integer = 0
-        While (nVal < DirectoriesList.Count())
-            Directories.Add(DirectoriesList(nVal))
-            nVal += 1
+        Dim nDirIndex As Integer = 0
+        While (nDirIndex < DirectoriesList.Count())
+            Directories.Add(DirectoriesList(nDirIndex))
+            nDirIndex += 1
         End While
-        For nVal = 0 To Directories.Count - 1
+        For nDirIndex = 0 To Directories.Count - 1
             Try
-                ClearFolder(Directories(nVal), True)
+                ClearFolder(Directories(nDirIndex), True)
             Catch ex As Exception
 
             End Try
