@@ -30,8 +30,8 @@ Public Class FileShareDocument
     Public Shared Function GetFileShareDocuments(oKHFile As KHFileShare.iKHShareFile, nServerID As Integer, nDocFolderID As Integer) As List(Of FileShareDocument)
         Dim oFSDocument As FileShareDocument
         Dim oDocuments As New List(Of FileShareDocument)
-        Dim kHFileId As String = String.Empty
-        kHFileId = oKHFile.KHFileId
+        Dim sKHFileId As String = String.Empty
+        sKHFileId = oKHFile.KHFileId
         Dim oTable As DataTable = Nothing
         Dim oDataRow As DataRow
 
@@ -41,7 +41,7 @@ Public Class FileShareDocument
         Dim oParams(1) As String
 
         Try
-            oParams(0) = kHFileId
+            oParams(0) = sKHFileId
             oParams(1) = nServerID.ToString
             sSQL = ResCode.GetSQLStatement("FileSharingGetFSDocument", oParams)
 

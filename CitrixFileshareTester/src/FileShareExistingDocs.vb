@@ -7,19 +7,19 @@ Public Class FileShareExistingDocs
     Private Shared Sub SetDocFolder(ByVal nDocFolderID As Integer, ByVal sMatterCode As String)
         Dim oDIs As List(Of DocumentListItem)
         Dim oDI As DocumentListItem
-        Dim oTDIs As Dictionary(Of Integer, DocumentListItem)
+        Dim oDocsByTrackRef As Dictionary(Of Integer, DocumentListItem)
 
         If moDocFolders.ContainsKey(nDocFolderID) = True Then Exit Sub
 
         oDIs = DocumentListItem.GetDocumentList(sMatterCode, nDocFolderID)
 
         If oDIs IsNot Nothing Then
-            oTDIs = New Dictionary(Of Integer, DocumentListItem)
+            oDocsByTrackRef = New Dictionary(Of Integer, DocumentListItem)
 
             For Each oDI In oDIs
-                oTDIs.Add(oDI.TrackReference, oDI)
+                oDocsByTrackRef.Add(oDI.TrackReference, oDI)
             Next
-            moDocFolders.Add(nDocFolderID, oTDIs)
+            moDocFolders.Add(nDocFolderID, oDocsByTrackRef)
         End If
     End Sub
 
