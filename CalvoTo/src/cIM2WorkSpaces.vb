@@ -344,12 +344,12 @@ Public Class cIM2WorkSpaces
 
         Dim oResult As cIM2WorkSpaces = Nothing
 
-        Dim dr As StreamReader
-        Dim hr As System.Net.HttpWebRequest
-        Dim sr As System.Net.HttpWebResponse = Nothing
+        Dim oReader As StreamReader
+        Dim oRequest As System.Net.HttpWebRequest
+        Dim oResponse As System.Net.HttpWebResponse = Nothing
         Dim sURL As String
         Dim ex As Exception
-        Dim response As String
+        Dim sResponse As String
         Dim serializer As JavaScriptSerializer
 
         Try
@@ -367,13 +367,13 @@ Public Class cIM2WorkSpaces
             If Not String.IsNullOrEmpty(sClient) Then sURL &= "&custom1=" & HttpUtility.UrlEncode(sClient)
             If Not String.IsNullOrEmpty(sMatterNumber) Then sURL &= "&custom2=" & HttpUtility.UrlEncode(sMatterNumber)
 
-            hr = WebRequest.Create(sURL)
-            hr.Headers.Add("X-Auth-Token", cIM2Login.CurrentAuthentication.XAuthToken)
-            hr.Method = "GET"
+            oRequest = WebRequest.Create(sURL)
+            oRequest.Headers.Add("X-Auth-Token", cIM2Login.CurrentAuthentication.XAuthToken)
+            oRequest.Method = "GET"
             Try
                 ' GetResponse throws for HTTP error statuses too, so a rejected token or server
                 ' error comes back as error text, not as an exception.
-                sr = hr.GetResponse()
+                oResponse = oRequest.GetResponse()
             Catch ex
                 oResult = New cIM2WorkSpaces
                 oResult.data = New List(Of cIM2WorkSpace)
@@ -381,19 +381,19 @@ Public Class cIM2WorkSpaces
                 oResult.SetErrorText("Error performing request: " & ex.Message)
                 Return oResult
             End Try
-            If sr IsNot Nothing Then
+            If oResponse IsNot Nothing Then
 
-                dr = New StreamReader(sr.GetResponseStream)
-                response = dr.ReadToEnd
-                dr.Dispose()
+                oReader = New StreamReader(oResponse.GetResponseStream)
+                sResponse = oReader.ReadToEnd
+                oReader.Dispose()
 
                 serializer = New JavaScriptSerializer
                 ' Plain text replacement of the keys, done before deserializing so they land on
                 ' workspaceclass and workspaceoperator.
-                response = response.Replace("""class"":", """workspaceclass"":")
-                response = response.Replace("""operator"":", """workspaceoperator"":")
+                sResponse = sResponse.Replace("""class"":", """workspaceclass"":")
+                sResponse = sResponse.Replace("""operator"":", """workspaceoperator"":")
 
-                oResult = serializer.Deserialize(Of cIM2WorkSpaces)(response)
+                oResult = serializer.Deserialize(Of cIM2WorkSpaces)(sResponse)
 
 
 
@@ -402,21 +402,21 @@ Public Class cIM2WorkSpaces
         Finally
             ' Each close is wrapped separately so that one failure neither skips the rest nor
             ' replaces an exception already leaving the Try block.
-            If sr IsNot Nothing Then
+            If oResponse IsNot Nothing Then
                 Try
-                    sr.Close()
+                    oResponse.Close()
                 Catch
 
                 End Try
                 Try
-                    If sr.GetResponseStream IsNot Nothing Then
+                    If oResponse.GetResponseStream IsNot Nothing Then
                         Try
-                            sr.GetResponseStream.Close()
+                            oResponse.GetResponseStream.Close()
                         Catch
 
                         End Try
                         Try
-                            sr.GetResponseStream.Dispose()
+                            oResponse.GetResponseStream.Dispose()
                         Catch
 
                         End Try
@@ -426,7 +426,7 @@ Public Class cIM2WorkSpaces
                 End Try
                 Try
                     Dim s As Object
-                    s = sr
+                    s = oResponse
                     Try
                         s.Dispose()
                     Catch ex
@@ -436,7 +436,7 @@ Public Class cIM2WorkSpaces
                 Catch ex
 
                 End Try
-                sr = Nothing
+                oResponse = Nothing
             End If
         End Try
 
