@@ -86,8 +86,8 @@ Friend Class cIM2Documents
         Dim oReadStream As StreamReader = Nothing
         Dim oRequest As HttpWebRequest
         Dim oResponse As HttpWebResponse = Nothing
-        Dim spResponse As String
-        Dim oError As cIM2Documents = Nothing
+        Dim sURL As String
+        Dim oReadDocuments As cIM2Documents = Nothing
         Dim oDocuments As New cIM2Documents
         oDocuments.data = New List(Of cIM2Document)
         Try
@@ -106,22 +106,22 @@ Friend Class cIM2Documents
             Do
 
 
-                spResponse = cIM2Login.CurrentAuthentication.BaseURL & "/documents/search?total=true"
-                spResponse = spResponse & "&limit=" & nPageSize.ToString & "&offset=" & nFromItem.ToString
+                sURL = cIM2Login.CurrentAuthentication.BaseURL & "/documents/search?total=true"
+                sURL = sURL & "&limit=" & nPageSize.ToString & "&offset=" & nFromItem.ToString
                 If oWorkspace IsNot Nothing Then
-                    spResponse = spResponse & "&scope=" & System.Web.HttpUtility.UrlEncode(oWorkspace.id)
+                    sURL = sURL & "&scope=" & System.Web.HttpUtility.UrlEncode(oWorkspace.id)
                 End If
-                oRequest = System.Net.WebRequest.Create(spResponse)
+                oRequest = System.Net.WebRequest.Create(sURL)
                 oRequest.Headers.Add("X-Auth-Token", cIM2Login.CurrentAuthentication.XAuthToken)
                 oRequest.Method = "GET"
                 Try
                     oResponse = oRequest.GetResponse
                 Catch ex As Exception
-                    oError = New cIM2Documents
-                    oError.data = New List(Of cIM2Document)
-                    oError.total_count = 0
-                    oError.SetErrorText("Error performing request: " & ex.Message)
-                    Return oError
+                    oReadDocuments = New cIM2Documents
+                    oReadDocuments.data = New List(Of cIM2Document)
+                    oReadDocuments.total_count = 0
+                    oReadDocuments.SetErrorText("Error performing request: " & ex.Message)
+                    Return oReadDocuments
                 End Try
                 If Not oResponse Is Nothing Then
                     oReadStream = New System.IO.StreamReader(oResponse.GetResponseStream())
@@ -138,12 +138,12 @@ Friend Class cIM2Documents
                     ' Raised so a full 9999-item response deserializes instead of exceeding the
                     ' serializer's length limit.
                     serializer.MaxJsonLength = 1000000000
-                    ' oError here only holds the page just read. Its items are copied into
+                    ' oReadDocuments here only holds the page just read. Its items are copied into
                     ' oDocuments.
-                    oError = serializer.Deserialize(Of cIM2Documents)(sResponse)
+                    oReadDocuments = serializer.Deserialize(Of cIM2Documents)(sResponse)
                     ' Each page overwrites the total with the server's latest count.
-                    oDocuments.total_count = oError.total_count
-                    oDocuments.data.AddRange(oError.data)
+                    oDocuments.total_count = oReadDocuments.total_count
+                    oDocuments.data.AddRange(oReadDocuments.data)
                 End If
                 If nPageSize < 9999 Then Exit Do
                 If oDocuments.data.Count >= oDocuments.total_count Then Exit Do
@@ -243,8 +243,8 @@ Friend Class cIM2Documents
         Dim oReadStream As StreamReader = Nothing
         Dim oRequest As HttpWebRequest
         Dim oResponse As HttpWebResponse = Nothing
-        Dim spResponse As String, spFolderPath As String
-        Dim oError As cIM2Documents = Nothing
+        Dim sURL As String
+        Dim oReadDocuments As cIM2Documents = Nothing
         Dim oDocuments As New cIM2Documents
         oDocuments.data = New List(Of cIM2Document)
         Try
@@ -257,13 +257,12 @@ Friend Class cIM2Documents
             End If
             Do
 
-                spResponse = cIM2Login.CurrentAuthentication.BaseURL & "/documents/search?total=true"
-                spResponse = spResponse & "&limit=" & nPageSize.ToString & "&offset=" & nFromItem.ToString
-                spFolderPath = String.Empty
+                sURL = cIM2Login.CurrentAuthentication.BaseURL & "/documents/search?total=true"
+                sURL = sURL & "&limit=" & nPageSize.ToString & "&offset=" & nFromItem.ToString
                 If oFolder IsNot Nothing Then
-                    spResponse = spResponse & "&scope=" & System.Web.HttpUtility.UrlEncode(oFolder.id)
+                    sURL = sURL & "&scope=" & System.Web.HttpUtility.UrlEncode(oFolder.id)
                 End If
-                oRequest = System.Net.WebRequest.Create(spResponse)
+                oRequest = System.Net.WebRequest.Create(sURL)
                 oRequest.Headers.Add("X-Auth-Token", cIM2Login.CurrentAuthentication.XAuthToken)
                 oRequest.Method = "GET"
 
@@ -271,11 +270,11 @@ Friend Class cIM2Documents
                 Try
                     oResponse = oRequest.GetResponse
                 Catch ex As Exception
-                    oError = New cIM2Documents
-                    oError.data = New List(Of cIM2Document)
-                    oError.total_count = 0
-                    oError.SetErrorText("Error performing request: " & ex.Message)
-                    Return oError
+                    oReadDocuments = New cIM2Documents
+                    oReadDocuments.data = New List(Of cIM2Document)
+                    oReadDocuments.total_count = 0
+                    oReadDocuments.SetErrorText("Error performing request: " & ex.Message)
+                    Return oReadDocuments
                 End Try
                 If Not oResponse Is Nothing Then
                     oReadStream = New System.IO.StreamReader(oResponse.GetResponseStream())
@@ -287,9 +286,9 @@ Friend Class cIM2Documents
                     sResponse = sResponse.Replace("""operator"":", """documentoperator"":")
                     sResponse = sResponse.Replace("""to"":", """sentto"":")
                     serializer.MaxJsonLength = 1000000000
-                    oError = serializer.Deserialize(Of cIM2Documents)(sResponse)
-                    oDocuments.total_count = oError.total_count
-                    oDocuments.data.AddRange(oError.data)
+                    oReadDocuments = serializer.Deserialize(Of cIM2Documents)(sResponse)
+                    oDocuments.total_count = oReadDocuments.total_count
+                    oDocuments.data.AddRange(oReadDocuments.data)
                 End If
                 If nPageSize < 9999 Then Exit Do
                 If oDocuments.data.Count >= oDocuments.total_count Then Exit Do
@@ -378,12 +377,12 @@ Friend Class cIM2Documents
     ''' </summary>
     Public Shared Function UploadDocument(ByVal oFolder As cIM2Folder, ByVal sDocumentPath As String) As cIM2Documents
         Dim oUpload As cIM2DocumentUpload
-        Dim oError As New cIM2Documents
+        Dim oDocuments As New cIM2Documents
         ' Starts in the failed state. Every early return reports "unknown error" unless a specific
         ' message replaces it.
-        oError.SetErrorText(String.Empty)
-        Dim f As New System.IO.FileInfo(sDocumentPath)
-        If f.Exists = False Then Return Nothing
+        oDocuments.SetErrorText(String.Empty)
+        Dim oFileInfo As New System.IO.FileInfo(sDocumentPath)
+        If oFileInfo.Exists = False Then Return Nothing
         Dim mimetype As String = System.Web.MimeMapping.GetMimeMapping(sDocumentPath)
         Dim oFileStream As New System.IO.FileStream(sDocumentPath, FileMode.Open, FileAccess.Read)
         Dim oProfile As New cIM2DocumentUploadProfile
@@ -391,14 +390,14 @@ Friend Class cIM2Documents
         ' operator, last user and trustee are all the signed-in user.
         With oProfile.doc_profile
             .name = "minimal"
-            .size = f.Length
+            .size = oFileInfo.Length
             .type = "ACROBAT"
             .docclass = "DOC"
             .author = cIM2Login.CurrentAuthentication.user.user_id
             .docoperator = cIM2Login.CurrentAuthentication.user.user_id
             .database = oFolder.database
-            .edit_date = f.LastWriteTime
-            .create_date = f.CreationTime
+            .edit_date = oFileInfo.LastWriteTime
+            .create_date = oFileInfo.CreationTime
             .default_security = "private"
             .last_user = cIM2Login.CurrentAuthentication.user.user_id
             .in_use = False
@@ -420,8 +419,8 @@ Friend Class cIM2Documents
 
         ' Sized to the whole file, so files over Integer.MaxValue bytes cannot be read. An empty
         ' file gives a zero-length array.
-        ReDim oUpload.file(CInt(f.Length - 1))
-        oFileStream.Read(oUpload.file, 0, f.Length)
+        ReDim oUpload.file(CInt(oFileInfo.Length - 1))
+        oFileStream.Read(oUpload.file, 0, oFileInfo.Length)
         oFileStream.Dispose()
 
         Dim serializer As New System.Web.Script.Serialization.JavaScriptSerializer
@@ -438,9 +437,9 @@ Friend Class cIM2Documents
         ' appear inside the JSON or file bytes.
         Dim boundary As String = String.Format("----------{0}", System.DateTime.Now.Ticks.ToString("x"))
 
-        Dim spFolderPath As String = cIM2Login.CurrentAuthentication.BaseURL & "/folders/" & oFolder.id & "/documents"
+        Dim sURL As String = cIM2Login.CurrentAuthentication.BaseURL & "/folders/" & oFolder.id & "/documents"
         Dim oRequest As System.Net.HttpWebRequest
-        oRequest = System.Net.WebRequest.Create(spFolderPath)
+        oRequest = System.Net.WebRequest.Create(sURL)
         oRequest.Headers.Add("X-Auth-Token", cIM2Login.CurrentAuthentication.XAuthToken)
         oRequest.Method = "POST"
         oRequest.Accept = "application/json"
@@ -516,8 +515,8 @@ Friend Class cIM2Documents
                 Catch
                 End Try
             End If
-            oError.SetErrorText("Error performing request: " & sException)
-            Return oError
+            oDocuments.SetErrorText("Error performing request: " & sException)
+            Return oDocuments
         End Try
         If oRequestStream IsNot Nothing Then
             Try
@@ -538,7 +537,7 @@ Friend Class cIM2Documents
             serializer2.MaxJsonLength = 1000000000
             ' An empty success body leaves the preset "unknown error" in place.
             If String.IsNullOrEmpty(sResponse) Then
-                Return oError
+                Return oDocuments
             End If
             Dim oDocument As cIM2Document
             Try
@@ -547,22 +546,22 @@ Friend Class cIM2Documents
                 ' and returns the preset error.
                 oDocument = serializer2.Deserialize(Of Dictionary(Of String, cIM2Document))(sResponse)("data")
                 If oDocument IsNot Nothing Then
-                    oError.data = New List(Of cIM2Document)
-                    oError.data.Add(oDocument)
+                    oDocuments.data = New List(Of cIM2Document)
+                    oDocuments.data.Add(oDocument)
                 End If
             Catch ex As Exception
-                Return oError
+                Return oDocuments
             End Try
 
 
-            oError.total_count = oError.data.Count
+            oDocuments.total_count = oDocuments.data.Count
 
             ' The error clears only when a document was actually parsed.
-            If oError.total_count > 0 Then
-                oError.ClearError()
+            If oDocuments.total_count > 0 Then
+                oDocuments.ClearError()
             End If
         End If
-        Return oError
+        Return oDocuments
     End Function
 
     ''' <summary>
