@@ -94,18 +94,13 @@ Public Class cIM2Databases
                         End Try
                     End If
                 Catch ex As Exception
-                    Dim sEx = ex.Message
                 End Try
                 Try
-                    Dim oDispose = oResponse
                     Try
-                        oDispose.Dispose
+                        oResponse.Dispose
                     Catch ex As Exception
-                        Dim sEx = ex.Message
                     End Try
-                    oDispose = Nothing
                 Catch ex As Exception
-                    Dim sEx = ex.Message
                 End Try
                 oResponse = Nothing
             End If

@@ -218,12 +218,10 @@ Friend Class cIM2Documents
                 Catch queryException As Exception
                 End Try
                 Try
-                    Dim instance As Object = oResponse
                     Try
-                        instance.Dispose()
+                        oResponse.Dispose()
                     Catch ex As Exception
                     End Try
-                    instance = Nothing
                 Catch disposeException As Exception
                 End Try
                 oResponse = Nothing
@@ -355,12 +353,10 @@ Friend Class cIM2Documents
                 Catch queryException As Exception
                 End Try
                 Try
-                    Dim instance As Object = oResponse
                     Try
-                        instance.Dispose()
+                        oResponse.Dispose()
                     Catch ex As Exception
                     End Try
-                    instance = Nothing
                 Catch disposeException As Exception
                 End Try
                 oResponse = Nothing

@@ -138,7 +138,7 @@ Public Class cIM2Login
                 Catch ex As Exception
                 End Try
                 Try
-                    With CObj(oHTTPWebResponse)
+                    With oHTTPWebResponse
                         Try
                             .Dispose()
                         Catch ex As Exception

@@ -425,14 +425,11 @@ Public Class cIM2WorkSpaces
 
                 End Try
                 Try
-                    Dim s As Object
-                    s = oResponse
                     Try
-                        s.Dispose()
+                        oResponse.Dispose()
                     Catch ex
 
                     End Try
-                    s = Nothing
                 Catch ex
 
                 End Try
