@@ -2,7 +2,7 @@ Imports System.Web.Script.Serialization
 Imports System.Windows
 
 Friend Class Globals
-    Private Shared moRImg As ResourceDictionary = Nothing
+    Private Shared moResourceImages As ResourceDictionary = Nothing
 
     ''' <summary>
     ''' Files go first, then subfolders recursively, then the folder itself when asked. A missing
@@ -118,12 +118,12 @@ Friend Class Globals
     ''' </summary>
     Public Shared ReadOnly Property ResourceImages() As ResourceDictionary
         Get
-            If moRImg Is Nothing = False Then
-                Return moRImg
+            If moResourceImages Is Nothing = False Then
+                Return moResourceImages
             End If
-            moRImg = New ResourceDictionary
-            moRImg.Source = New Uri("pack://application:,,,/IManageRESTCode;component/SharedResources.xaml", UriKind.RelativeOrAbsolute)
-            Return moRImg
+            moResourceImages = New ResourceDictionary
+            moResourceImages.Source = New Uri("pack://application:,,,/IManageRESTCode;component/SharedResources.xaml", UriKind.RelativeOrAbsolute)
+            Return moResourceImages
         End Get
     End Property
 
@@ -204,26 +204,26 @@ Friend Class Globals
         If String.IsNullOrEmpty(EvlavelTempFolderPath) = False Then
             If EvlavelTempFolderPath.IndexOf("\Local\", 0, StringComparison.CurrentCultureIgnoreCase) >= 0 Then
                 'clean them up if Roaming version exists
-                Dim sRoundDir As String = EvlavelTempFolderPath
+                Dim sRoamingDir As String = EvlavelTempFolderPath
                 ' Replace is case-sensitive, so the matched text is taken from the path in its own
                 ' casing. For example, ...\AppData\Local\Evlavel\IManageRESTCode\Temp becomes
                 ' ...\AppData\Roaming\Evlavel\IManageRESTCode\Temp.
-                Dim sIncorrect As String = sRoundDir.Substring(sRoundDir.IndexOf("\Local\", 0, StringComparison.CurrentCultureIgnoreCase), 7)
-                sRoundDir = sRoundDir.Replace(sIncorrect, "\Roaming\")
+                Dim sLocalPart As String = sRoamingDir.Substring(sRoamingDir.IndexOf("\Local\", 0, StringComparison.CurrentCultureIgnoreCase), 7)
+                sRoamingDir = sRoamingDir.Replace(sLocalPart, "\Roaming\")
                 'find all the sessions for the user in roaming folder and then delete it
                 Try
-                    Dim aSessionLoci As String() = Nothing
+                    Dim aSessionFolders As String() = Nothing
                     Try
-                        aSessionLoci = IO.Directory.GetDirectories(sRoundDir)
+                        aSessionFolders = IO.Directory.GetDirectories(sRoamingDir)
                     Catch
                         'not sure if folder not existing causes error, so eat errors here
                     End Try
-                    If aSessionLoci Is Nothing = False Then
-                        For Each sSessionLoci As String In aSessionLoci
+                    If aSessionFolders Is Nothing = False Then
+                        For Each sSessionFolder As String In aSessionFolders
                             Try
-                                If IO.Directory.Exists(sSessionLoci.ToString()) Then
+                                If IO.Directory.Exists(sSessionFolder) Then
                                     Try
-                                        Globals.ClearFolder(sSessionLoci.ToString, True)
+                                        Globals.ClearFolder(sSessionFolder, True)
                                     Catch
                                     End Try
                                 End If
@@ -240,18 +240,18 @@ Friend Class Globals
         If String.IsNullOrEmpty(sTempFolderRoot) And nItemNo = 0 Then
             'clear all DM session temp folder
             Try
-                Dim aSessionLoci As String() = Nothing
+                Dim aSessionFolders As String() = Nothing
                 Try
-                    aSessionLoci = IO.Directory.GetDirectories(EvlavelTempFolderPath)
+                    aSessionFolders = IO.Directory.GetDirectories(EvlavelTempFolderPath)
                 Catch
                     'not sure if folder not existing causes error, so eat errors here
                 End Try
-                If aSessionLoci Is Nothing = False Then
-                    For Each sSessionLoci As String In aSessionLoci
+                If aSessionFolders Is Nothing = False Then
+                    For Each sSessionFolder As String In aSessionFolders
                         Try
-                            If IO.Directory.Exists(sSessionLoci.ToString()) Then
+                            If IO.Directory.Exists(sSessionFolder) Then
                                 Try
-                                    Globals.ClearFolder(sSessionLoci.ToString, True)
+                                    Globals.ClearFolder(sSessionFolder, True)
                                 Catch
                                 End Try
                             End If
