@@ -9,11 +9,11 @@ Friend Class Logging
     ''' new file is named yyyyMMddHHmmss.log and is created on the first write.
     ''' </summary>
     Private Shared Function GetLogFile() As String
-        Dim sCompany As String = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)
+        Dim sLocalAppData As String = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)
 
         Dim sApplication As String = "CIAddin"
 
-        Dim sPath As String = IO.Path.Combine(sCompany, sApplication)
+        Dim sPath As String = IO.Path.Combine(sLocalAppData, sApplication)
 
         If IO.Directory.Exists(sPath) = False Then
             IO.Directory.CreateDirectory(sPath)
@@ -50,10 +50,9 @@ Friend Class Logging
     End Function
 
     Public Shared Sub Log(ByVal sProcedure As String, ByVal sCurrentAction As String, ByVal sData As String)
-        Dim d As Date = DateTime.Now
-        Dim dat As String = d.ToString("yyyy-MM-dd HH:mm:ss.fffffff") & " - " & sProcedure
+        Dim sHeader As String = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss.fffffff") & " - " & sProcedure
         ' Each entry is the timestamp with seven fractional digits and the procedure, then the
         ' action, then the data, then blank lines as a separator.
-        IO.File.AppendAllLines(sLogFile, New String() {dat, sCurrentAction, sData, vbCrLf})
+        IO.File.AppendAllLines(sLogFile, New String() {sHeader, sCurrentAction, sData, vbCrLf})
     End Sub
 End Class
