@@ -37,8 +37,8 @@ Public Class cIM2Authentication
 
     Private msServerURL As String
 
-    Friend Sub SetServer(sServerURL As Object)
-        msServerURL = CStr(sServerURL)
+    Friend Sub SetServer(sServerURL As String)
+        msServerURL = sServerURL
     End Sub
 
     ''' <summary>
