@@ -231,8 +231,6 @@ Public Class cIM2Document
         Dim oResponse As HttpWebResponse = Nothing
 
         Download = Nothing
-        Dim colDocuments As New cIM2Documents
-        colDocuments.data = New List(Of cIM2Document)
 
         Try
 
@@ -268,10 +266,10 @@ Public Class cIM2Document
                 Dim bBuffer(4095) As Byte
                 ' Read returning 0 marks the end of the stream. The whole file is held in
                 ' memory until it is written.
-                Dim iIndex As Integer = iStream.Read(bBuffer, 0, 4096)
-                Do While iIndex > 0
-                    ioStreamResponse.Write(bBuffer, 0, iIndex)
-                    iIndex = iStream.Read(bBuffer, 0, 4096)
+                Dim nBytesRead As Integer = iStream.Read(bBuffer, 0, 4096)
+                Do While nBytesRead > 0
+                    ioStreamResponse.Write(bBuffer, 0, nBytesRead)
+                    nBytesRead = iStream.Read(bBuffer, 0, 4096)
                 Loop
                 iStream.Close()
                 iStream.Dispose()
