@@ -215,7 +215,7 @@ Friend Class cIM2Documents
                         Catch
                         End Try
                     End If
-                Catch queryException As Exception
+                Catch closeException As Exception
                 End Try
                 Try
                     Try
@@ -350,7 +350,7 @@ Friend Class cIM2Documents
                         Catch
                         End Try
                     End If
-                Catch queryException As Exception
+                Catch closeException As Exception
                 End Try
                 Try
                     Try
