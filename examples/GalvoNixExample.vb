@@ -11,7 +11,7 @@ Module GalvoNixExample
             Console.WriteLine("Console:  " & oData.EvlavelConsole())
             Console.WriteLine("Exe path: " & oData.EvlavelExePath())
             Console.WriteLine("Server:   " & oData.EvlavelServer())
-            Console.WriteLine("Database: " & oData.GalvoNixbase())
+            Console.WriteLine("Database: " & oData.EvlavelDatabase())
         End Using
     End Sub
 End Module

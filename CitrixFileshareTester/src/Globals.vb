@@ -308,7 +308,7 @@ Public Class Globals
             End If
             sMsg = sMsg & "SAM: " & sSAM & vbCrLf
             sMsg = sMsg & "Server: " & oKHD.EvlavelServer() & vbCrLf
-            sMsg = sMsg & "Database: " & oKHD.GalvoNixbase() & vbCrLf
+            sMsg = sMsg & "Database: " & oKHD.EvlavelDatabase() & vbCrLf
             ' The connection summary is logged only in debug mode.
             If (Application.mbDebugMode = True) Then
                 WriteEventLogEntry(sMsg, EventLogEntryType.Information)

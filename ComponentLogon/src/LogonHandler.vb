@@ -103,12 +103,12 @@ Public Class LogonHandler
 
         oDatabaseKey = Nothing
         Try
-            oDatabaseKey = oLocalRegKey.OpenSubKey(DBCode.moKHD.GalvoNixbase, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+            oDatabaseKey = oLocalRegKey.OpenSubKey(DBCode.moKHD.EvlavelDatabase, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
         Catch ex As Exception
         End Try
         If oDatabaseKey Is Nothing Then
             Try
-                oDatabaseKey = oLocalRegKey.CreateSubKey(DBCode.moKHD.GalvoNixbase, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+                oDatabaseKey = oLocalRegKey.CreateSubKey(DBCode.moKHD.EvlavelDatabase, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
             End Try
         End If
@@ -303,12 +303,12 @@ CheckPasswordDesktop:
 
         oDatabaseKey = Nothing
         Try
-            oDatabaseKey = oLocalRegKey.OpenSubKey(DBCode.moKHD.GalvoNixbase, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+            oDatabaseKey = oLocalRegKey.OpenSubKey(DBCode.moKHD.EvlavelDatabase, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
         Catch ex As Exception
         End Try
         If oDatabaseKey Is Nothing Then
             Try
-                oDatabaseKey = oLocalRegKey.CreateSubKey(DBCode.moKHD.GalvoNixbase, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+                oDatabaseKey = oLocalRegKey.CreateSubKey(DBCode.moKHD.EvlavelDatabase, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
             End Try
         End If

@@ -82,7 +82,7 @@ Partial Public Class KHData : Implements IDisposable
         mbWindowsLogon = False
         If msEvlavelSAMIni = "" Then        ' ... if we cannot find the sam.ini file
             msEvlavelServer = ""            ' ... Set the Evlavel SQL Server Name
-            msGalvoNixbase = ""          ' ... Set the Evlavel SQl Database Name
+            msEvlavelDatabase = ""          ' ... Set the Evlavel SQl Database Name
             msEvlavelPort = ""              ' ... Set the Evlavel SQL Port number
             msDocumentNamingMethod = ""      ' ... Set the Document naming method
             msIsolationLevel = "READ UNCOMMITTED"
@@ -138,7 +138,7 @@ Partial Public Class KHData : Implements IDisposable
 
                 If (Not String.IsNullOrEmpty(sEncrypted)) Then
                     msAzureDBName = Encryption.Decrypt(sEncrypted)
-                    msGalvoNixbase = msAzureDBName
+                    msEvlavelDatabase = msAzureDBName
                 End If
 
                 SetKHError(KHErrorCodes.NoConnectionInfo, "Check Azure DB Username")
@@ -236,15 +236,15 @@ Partial Public Class KHData : Implements IDisposable
                 '<Step 8> We would also like to get evlavel database name
                 SetKHError(KHErrorCodes.NoConnectionInfo, "Trying to read Database")
                 Try
-                    msGalvoNixbase = Space(256)   ' ... Get Evlavel SQl Database Name
-                    nSize = 256 : nCount = GetPrivateProfileString("database", "database", "", msGalvoNixbase, nSize, msEvlavelSAMIni)
-                    msGalvoNixbase = Strings.Left(msGalvoNixbase, nCount)
+                    msEvlavelDatabase = Space(256)   ' ... Get Evlavel SQl Database Name
+                    nSize = 256 : nCount = GetPrivateProfileString("database", "database", "", msEvlavelDatabase, nSize, msEvlavelSAMIni)
+                    msEvlavelDatabase = Strings.Left(msEvlavelDatabase, nCount)
                 Catch ex
                     msError = msError & vbCrLf & ex.ToString & " - " & ex.Message
-                    msGalvoNixbase = "" ' If we cannot retrieve this, then we will not proceed
+                    msEvlavelDatabase = "" ' If we cannot retrieve this, then we will not proceed
                     Return
                 End Try
-                If msGalvoNixbase = "" Then
+                If msEvlavelDatabase = "" Then
                     msError = msError & "Read was not successful. No error returned."
                     Return
                 End If
@@ -273,7 +273,7 @@ Partial Public Class KHData : Implements IDisposable
                 End Try
 
                 If String.IsNullOrEmpty(msEvlavelServer) Then msEvlavelServer = ""
-                If String.IsNullOrEmpty(msGalvoNixbase) Then msGalvoNixbase = ""
+                If String.IsNullOrEmpty(msEvlavelDatabase) Then msEvlavelDatabase = ""
                 If String.IsNullOrEmpty(msEvlavelPort) Then msEvlavelPort = ""
                 If String.IsNullOrEmpty(msDocumentNamingMethod) Then msDocumentNamingMethod = ""
 
@@ -378,7 +378,7 @@ Partial Public Class KHData : Implements IDisposable
             If Not String.IsNullOrEmpty(msEvlavelPort) Then
                 msConnectionString &= "," & msEvlavelPort
             End If
-            msConnectionString &= ";Database=" & msGalvoNixbase & ";"
+            msConnectionString &= ";Database=" & msEvlavelDatabase & ";"
             If mbWindowsLogon Then
                 msConnectionString &= "Trusted_Connection=Yes;"
             Else
@@ -403,7 +403,7 @@ Partial Public Class KHData : Implements IDisposable
             If Not String.IsNullOrEmpty(msEvlavelPort) Then
                 msConnectionString &= "," & msEvlavelPort
             End If
-            msConnectionString &= ";Database=" & msGalvoNixbase & ";"
+            msConnectionString &= ";Database=" & msEvlavelDatabase & ";"
             If mbWindowsLogon Then
                 msConnectionString &= "Trusted_Connection=Yes;"
             Else
@@ -428,7 +428,7 @@ Partial Public Class KHData : Implements IDisposable
             If Not String.IsNullOrEmpty(msEvlavelPort) Then
                 msConnectionString &= "," & msEvlavelPort
             End If
-            msConnectionString &= ";Database=" & msGalvoNixbase & ";"
+            msConnectionString &= ";Database=" & msEvlavelDatabase & ";"
             If mbWindowsLogon Then
                 msConnectionString &= "Trusted_Connection=Yes;"
             Else
@@ -455,7 +455,7 @@ Partial Public Class KHData : Implements IDisposable
             If Not String.IsNullOrEmpty(msEvlavelPort) Then
                 msConnectionString &= "," & msEvlavelPort
             End If
-            msConnectionString &= ";Database=" & msGalvoNixbase & ";"
+            msConnectionString &= ";Database=" & msEvlavelDatabase & ";"
             If mbWindowsLogon Then
                 msConnectionString &= "Trusted_Connection=Yes;"
             Else
@@ -482,7 +482,7 @@ Partial Public Class KHData : Implements IDisposable
             If Not String.IsNullOrEmpty(msEvlavelPort) Then
                 msConnectionString &= "," & msEvlavelPort
             End If
-            msConnectionString &= ";Database=" & msGalvoNixbase & ";"
+            msConnectionString &= ";Database=" & msEvlavelDatabase & ";"
             If mbWindowsLogon Then
                 msConnectionString &= "Trusted_Connection=Yes;"
             Else
@@ -508,7 +508,7 @@ Partial Public Class KHData : Implements IDisposable
             If Not String.IsNullOrEmpty(msEvlavelPort) Then
                 msConnectionString &= "," & msEvlavelPort
             End If
-            msConnectionString &= ";Initial Catalog=" & msGalvoNixbase & ";"
+            msConnectionString &= ";Initial Catalog=" & msEvlavelDatabase & ";"
             If mbWindowsLogon Then
                 msConnectionString &= "Trusted_Connection=Yes;"
             Else

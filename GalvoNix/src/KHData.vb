@@ -21,7 +21,7 @@ Partial Public Class KHData
     'From evlavel console
     '------------------------------------------------------------------------------------
     Private msEvlavelServer As String
-    Private msGalvoNixbase As String
+    Private msEvlavelDatabase As String
     Private msEvlavelPort As String
     Private msDocumentNamingMethod As String
 
@@ -300,12 +300,12 @@ Partial Public Class KHData
     ''' <summary>
     ''' Get the Database of the evlavel console
     ''' </summary>
-    Public Function GalvoNixbase() As String
+    Public Function EvlavelDatabase() As String
 
         ClearKHError()
-        If String.IsNullOrEmpty(msGalvoNixbase) Then Return ""
+        If String.IsNullOrEmpty(msEvlavelDatabase) Then Return ""
 
-        Return msGalvoNixbase
+        Return msEvlavelDatabase
 
     End Function
 
