@@ -46,7 +46,7 @@ Partial Public Class KHData
       Dim limit As Integer
 
       Select Case Where
-        Case INIFileLocations.ConsolePath and 255
+        Case INIFileLocations.ConsolePath
           If String.IsNullOrEmpty(msEvlavelConsole) Then
             Return ""
           Else
@@ -59,7 +59,7 @@ Partial Public Class KHData
             ' "C:\App\setup.ini".
             IniFile = msEvlavelConsole.Substring(0, msEvlavelConsole.LastIndexOf("\")+1) & IniFile
           End If
-        Case INIFileLocations.ExePath and 255
+        Case INIFileLocations.ExePath
           If String.IsNullOrEmpty(msEvlavelSAMIni) Then
             Return ""
           Else
@@ -99,7 +99,7 @@ Partial Public Class KHData
       'Update/insert section/string in an INI file.
 
       Select Case Where
-        Case INIFileLocations.ExePath and 255
+        Case INIFileLocations.ExePath
           If String.IsNullOrEmpty(msEvlavelSAMIni) Then
             Return SetIniErrors.SAMIniNotSet
           Else
@@ -112,7 +112,7 @@ Partial Public Class KHData
               Return SetIniErrors.CannotDetermineIniFileOnSAMPath
             End Try
           End If
-        Case INIFileLocations.ConsolePath and 255
+        Case INIFileLocations.ConsolePath
           If String.IsNullOrEmpty(msEvlavelConsole) Then
             Return SetIniErrors.ConsoleIniNotSet
           Else
