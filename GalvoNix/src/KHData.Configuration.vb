@@ -54,7 +54,7 @@ Partial Public Class KHData : Implements IDisposable
                 ' <Step 1.2> console not found? flag the error
                 If String.IsNullOrEmpty(msEvlavelConsole) Then
                     msEvlavelConsole = ""
-                    mnErrorCode = 3
+                    mnErrorCode = KHErrorCodes.NoConsole
                     msError = "Cannot locate Console"
                 End If
             End If
