@@ -387,8 +387,8 @@ Partial Public Class KHData
     Public Function EvlavelExePath() As String
 
         ClearKHError()
-        Dim SWDData As String
-        Dim sWindowData As String
+        Dim sFolder As String
+        Dim sExePath As String
         Dim nLen As Integer
         Dim nResult As Integer
         Dim sCheck As String
@@ -396,39 +396,39 @@ Partial Public Class KHData
         'Defaults
         '-----------------------------------------------------------------------------------
         If String.IsNullOrEmpty(msExePath) Then
-            sWindowData = ""
+            sExePath = ""
         Else
-            sWindowData = msExePath
+            sExePath = msExePath
         End If
 
         ' The global var is set
         '-----------------------------------------------------------------------------------
-        If sWindowData <> "" Then Return sWindowData
+        If sExePath <> "" Then Return sExePath
         ' The cached path is returned before any error is set. Otherwise the error is set
         ' ahead of each stage, so a failure leaves the code of the stage that failed, and
         ' success clears it. A path found here is not stored in msExePath, so it is searched
         ' for again on the next call.
         SetKHError(KHErrorCodes.NoSamOnExePath, "Failed to retrieve sam.ini from Exe Path")
-        sWindowData = ""
+        sExePath = ""
 
         'Try to get file from executable
         '-----------------------------------------------------------------------------------
-        If sWindowData = "" Then
+        If sExePath = "" Then
             Try
 
-                SWDData = System.Windows.Forms.Application.StartupPath
-                If String.IsNullOrEmpty(SWDData) Then SWDData = ""
+                sFolder = System.Windows.Forms.Application.StartupPath
+                If String.IsNullOrEmpty(sFolder) Then sFolder = ""
 
-                If Not String.IsNullOrEmpty(SWDData) Then
+                If Not String.IsNullOrEmpty(sFolder) Then
                     'Does the file exist?
-                    sCheck = SWDData
+                    sCheck = sFolder
                     ' The backslash is added only when missing, so "C:\App" and "C:\App\" both
                     ' check "C:\App\sam.ini".
                     If Not Right(sCheck, 1) = "\" Then sCheck &= "\"
                     sCheck &= "sam.ini"
                     If System.IO.File.Exists(sCheck) Then
                         ' Returns the folder, not the ini file path.
-                        sWindowData = SWDData
+                        sExePath = sFolder
                     End If
                 End If
 
@@ -441,7 +441,7 @@ Partial Public Class KHData
 
         'Try to get file from console
         '-----------------------------------------------------------------------------------
-        If sWindowData = "" Then
+        If sExePath = "" Then
 
             ' SetKHError replaces the message, including any exception text from the
             ' startup-path attempt.
@@ -456,21 +456,21 @@ Partial Public Class KHData
 
                 If Not String.IsNullOrEmpty(msEvlavelConsole) Then
                     SetKHError(KHErrorCodes.NoSamOnConsoleExePath, "Failed to retrieve sam.ini from Console Exe Path")
-                    SWDData = Space(256)
+                    sFolder = Space(256)
                     nLen = 256
                     ' The [console] section's ExePath key must point at a folder that contains
                     ' sam.ini.
-                    nResult = GetPrivateProfileString("console", "ExePath", "", SWDData, nLen, msEvlavelConsole)
-                    SWDData = Left(SWDData, nResult)
-                    If String.IsNullOrEmpty(SWDData) Then SWDData = ""
+                    nResult = GetPrivateProfileString("console", "ExePath", "", sFolder, nLen, msEvlavelConsole)
+                    sFolder = Left(sFolder, nResult)
+                    If String.IsNullOrEmpty(sFolder) Then sFolder = ""
 
-                    If Not String.IsNullOrEmpty(SWDData) Then
+                    If Not String.IsNullOrEmpty(sFolder) Then
                         'Does the file exist?
-                        sCheck = SWDData
+                        sCheck = sFolder
                         If Not Right(sCheck, 1) = "\" Then sCheck &= "\"
                         sCheck &= "sam.ini"
                         If System.IO.File.Exists(sCheck) Then
-                            sWindowData = SWDData
+                            sExePath = sFolder
                         End If
                     End If
 
@@ -483,10 +483,10 @@ Partial Public Class KHData
         End If
 
         'Do we have our data?
-        If sWindowData <> "" Then ClearKHError()
+        If sExePath <> "" Then ClearKHError()
 
         'Return
-        Return sWindowData
+        Return sExePath
 
     End Function
 
@@ -498,7 +498,7 @@ Partial Public Class KHData
     ''' <remarks></remarks>
     Public Function EvlavelConsole() As String
 
-        Dim SWDData As String
+        Dim sConsolePath As String
 
         Dim sLocalAppData As String
         Dim sUserProfile As String
@@ -516,14 +516,14 @@ Partial Public Class KHData
         'Check global
         '------------------------------------------------------------------------------------
         If String.IsNullOrEmpty(msEvlavelConsole) Then
-            SWDData = ""
+            sConsolePath = ""
         Else
-            SWDData = msEvlavelConsole
+            sConsolePath = msEvlavelConsole
         End If
 
-        If SWDData <> "" Then
+        If sConsolePath <> "" Then
 
-            Return SWDData
+            Return sConsolePath
 
         End If
 
@@ -561,7 +561,7 @@ Partial Public Class KHData
                     ' Directory.GetFiles returns is used.
                     sFound = Directory.GetFiles(sFolder, "console.ini", SearchOption.AllDirectories)
                 End If
-                If sFound.Count > 0 Then SWDData = sFound(0)
+                If sFound.Count > 0 Then sConsolePath = sFound(0)
             Else
             End If
         Catch ex As Exception
@@ -572,7 +572,7 @@ Partial Public Class KHData
         'get User profile folder
         'i.e. /user
         '------------------------------------------------------------------------------------
-        If SWDData = "" Then
+        If sConsolePath = "" Then
 
             SetKHError(KHErrorCodes.NoConsole, "Error locating UserProfile folder")
             Try
@@ -597,7 +597,7 @@ Partial Public Class KHData
                     End If
                     ' Set only when a file was found, so the next stage's "" check still
                     ' works.
-                    If sFound.Count > 0 Then SWDData = sFound(0)
+                    If sFound.Count > 0 Then sConsolePath = sFound(0)
                 Else
                 End If
             Catch ex As Exception
@@ -609,7 +609,7 @@ Partial Public Class KHData
         'get Windows folder
         'i.e. /windows
         '------------------------------------------------------------------------------------
-        If SWDData = "" Then
+        If sConsolePath = "" Then
 
             SetKHError(KHErrorCodes.NoConsole, "Error locating Windows folder")
             Try
@@ -625,7 +625,7 @@ Partial Public Class KHData
             Try
                 If Directory.Exists(sFolder) Then
                     sFound = Directory.GetFiles(sFolder, "console.ini", SearchOption.TopDirectoryOnly)
-                    If sFound.Count > 0 Then SWDData = sFound(0)
+                    If sFound.Count > 0 Then sConsolePath = sFound(0)
                 Else
                 End If
             Catch ex As Exception
@@ -640,7 +640,7 @@ Partial Public Class KHData
         'get AppData roaming per user
         'i.e. /user/AppData/roaming/...
         '------------------------------------------------------------------------------------
-        If SWDData = "" Then
+        If sConsolePath = "" Then
 
             SetKHError(KHErrorCodes.NoConsole, "Error locating AppData roaming folder")
             Try
@@ -660,7 +660,7 @@ Partial Public Class KHData
             Try
                 If Directory.Exists(sFolder) Then
                     sFound = Directory.GetFiles(sFolder, "console.ini", SearchOption.TopDirectoryOnly)
-                    If sFound.Count > 0 Then SWDData = sFound(0)
+                    If sFound.Count > 0 Then sConsolePath = sFound(0)
                 Else
                 End If
             Catch ex As Exception
@@ -673,7 +673,7 @@ Partial Public Class KHData
         'get AppData per user
         'i.e. /user/AppData/local/Microsoft/windows/...
         '------------------------------------------------------------------------------------
-        If SWDData = "" Then
+        If sConsolePath = "" Then
 
             ' Reuses the LocalAppData path from the first stage. That stage returned early if
             ' it could not get the path, so the value is set here.
@@ -688,7 +688,7 @@ Partial Public Class KHData
             Try
                 If Directory.Exists(sFolder) Then
                     sFound = Directory.GetFiles(sFolder, "console.ini", SearchOption.TopDirectoryOnly)
-                    If sFound.Count > 0 Then SWDData = sFound(0)
+                    If sFound.Count > 0 Then sConsolePath = sFound(0)
                 Else
                 End If
             Catch ex As Exception
@@ -700,7 +700,7 @@ Partial Public Class KHData
 
         'Report our 'no-file' problem
         '------------------------------------------------------------------------------------
-        If SWDData = "" Then
+        If sConsolePath = "" Then
 
             'Best guess!
             SetKHError(KHErrorCodes.NoConsole, "No console found on system. No other errors.")
@@ -712,7 +712,7 @@ Partial Public Class KHData
 
         End If
 
-        Return SWDData
+        Return sConsolePath
 
     End Function
 
