@@ -677,21 +677,21 @@ Partial Public Class KHData
         If msEvlavelConsole = "" Then Return ""
 
         Dim nLength As Integer
-        Dim sTmp As String
+        Dim sBuffer As String
         Dim nSize As Integer
         Dim sDefault As String
         ' A 256-character buffer holds at most 255 characters of value plus the terminating null,
         ' so longer values come back cut off.
-        sTmp = Space(256)
+        sBuffer = Space(256)
         nSize = 256
         sDefault = ""
 
-        nLength = GetPrivateProfileString(sSection, sValue, sDefault, sTmp, nSize, msEvlavelConsole)
+        nLength = GetPrivateProfileString(sSection, sValue, sDefault, sBuffer, nSize, msEvlavelConsole)
 
         ' nLength is the number of characters copied, so this drops the space padding.
-        sTmp = Left(sTmp, nLength)
-        If String.IsNullOrEmpty(sTmp) Then sTmp = ""
-        Return sTmp
+        sBuffer = Left(sBuffer, nLength)
+        If String.IsNullOrEmpty(sBuffer) Then sBuffer = ""
+        Return sBuffer
 
     End Function
 
@@ -725,19 +725,19 @@ Partial Public Class KHData
         If msEvlavelSAMIni = "" Then Return ""
 
         Dim nLength As Integer
-        Dim sTmp As String
+        Dim sBuffer As String
         Dim nSize As Integer
         Dim sDefault As String
         ' Same 255-character limit on the returned value.
-        sTmp = Space(256)
+        sBuffer = Space(256)
         nSize = 256
         sDefault = ""
 
-        nLength = GetPrivateProfileString(sSection, sValue, sDefault, sTmp, nSize, msEvlavelSAMIni)
+        nLength = GetPrivateProfileString(sSection, sValue, sDefault, sBuffer, nSize, msEvlavelSAMIni)
 
-        sTmp = Left(sTmp, nLength)
-        If String.IsNullOrEmpty(sTmp) Then sTmp = ""
-        Return sTmp
+        sBuffer = Left(sBuffer, nLength)
+        If String.IsNullOrEmpty(sBuffer) Then sBuffer = ""
+        Return sBuffer
 
     End Function
 

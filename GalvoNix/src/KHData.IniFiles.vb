@@ -42,8 +42,8 @@ Partial Public Class KHData
 #Region " INI File manipulation functions "
     Public Function GetINIValue(ByVal Where As INIFileLocations, ByVal IniFile As String, ByVal sSection As String, ByVal sValue As String) As String
       'Return section/string from an INI file.
-      Dim section, lValue As String, re As Integer
-      Dim limit As Integer
+      Dim sBuffer, sDefault As String, nLength As Integer
+      Dim nSize As Integer
 
       Select Case Where
         Case INIFileLocations.ConsolePath
@@ -82,18 +82,18 @@ Partial Public Class KHData
         Return ""
       End Try
 
-      section = Space(256)
-      limit = 256
-      lValue = ""
+      sBuffer = Space(256)
+      nSize = 256
+      sDefault = ""
       ' The buffer holds 256 characters. The call returns the count copied without the ending
       ' null, so longer values come back cut short. A missing key gives the empty default and a
       ' count of 0.
-      re = GetPrivateProfileString(sSection, sValue, lValue, section, limit, IniFile)
-      section = Left(section, re)
+      nLength = GetPrivateProfileString(sSection, sValue, sDefault, sBuffer, nSize, IniFile)
+      sBuffer = Left(sBuffer, nLength)
 
-      If String.IsNullOrEmpty(section) Then section = ""
+      If String.IsNullOrEmpty(sBuffer) Then sBuffer = ""
 
-      Return section
+      Return sBuffer
     End Function
     Public Function SetINIValue(ByVal Where As INIFileLocations, ByVal IniFile As String, ByVal sSection As String, ByVal sValue As String, ByVal sContent As String) As SetIniErrors
       'Update/insert section/string in an INI file.
