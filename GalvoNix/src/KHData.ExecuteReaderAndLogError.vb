@@ -426,12 +426,12 @@ Partial Public Class KHData
         Catch
         End Try
         If Not stTrace Is Nothing Then
-            Dim objAssemblyExecutin As System.Reflection.Assembly = Nothing
+            Dim objAssemblyExecuting As System.Reflection.Assembly = Nothing
             Try
-                objAssemblyExecutin = System.Reflection.Assembly.GetExecutingAssembly
+                objAssemblyExecuting = System.Reflection.Assembly.GetExecutingAssembly
             Catch
             End Try
-            If Not objAssemblyExecutin Is Nothing Then
+            If Not objAssemblyExecuting Is Nothing Then
                 ' Frames are walked from the innermost outward. The first frame whose type comes
                 ' from another assembly supplies the caller name and version; frames from this
                 ' assembly are skipped.
@@ -443,7 +443,7 @@ Partial Public Class KHData
                     End Try
                     If Not mb Is Nothing Then
                         Try
-                            If Not mb.DeclaringType Is Nothing AndAlso mb.DeclaringType.Assembly IsNot objAssemblyExecutin Then
+                            If Not mb.DeclaringType Is Nothing AndAlso mb.DeclaringType.Assembly IsNot objAssemblyExecuting Then
                                 Try
                                 Catch
                                 End Try
