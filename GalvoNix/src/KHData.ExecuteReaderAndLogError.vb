@@ -444,9 +444,6 @@ Partial Public Class KHData
                     If Not mb Is Nothing Then
                         Try
                             If Not mb.DeclaringType Is Nothing AndAlso mb.DeclaringType.Assembly IsNot objAssemblyExecuting Then
-                                Try
-                                Catch
-                                End Try
                                 Dim objCallerAssembly As System.Reflection.Assembly = mb.DeclaringType.Assembly
                                 sCallingAssembly = objCallerAssembly.GetName.Name
                                 sCallingVersion = objCallerAssembly.GetName.Version().ToString
@@ -608,7 +605,7 @@ Partial Public Class KHData
             End If
 
             ' One file per handler; handler code "A12" writes to LOGHandlerA12.txt.
-            sLogFullPath = LogPath + "LOGHandler" + CurrentHandlerCode.ToString() + ".txt"
+            sLogFullPath = LogPath + "LOGHandler" + CurrentHandlerCode + ".txt"
 
             Try
                 If Not (File.Exists(sLogFullPath)) Then
