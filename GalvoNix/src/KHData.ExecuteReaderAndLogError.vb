@@ -16,12 +16,12 @@ Partial Public Class KHData
         Dim cn As OleDbConnection = EvlavelConnection()
         If cn Is Nothing Then Return -1
 
-        ' All later steps use GetConnection; the retry path points it at the new connection.
-        Dim GetConnection As OleDbConnection = cn 'DEV-2782 - Launched the connection on a separate variable
+        ' All later steps use oConnection; the retry path points it at the new connection.
+        Dim oConnection As OleDbConnection = cn 'DEV-2782 - Launched the connection on a separate variable
         'Create the command
         Dim cmd As OleDbCommand = Nothing
         Try
-            cmd = New OleDbCommand(procedureName, GetConnection)
+            cmd = New OleDbCommand(procedureName, oConnection)
             cmd.CommandType = CommandType.StoredProcedure
             cmd.CommandTimeout = mnCommandTimeout
         Catch ex As Exception
@@ -41,14 +41,14 @@ Partial Public Class KHData
         End Try
 
         'Open the connection
-        If GetConnection.State <> ConnectionState.Open Then GetConnection.Open()
+        If oConnection.State <> ConnectionState.Open Then oConnection.Open()
 
 
         ' Only failures from here on lead to the single retry, including those rethrown after
         ' rollback below. A failure to create the command or open the connection goes straight to
         ' the caller.
         Try
-            Dim transaction As OleDbTransaction = GetConnection.BeginTransaction(moIsolationLevel)
+            Dim transaction As OleDbTransaction = oConnection.BeginTransaction(moIsolationLevel)
             Using (transaction)
                 Try
                     If Not parameters Is Nothing Then
@@ -103,7 +103,7 @@ Partial Public Class KHData
                     Try
                         ' On failure the connection is disposed whatever bKeepConnectionOpen says.
                         ' The retry then asks EvlavelConnection for a new one.
-                        GetConnection.Dispose()
+                        oConnection.Dispose()
                     Catch ex2 As Exception
                     End Try
 
@@ -114,7 +114,7 @@ Partial Public Class KHData
                     ' open for the next call.
                     If Not bKeepConnectionOpen Then
                         Try
-                            If GetConnection.State = ConnectionState.Open Then GetConnection.Close()
+                            If oConnection.State = ConnectionState.Open Then oConnection.Close()
                         Catch
                         End Try
                     End If
@@ -136,7 +136,7 @@ Partial Public Class KHData
                     cmd = Nothing
                     If Not bKeepConnectionOpen Then
                         Try
-                            GetConnection.Dispose()
+                            oConnection.Dispose()
                         Catch
                         End Try
                     End If
@@ -155,7 +155,7 @@ Partial Public Class KHData
             ' not passed on.
             If cn Is Nothing Then Return -1
 
-            GetConnection = cn
+            oConnection = cn
             'Create the command
             If Not cmd Is Nothing AndAlso Not cmd.Parameters Is Nothing Then
                 ' Detaches the parameters in case the command still holds them, so AddRange below
@@ -167,7 +167,7 @@ Partial Public Class KHData
             cmd = Nothing
 
             Try
-                cmd = New OleDbCommand(procedureName, GetConnection)
+                cmd = New OleDbCommand(procedureName, oConnection)
                 cmd.CommandType = CommandType.StoredProcedure
                 cmd.CommandTimeout = mnCommandTimeout
             Catch exInner As Exception
@@ -188,10 +188,10 @@ Partial Public Class KHData
             End Try
 
             'Open the connection
-            If GetConnection.State <> ConnectionState.Open Then GetConnection.Open()
+            If oConnection.State <> ConnectionState.Open Then oConnection.Open()
 
             'Create a transaction
-            Dim transaction As OleDbTransaction = GetConnection.BeginTransaction(moIsolationLevel)
+            Dim transaction As OleDbTransaction = oConnection.BeginTransaction(moIsolationLevel)
             Using (transaction)
                 Try
                     If Not parameters Is Nothing Then
@@ -231,7 +231,7 @@ Partial Public Class KHData
                     End Try
                     cmd = Nothing
                     Try
-                        GetConnection.Dispose()
+                        oConnection.Dispose()
                     Catch exInner2 As Exception
                     End Try
                     ' A second failure goes to the caller; there is no third attempt.
@@ -239,7 +239,7 @@ Partial Public Class KHData
                 Finally
                     If Not bKeepConnectionOpen Then
                         Try
-                            If GetConnection.State = ConnectionState.Open Then GetConnection.Close()
+                            If oConnection.State = ConnectionState.Open Then oConnection.Close()
                         Catch
                         End Try
                     End If
@@ -259,7 +259,7 @@ Partial Public Class KHData
                     cmd = Nothing
                     If Not bKeepConnectionOpen Then
                         Try
-                            GetConnection.Dispose()
+                            oConnection.Dispose()
                         Catch
                         End Try
                     End If
@@ -277,11 +277,11 @@ Partial Public Class KHData
         Dim cn As OleDbConnection = EvlavelConnection()
         If cn Is Nothing Then Return Nothing
 
-        Dim GetConnection As OleDbConnection = cn
+        Dim oConnection As OleDbConnection = cn
         'Create the command
         Dim cmd As OleDbCommand = Nothing
         Try
-            cmd = New OleDbCommand(procedureName, GetConnection)
+            cmd = New OleDbCommand(procedureName, oConnection)
             cmd.CommandType = CommandType.StoredProcedure
             cmd.CommandTimeout = mnCommandTimeout
         Catch ex As Exception
@@ -299,12 +299,12 @@ Partial Public Class KHData
         End Try
 
         'Open the connection
-        If GetConnection.State <> ConnectionState.Open Then GetConnection.Open()
+        If oConnection.State <> ConnectionState.Open Then oConnection.Open()
         Try
 
-            Using transaction As OleDbTransaction = GetConnection.BeginTransaction(moIsolationLevel)
+            Using transaction As OleDbTransaction = oConnection.BeginTransaction(moIsolationLevel)
                 Try
-                    If GetConnection.State <> ConnectionState.Open Then GetConnection.Open()
+                    If oConnection.State <> ConnectionState.Open Then oConnection.Open()
                     If Not parameters Is Nothing Then cmd.Parameters.AddRange(parameters)
                     cmd.Transaction = transaction
                     ' Output parameters get their values only once the reader is closed.
@@ -316,7 +316,7 @@ Partial Public Class KHData
                 Finally
                     If Not bKeepConnectionOpen Then
                         Try
-                            If GetConnection.State = ConnectionState.Open Then GetConnection.Close()
+                            If oConnection.State = ConnectionState.Open Then oConnection.Close()
                         Catch
                         End Try
                     End If
@@ -331,7 +331,7 @@ Partial Public Class KHData
 
                     If Not bKeepConnectionOpen Then
                         Try
-                            GetConnection.Dispose()
+                            oConnection.Dispose()
                         Catch
                         End Try
                     End If
@@ -348,11 +348,11 @@ Partial Public Class KHData
             ' passed on.
             If cn Is Nothing Then Return Nothing
 
-            GetConnection = cn
+            oConnection = cn
             'Create the command
             cmd = Nothing
             Try
-                cmd = New OleDbCommand(procedureName, GetConnection)
+                cmd = New OleDbCommand(procedureName, oConnection)
                 cmd.CommandType = CommandType.StoredProcedure
                 cmd.CommandTimeout = mnCommandTimeout
             Catch exInner As Exception
@@ -372,13 +372,13 @@ Partial Public Class KHData
             End Try
 
             'Open the connection
-            If GetConnection.State <> ConnectionState.Open Then
-                GetConnection.Open()
+            If oConnection.State <> ConnectionState.Open Then
+                oConnection.Open()
             End If
             'Create a transaction
-            Using transaction As OleDbTransaction = GetConnection.BeginTransaction(moIsolationLevel)
+            Using transaction As OleDbTransaction = oConnection.BeginTransaction(moIsolationLevel)
                 Try
-                    If GetConnection.State <> ConnectionState.Open Then GetConnection.Open()
+                    If oConnection.State <> ConnectionState.Open Then oConnection.Open()
                     If Not parameters Is Nothing Then cmd.Parameters.AddRange(parameters)
                     cmd.Transaction = transaction
                     cmd.ExecuteReader().Close()
@@ -391,7 +391,7 @@ Partial Public Class KHData
                 Finally
                     If Not bKeepConnectionOpen Then
                         Try
-                            If GetConnection.State = ConnectionState.Open Then GetConnection.Close()
+                            If oConnection.State = ConnectionState.Open Then oConnection.Close()
                         Catch
                         End Try
                     End If
@@ -402,7 +402,7 @@ Partial Public Class KHData
                     End Try
                     If Not bKeepConnectionOpen Then
                         Try
-                            GetConnection.Dispose()
+                            oConnection.Dispose()
                         Catch
                         End Try
                     End If
