@@ -162,7 +162,7 @@ Partial Public Class KHData
         End If
 
         Dim nLastIndex As Integer
-        Dim sMiddle As String
+        Dim sConnectionString As String
 
         Try
 
@@ -175,19 +175,19 @@ Partial Public Class KHData
             ' A match at position 0 is treated the same as no match, and the whole string is
             ' kept before the new name is appended.
             If nLastIndex > 0 Then
-                sMiddle = msConnectionString.Substring(0, nLastIndex + 1)
+                sConnectionString = msConnectionString.Substring(0, nLastIndex + 1)
             Else
-                sMiddle = msConnectionString
+                sConnectionString = msConnectionString
             End If
 
         Catch ex As Exception
-            sMiddle = msConnectionString
+            sConnectionString = msConnectionString
         End Try
 
         ' The name always ends with ";", so a later call finds it again with LastIndexOf.
-        sMiddle &= "Application Name=" & sName & ";"
+        sConnectionString &= "Application Name=" & sName & ";"
 
-        msConnectionString = sMiddle
+        msConnectionString = sConnectionString
 
     End Sub
 
