@@ -35,7 +35,7 @@ Partial Public Class KHData : Implements IDisposable
     Public Sub New(ByVal bCheckForConsole As Boolean)
         Dim nCount As Integer
         Dim nSize As Integer
-        Dim bResult As Boolean
+        Dim bUseAzure As Boolean
         Dim el As Exception
         Dim sEncrypted As String
         Dim sBuffer As String
@@ -103,12 +103,12 @@ Partial Public Class KHData : Implements IDisposable
             If String.IsNullOrEmpty(msDBType) Then msDBType = "SQL"
 
             If String.IsNullOrEmpty(msDBType) Then
-                bResult = False
+                bUseAzure = False
             Else
-                bResult = ((Not (msDBType = "SQL")) Or (msDBType = "AzureSQL"))
+                bUseAzure = ((Not (msDBType = "SQL")) Or (msDBType = "AzureSQL"))
             End If
 
-            If bResult Then
+            If bUseAzure Then
 
                 SetKHError(KHErrorCodes.NoConnectionInfo, "Check Azure Server")
                 Try
