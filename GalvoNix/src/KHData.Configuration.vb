@@ -362,17 +362,17 @@ Partial Public Class KHData : Implements IDisposable
             Return True
         End If
 
-        Dim oMain As RegistryKey = Nothing
+        Dim oProviderKey As RegistryKey = Nothing
         Try
-            oMain = Registry.ClassesRoot.OpenSubKey("SQLNCLI12",
+            oProviderKey = Registry.ClassesRoot.OpenSubKey("SQLNCLI12",
                                                  RegistryKeyPermissionCheck.ReadSubTree)
         Catch ex As Exception
             ' swallow this Exception, this means this installation is not
             ' present on the system.
-            oMain = Nothing
+            oProviderKey = Nothing
         End Try
-        If oMain IsNot Nothing Then
-            oMain.Close()
+        If oProviderKey IsNot Nothing Then
+            oProviderKey.Close()
             ClearKHError()
             msConnectionString = "Provider=SQLNCLI12;Server=" & msEvlavelServer
             If Not String.IsNullOrEmpty(msEvlavelPort) Then
@@ -389,15 +389,15 @@ Partial Public Class KHData : Implements IDisposable
         End If
 
         Try
-            oMain = Registry.ClassesRoot.OpenSubKey("SQLNCLI11",
+            oProviderKey = Registry.ClassesRoot.OpenSubKey("SQLNCLI11",
                                                  RegistryKeyPermissionCheck.ReadSubTree)
         Catch ex As Exception
             ' swallow this Exception, this means this installation is not
             ' present on the system.
-            oMain = Nothing
+            oProviderKey = Nothing
         End Try
-        If oMain IsNot Nothing Then
-            oMain.Close()
+        If oProviderKey IsNot Nothing Then
+            oProviderKey.Close()
             ClearKHError()
             msConnectionString = "Provider=SQLNCLI11;Server=" & msEvlavelServer
             If Not String.IsNullOrEmpty(msEvlavelPort) Then
@@ -414,15 +414,15 @@ Partial Public Class KHData : Implements IDisposable
         End If
 
         Try
-            oMain = Registry.ClassesRoot.OpenSubKey("SQLNCLI10",
+            oProviderKey = Registry.ClassesRoot.OpenSubKey("SQLNCLI10",
                                                  RegistryKeyPermissionCheck.ReadSubTree)
         Catch ex As Exception
             ' swallow this Exception, this means this installation is not
             ' present on the system.
-            oMain = Nothing
+            oProviderKey = Nothing
         End Try
-        If oMain IsNot Nothing Then
-            oMain.Close()
+        If oProviderKey IsNot Nothing Then
+            oProviderKey.Close()
             ClearKHError()
             msConnectionString = "Provider=SQLNCLI10;Server=" & msEvlavelServer
             If Not String.IsNullOrEmpty(msEvlavelPort) Then
@@ -441,15 +441,15 @@ Partial Public Class KHData : Implements IDisposable
         ' SQLNCLI10 not registered, continue on with next attempt SQLNCLI9.
 
         Try
-            oMain = Registry.ClassesRoot.OpenSubKey("SQLNCLI9",
+            oProviderKey = Registry.ClassesRoot.OpenSubKey("SQLNCLI9",
                                                  RegistryKeyPermissionCheck.ReadSubTree)
         Catch ex As Exception
             ' swallow this Exception, this means this installation is not
             ' present on the system.
-            oMain = Nothing
+            oProviderKey = Nothing
         End Try
-        If oMain IsNot Nothing Then
-            oMain.Close()
+        If oProviderKey IsNot Nothing Then
+            oProviderKey.Close()
             ClearKHError()
             msConnectionString = "Provider=SQLNCLI;Server=" & msEvlavelServer
             If Not String.IsNullOrEmpty(msEvlavelPort) Then
@@ -468,15 +468,15 @@ Partial Public Class KHData : Implements IDisposable
         ' Still could not find driver. connection string of provider name SQLNCLI
 
         Try
-            oMain = Registry.ClassesRoot.OpenSubKey("SQLNCLI",
+            oProviderKey = Registry.ClassesRoot.OpenSubKey("SQLNCLI",
                                                  RegistryKeyPermissionCheck.ReadSubTree)
         Catch ex As Exception
             ' swallow this Exception, this means this installation is not
             ' present on the system.
-            oMain = Nothing
+            oProviderKey = Nothing
         End Try
-        If oMain IsNot Nothing Then
-            oMain.Close()
+        If oProviderKey IsNot Nothing Then
+            oProviderKey.Close()
             ClearKHError()
             msConnectionString = "Provider=SQLNCLI;Server=" & msEvlavelServer
             If Not String.IsNullOrEmpty(msEvlavelPort) Then
@@ -494,15 +494,15 @@ Partial Public Class KHData : Implements IDisposable
         End If
 
         Try
-            oMain = Registry.ClassesRoot.OpenSubKey("SQLOLEDB",
+            oProviderKey = Registry.ClassesRoot.OpenSubKey("SQLOLEDB",
                                                  RegistryKeyPermissionCheck.ReadSubTree)
         Catch ex As Exception
             ' swallow this Exception, this means this installation is not
             ' present on the system.
-            oMain = Nothing
+            oProviderKey = Nothing
         End Try
-        If oMain IsNot Nothing Then
-            oMain.Close()
+        If oProviderKey IsNot Nothing Then
+            oProviderKey.Close()
             ClearKHError()
             msConnectionString = "Provider=SQLOLEDB;Data Source=" & msEvlavelServer
             If Not String.IsNullOrEmpty(msEvlavelPort) Then
