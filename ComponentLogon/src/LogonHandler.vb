@@ -102,12 +102,12 @@ Public Class LogonHandler
 
         oDatabaseKey = Nothing
         Try
-            oDatabaseKey = oServerKey.OpenSubKey(DBCode.moKHD.GalvoNixbase, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+            oDatabaseKey = oServerKey.OpenSubKey(DBCode.moKHD.EvlavelDatabase, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
         Catch ex As Exception
         End Try
         If oDatabaseKey Is Nothing Then
             Try
-                oDatabaseKey = oServerKey.CreateSubKey(DBCode.moKHD.GalvoNixbase, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+                oDatabaseKey = oServerKey.CreateSubKey(DBCode.moKHD.EvlavelDatabase, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
             End Try
         End If
@@ -301,12 +301,12 @@ CheckPasswordDesktop:
 
         oDatabaseKey = Nothing
         Try
-            oDatabaseKey = oServerKey.OpenSubKey(DBCode.moKHD.GalvoNixbase, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+            oDatabaseKey = oServerKey.OpenSubKey(DBCode.moKHD.EvlavelDatabase, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
         Catch ex As Exception
         End Try
         If oDatabaseKey Is Nothing Then
             Try
-                oDatabaseKey = oServerKey.CreateSubKey(DBCode.moKHD.GalvoNixbase, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+                oDatabaseKey = oServerKey.CreateSubKey(DBCode.moKHD.EvlavelDatabase, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
             End Try
         End If

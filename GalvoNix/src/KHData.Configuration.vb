@@ -35,7 +35,7 @@ Partial Public Class KHData : Implements IDisposable
     Public Sub New(ByVal bCheckForConsole As Boolean)
         Dim nCount As Integer
         Dim nSize As Integer
-        Dim bResult As Boolean
+        Dim bUseAzure As Boolean
         Dim el As Exception
         Dim sEncrypted As String
         Dim sBuffer As String
@@ -54,7 +54,7 @@ Partial Public Class KHData : Implements IDisposable
                 ' <Step 1.2> console not found? flag the error
                 If String.IsNullOrEmpty(msEvlavelConsole) Then
                     msEvlavelConsole = ""
-                    mnErrorCode = 3
+                    mnErrorCode = KHErrorCodes.NoConsole
                     msError = "Cannot locate Console"
                 End If
             End If
@@ -82,7 +82,7 @@ Partial Public Class KHData : Implements IDisposable
         mbWindowsLogon = False
         If msEvlavelSAMIni = "" Then        ' ... if we cannot find the sam.ini file
             msEvlavelServer = ""            ' ... Set the Evlavel SQL Server Name
-            msGalvoNixbase = ""          ' ... Set the Evlavel SQl Database Name
+            msEvlavelDatabase = ""          ' ... Set the Evlavel SQl Database Name
             msEvlavelPort = ""              ' ... Set the Evlavel SQL Port number
             msDocumentNamingMethod = ""      ' ... Set the Document naming method
             msIsolationLevel = "READ UNCOMMITTED"
@@ -103,12 +103,12 @@ Partial Public Class KHData : Implements IDisposable
             If String.IsNullOrEmpty(msDBType) Then msDBType = "SQL"
 
             If String.IsNullOrEmpty(msDBType) Then
-                bResult = False
+                bUseAzure = False
             Else
-                bResult = ((Not (msDBType = "SQL")) Or (msDBType = "AzureSQL"))
+                bUseAzure = ((Not (msDBType = "SQL")) Or (msDBType = "AzureSQL"))
             End If
 
-            If bResult Then
+            If bUseAzure Then
 
                 SetKHError(KHErrorCodes.NoConnectionInfo, "Check Azure Server")
                 Try
@@ -138,7 +138,7 @@ Partial Public Class KHData : Implements IDisposable
 
                 If (Not String.IsNullOrEmpty(sEncrypted)) Then
                     msAzureDBName = Encryption.Decrypt(sEncrypted)
-                    msGalvoNixbase = msAzureDBName
+                    msEvlavelDatabase = msAzureDBName
                 End If
 
                 SetKHError(KHErrorCodes.NoConnectionInfo, "Check Azure DB Username")
@@ -236,15 +236,15 @@ Partial Public Class KHData : Implements IDisposable
                 '<Step 8> We would also like to get evlavel database name
                 SetKHError(KHErrorCodes.NoConnectionInfo, "Trying to read Database")
                 Try
-                    msGalvoNixbase = Space(256)   ' ... Get Evlavel SQl Database Name
-                    nSize = 256 : nCount = GetPrivateProfileString("database", "database", "", msGalvoNixbase, nSize, msEvlavelSAMIni)
-                    msGalvoNixbase = Strings.Left(msGalvoNixbase, nCount)
+                    msEvlavelDatabase = Space(256)   ' ... Get Evlavel SQl Database Name
+                    nSize = 256 : nCount = GetPrivateProfileString("database", "database", "", msEvlavelDatabase, nSize, msEvlavelSAMIni)
+                    msEvlavelDatabase = Strings.Left(msEvlavelDatabase, nCount)
                 Catch ex
                     msError = msError & vbCrLf & ex.ToString & " - " & ex.Message
-                    msGalvoNixbase = "" ' If we cannot retrieve this, then we will not proceed
+                    msEvlavelDatabase = "" ' If we cannot retrieve this, then we will not proceed
                     Return
                 End Try
-                If msGalvoNixbase = "" Then
+                If msEvlavelDatabase = "" Then
                     msError = msError & "Read was not successful. No error returned."
                     Return
                 End If
@@ -273,7 +273,7 @@ Partial Public Class KHData : Implements IDisposable
                 End Try
 
                 If String.IsNullOrEmpty(msEvlavelServer) Then msEvlavelServer = ""
-                If String.IsNullOrEmpty(msGalvoNixbase) Then msGalvoNixbase = ""
+                If String.IsNullOrEmpty(msEvlavelDatabase) Then msEvlavelDatabase = ""
                 If String.IsNullOrEmpty(msEvlavelPort) Then msEvlavelPort = ""
                 If String.IsNullOrEmpty(msDocumentNamingMethod) Then msDocumentNamingMethod = ""
 
@@ -362,23 +362,23 @@ Partial Public Class KHData : Implements IDisposable
             Return True
         End If
 
-        Dim oMain As RegistryKey = Nothing
+        Dim oProviderKey As RegistryKey = Nothing
         Try
-            oMain = Registry.ClassesRoot.OpenSubKey("SQLNCLI12",
+            oProviderKey = Registry.ClassesRoot.OpenSubKey("SQLNCLI12",
                                                  RegistryKeyPermissionCheck.ReadSubTree)
         Catch ex As Exception
             ' swallow this Exception, this means this installation is not
             ' present on the system.
-            oMain = Nothing
+            oProviderKey = Nothing
         End Try
-        If oMain IsNot Nothing Then
-            oMain.Close()
+        If oProviderKey IsNot Nothing Then
+            oProviderKey.Close()
             ClearKHError()
             msConnectionString = "Provider=SQLNCLI12;Server=" & msEvlavelServer
             If Not String.IsNullOrEmpty(msEvlavelPort) Then
                 msConnectionString &= "," & msEvlavelPort
             End If
-            msConnectionString &= ";Database=" & msGalvoNixbase & ";"
+            msConnectionString &= ";Database=" & msEvlavelDatabase & ";"
             If mbWindowsLogon Then
                 msConnectionString &= "Trusted_Connection=Yes;"
             Else
@@ -389,21 +389,21 @@ Partial Public Class KHData : Implements IDisposable
         End If
 
         Try
-            oMain = Registry.ClassesRoot.OpenSubKey("SQLNCLI11",
+            oProviderKey = Registry.ClassesRoot.OpenSubKey("SQLNCLI11",
                                                  RegistryKeyPermissionCheck.ReadSubTree)
         Catch ex As Exception
             ' swallow this Exception, this means this installation is not
             ' present on the system.
-            oMain = Nothing
+            oProviderKey = Nothing
         End Try
-        If oMain IsNot Nothing Then
-            oMain.Close()
+        If oProviderKey IsNot Nothing Then
+            oProviderKey.Close()
             ClearKHError()
             msConnectionString = "Provider=SQLNCLI11;Server=" & msEvlavelServer
             If Not String.IsNullOrEmpty(msEvlavelPort) Then
                 msConnectionString &= "," & msEvlavelPort
             End If
-            msConnectionString &= ";Database=" & msGalvoNixbase & ";"
+            msConnectionString &= ";Database=" & msEvlavelDatabase & ";"
             If mbWindowsLogon Then
                 msConnectionString &= "Trusted_Connection=Yes;"
             Else
@@ -414,21 +414,21 @@ Partial Public Class KHData : Implements IDisposable
         End If
 
         Try
-            oMain = Registry.ClassesRoot.OpenSubKey("SQLNCLI10",
+            oProviderKey = Registry.ClassesRoot.OpenSubKey("SQLNCLI10",
                                                  RegistryKeyPermissionCheck.ReadSubTree)
         Catch ex As Exception
             ' swallow this Exception, this means this installation is not
             ' present on the system.
-            oMain = Nothing
+            oProviderKey = Nothing
         End Try
-        If oMain IsNot Nothing Then
-            oMain.Close()
+        If oProviderKey IsNot Nothing Then
+            oProviderKey.Close()
             ClearKHError()
             msConnectionString = "Provider=SQLNCLI10;Server=" & msEvlavelServer
             If Not String.IsNullOrEmpty(msEvlavelPort) Then
                 msConnectionString &= "," & msEvlavelPort
             End If
-            msConnectionString &= ";Database=" & msGalvoNixbase & ";"
+            msConnectionString &= ";Database=" & msEvlavelDatabase & ";"
             If mbWindowsLogon Then
                 msConnectionString &= "Trusted_Connection=Yes;"
             Else
@@ -441,21 +441,21 @@ Partial Public Class KHData : Implements IDisposable
         ' SQLNCLI10 not registered, continue on with next attempt SQLNCLI9.
 
         Try
-            oMain = Registry.ClassesRoot.OpenSubKey("SQLNCLI9",
+            oProviderKey = Registry.ClassesRoot.OpenSubKey("SQLNCLI9",
                                                  RegistryKeyPermissionCheck.ReadSubTree)
         Catch ex As Exception
             ' swallow this Exception, this means this installation is not
             ' present on the system.
-            oMain = Nothing
+            oProviderKey = Nothing
         End Try
-        If oMain IsNot Nothing Then
-            oMain.Close()
+        If oProviderKey IsNot Nothing Then
+            oProviderKey.Close()
             ClearKHError()
             msConnectionString = "Provider=SQLNCLI;Server=" & msEvlavelServer
             If Not String.IsNullOrEmpty(msEvlavelPort) Then
                 msConnectionString &= "," & msEvlavelPort
             End If
-            msConnectionString &= ";Database=" & msGalvoNixbase & ";"
+            msConnectionString &= ";Database=" & msEvlavelDatabase & ";"
             If mbWindowsLogon Then
                 msConnectionString &= "Trusted_Connection=Yes;"
             Else
@@ -468,21 +468,21 @@ Partial Public Class KHData : Implements IDisposable
         ' Still could not find driver. connection string of provider name SQLNCLI
 
         Try
-            oMain = Registry.ClassesRoot.OpenSubKey("SQLNCLI",
+            oProviderKey = Registry.ClassesRoot.OpenSubKey("SQLNCLI",
                                                  RegistryKeyPermissionCheck.ReadSubTree)
         Catch ex As Exception
             ' swallow this Exception, this means this installation is not
             ' present on the system.
-            oMain = Nothing
+            oProviderKey = Nothing
         End Try
-        If oMain IsNot Nothing Then
-            oMain.Close()
+        If oProviderKey IsNot Nothing Then
+            oProviderKey.Close()
             ClearKHError()
             msConnectionString = "Provider=SQLNCLI;Server=" & msEvlavelServer
             If Not String.IsNullOrEmpty(msEvlavelPort) Then
                 msConnectionString &= "," & msEvlavelPort
             End If
-            msConnectionString &= ";Database=" & msGalvoNixbase & ";"
+            msConnectionString &= ";Database=" & msEvlavelDatabase & ";"
             If mbWindowsLogon Then
                 msConnectionString &= "Trusted_Connection=Yes;"
             Else
@@ -494,21 +494,21 @@ Partial Public Class KHData : Implements IDisposable
         End If
 
         Try
-            oMain = Registry.ClassesRoot.OpenSubKey("SQLOLEDB",
+            oProviderKey = Registry.ClassesRoot.OpenSubKey("SQLOLEDB",
                                                  RegistryKeyPermissionCheck.ReadSubTree)
         Catch ex As Exception
             ' swallow this Exception, this means this installation is not
             ' present on the system.
-            oMain = Nothing
+            oProviderKey = Nothing
         End Try
-        If oMain IsNot Nothing Then
-            oMain.Close()
+        If oProviderKey IsNot Nothing Then
+            oProviderKey.Close()
             ClearKHError()
             msConnectionString = "Provider=SQLOLEDB;Data Source=" & msEvlavelServer
             If Not String.IsNullOrEmpty(msEvlavelPort) Then
                 msConnectionString &= "," & msEvlavelPort
             End If
-            msConnectionString &= ";Initial Catalog=" & msGalvoNixbase & ";"
+            msConnectionString &= ";Initial Catalog=" & msEvlavelDatabase & ";"
             If mbWindowsLogon Then
                 msConnectionString &= "Trusted_Connection=Yes;"
             Else
