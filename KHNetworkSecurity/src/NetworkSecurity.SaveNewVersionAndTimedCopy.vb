@@ -23,8 +23,8 @@ Partial Public Class NetworkSecurity
 
         ' Impersonation starts before FileInfo is built, so every check runs under the path's
         ' account.
-        Dim cdUser As New ImpersonationClass(sPath)
-        cdUser.StartImpersonation()
+        Dim oImp As New ImpersonationClass(sPath)
+        oImp.StartImpersonation()
 
 
         If String.IsNullOrEmpty(sPath) Then
@@ -32,12 +32,12 @@ Partial Public Class NetworkSecurity
                 LogError(New Exception("No path specified"))
             Catch
             End Try
-            If cdUser IsNot Nothing Then
+            If oImp IsNot Nothing Then
                 Try
-                    cdUser.Dispose()
+                    oImp.Dispose()
                 Catch
                 End Try
-                cdUser = Nothing
+                oImp = Nothing
             End If
             Return False
         End If
@@ -56,12 +56,12 @@ Partial Public Class NetworkSecurity
             End Try
 
             ErrorString = "Error trying to get File Info: " & ex.Message
-            If cdUser IsNot Nothing Then
+            If oImp IsNot Nothing Then
                 Try
-                    cdUser.Dispose()
+                    oImp.Dispose()
                 Catch
                 End Try
-                cdUser = Nothing
+                oImp = Nothing
             End If
             Return False
         End Try
@@ -81,12 +81,12 @@ Partial Public Class NetworkSecurity
             End Try
 
             ErrorString = "Error refreshing File Info: " & ex.Message
-            If cdUser IsNot Nothing Then
+            If oImp IsNot Nothing Then
                 Try
-                    cdUser.Dispose()
+                    oImp.Dispose()
                 Catch
                 End Try
-                cdUser = Nothing
+                oImp = Nothing
             End If
             Return False
         End Try
@@ -105,22 +105,22 @@ Partial Public Class NetworkSecurity
                 End Try
             End Try
             ErrorString = "Error trying to establish file existence: " & ex2.Message
-            If cdUser IsNot Nothing Then
+            If oImp IsNot Nothing Then
                 Try
-                    cdUser.Dispose()
+                    oImp.Dispose()
                 Catch
                 End Try
-                cdUser = Nothing
+                oImp = Nothing
             End If
             Return False
         End Try
         ' Every return path disposes the impersonation, including this success path.
-        If cdUser IsNot Nothing Then
+        If oImp IsNot Nothing Then
             Try
-                cdUser.Dispose()
+                oImp.Dispose()
             Catch
             End Try
-            cdUser = Nothing
+            oImp = Nothing
         End If
 
         'dispose of file objects
@@ -149,12 +149,12 @@ Partial Public Class NetworkSecurity
         If Not FileExists(sOriginalLocation) Then Exit Sub
         If Not FileExists(sModifiedLocation) Then Exit Sub
 
-        Dim tmp As GalvoNix.KHData = Nothing
+        Dim oData As GalvoNix.KHData = Nothing
         Try
-            tmp = New GalvoNix.KHData
+            oData = New GalvoNix.KHData
         Catch
         End Try
-        If tmp Is Nothing Then Exit Sub
+        If oData Is Nothing Then Exit Sub
 
         Dim dsResults As DataSet = Nothing
         Dim bSavedAsNewVersion As Boolean = False
@@ -175,7 +175,7 @@ Partial Public Class NetworkSecurity
             Parameters(1) = NewVersionComment
 
             ' A result with no rows leaves both files untouched.
-            dsResults = tmp.FillDataSet("[dbo].[ky_NETSPGetNextDocumentVersion]", Parameters, True)
+            dsResults = oData.FillDataSet("[dbo].[ky_NETSPGetNextDocumentVersion]", Parameters, True)
         Catch
         End Try
 
@@ -234,7 +234,7 @@ Partial Public Class NetworkSecurity
                     Parameters2(0) = pDocVer
                     Try
 
-                        tmp.ExecuteNonQuery("[dbo].[ky_NETSPDeleteDocumentVersion]", Parameters2, True)
+                        oData.ExecuteNonQuery("[dbo].[ky_NETSPDeleteDocumentVersion]", Parameters2, True)
 
                     Catch
                     End Try
@@ -260,7 +260,7 @@ Partial Public Class NetworkSecurity
 
                 ' This call is not wrapped in Try, so a failure here reaches the caller after the
                 ' files were already replaced.
-                tmp.ExecuteNonQuery("[dbo].[ky_NETSPSetDocVersioningDate]", Parameters, True)
+                oData.ExecuteNonQuery("[dbo].[ky_NETSPSetDocVersioningDate]", Parameters, True)
 
             End If
 
@@ -336,17 +336,17 @@ Partial Public Class NetworkSecurity
             Dim oStream As IO.FileStream = Nothing
             Dim oBReader As IO.BinaryReader = Nothing
 
-            Dim oFIL As System.IO.FileInfo = Nothing
+            Dim oFileInfo As System.IO.FileInfo = Nothing
             Dim Length As Integer = 0
 
             Try
-                oFIL = New System.IO.FileInfo(sSource)
+                oFileInfo = New System.IO.FileInfo(sSource)
             Catch
             End Try
             ' CInt overflows for files over Integer.MaxValue bytes, and Length throws for a
             ' missing file. Both land in the Catch below and are rethrown. If FileInfo could not
             ' be built, Length stays 0 and an empty copy goes ahead.
-            If oFIL IsNot Nothing Then Length = CInt(oFIL.Length)
+            If oFileInfo IsNot Nothing Then Length = CInt(oFileInfo.Length)
             If Length = 0 Then
                 bytes = New Byte() {}
             Else
@@ -371,9 +371,9 @@ Partial Public Class NetworkSecurity
                             ' thread, and the stopwatch reaching 5000 ms. Any stop empties bytes
                             ' and is raised once the source is closed.
                             While Length > 0
-                                Dim n1 As Long = DateTime.Now.Ticks
-                                Dim t1 As TimeSpan = TimeSpan.FromTicks(n1 - nStart)
-                                If t1.TotalMilliseconds > oTimeOut.TotalMilliseconds Then
+                                Dim nNow As Long = DateTime.Now.Ticks
+                                Dim oElapsed As TimeSpan = TimeSpan.FromTicks(nNow - nStart)
+                                If oElapsed.TotalMilliseconds > oTimeOut.TotalMilliseconds Then
                                     bytes = New Byte() {}
                                     Exit Try
                                 End If
@@ -451,7 +451,7 @@ Partial Public Class NetworkSecurity
 
             End If
 
-            oFIL = Nothing
+            oFileInfo = Nothing
             ' Length is left above 0 when the source was not read in full.
             If Length > 0 Then Throw If(oE, New OperationCanceledException("The copy of " & sSource & " was stopped before the source was read."))
         Catch ex As Exception
@@ -605,10 +605,10 @@ Partial Public Class NetworkSecurity
         Try
             ' Without overwrite an existing target is refused and left as it is.
             If Not bOverwrite AndAlso System.IO.File.Exists(sTarget) Then Throw New IOException("The file '" & sTarget & "' already exists.")
-            ' The target is opened up to three times, 50 ms apart. Once it opens, t is zeroed, so
+            ' The target is opened up to three times, 50 ms apart. Once it opens, nAttempts is zeroed, so
             ' a failed write is never retried. If all three opens fail, the last error is raised.
-            Dim t As Integer = 3
-            While t > 0
+            Dim nAttempts As Integer = 3
+            While nAttempts > 0
                 Dim bCopySuccessful As Boolean = False
 
                 Dim oFS As FileStream = Nothing
@@ -616,21 +616,21 @@ Partial Public Class NetworkSecurity
                     oFS = IO.File.Open(sTarget, FileMode.Create, FileAccess.Write, FileShare.ReadWrite)
                     bCopySuccessful = True
                 Catch
-                    If t = 1 Then Throw
+                    If nAttempts = 1 Then Throw
                 End Try
                 If oFS IsNot Nothing Then
                     Try
-                        t = 0
-                        Dim n As Integer = 0
+                        nAttempts = 0
+                        Dim nWritten As Integer = 0
 
                         Dim bOverTime As Boolean = False
                         ' Full chunks are written only while more than 1,000,000 bytes remain. The
                         ' tail, up to exactly 1,000,000, goes out below. For 2,000,000 bytes: one
                         ' chunk here, then 1,000,000 in the tail.
-                        While (n < bytes.Length - (1000000))
-                            Dim n1 As Long = DateTime.Now.Ticks
-                            Dim t1 As TimeSpan = TimeSpan.FromTicks(n1 - nStart)
-                            If t1.TotalMilliseconds > oTimeOut.TotalMilliseconds Then
+                        While (nWritten < bytes.Length - (1000000))
+                            Dim nNow As Long = DateTime.Now.Ticks
+                            Dim oElapsed As TimeSpan = TimeSpan.FromTicks(nNow - nStart)
+                            If oElapsed.TotalMilliseconds > oTimeOut.TotalMilliseconds Then
                                 bCopySuccessful = False
                                 Exit While
                             End If
@@ -653,13 +653,13 @@ Partial Public Class NetworkSecurity
                                 Exit While
                             End If
 
-                            oFS.Write(bytes, n, 1000000)
-                            n = n + 1000000
+                            oFS.Write(bytes, nWritten, 1000000)
+                            nWritten = nWritten + 1000000
                         End While
-                        If n < bytes.Length Then
-                            Dim n1 As Long = DateTime.Now.Ticks
-                            Dim t1 As TimeSpan = TimeSpan.FromTicks(n1 - nStart)
-                            If t1.TotalMilliseconds > oTimeOut.TotalMilliseconds Then
+                        If nWritten < bytes.Length Then
+                            Dim nNow As Long = DateTime.Now.Ticks
+                            Dim oElapsed As TimeSpan = TimeSpan.FromTicks(nNow - nStart)
+                            If oElapsed.TotalMilliseconds > oTimeOut.TotalMilliseconds Then
                                 bCopySuccessful = False
 
                             ElseIf FastCopyThread Is Nothing Then
@@ -674,7 +674,7 @@ Partial Public Class NetworkSecurity
                                 If nMS >= 5000 Then
                                     bCopySuccessful = False
                                 Else
-                                    oFS.Write(bytes, n, bytes.Length - n)
+                                    oFS.Write(bytes, nWritten, bytes.Length - nWritten)
                                 End If
                             End If
                         End If
@@ -704,12 +704,12 @@ Partial Public Class NetworkSecurity
                         IO.File.WriteAllText(sTarget, String.Empty)
                         Throw If(oE, New OperationCanceledException("The copy to " & sTarget & " was stopped before the target was written."))
                     Else
-                        t = 0
+                        nAttempts = 0
                     End If
                 End If
 
                 If bCopySuccessful Then Exit While
-                t = t - 1
+                nAttempts = nAttempts - 1
                 Threading.Thread.Sleep(50)
             End While
 
