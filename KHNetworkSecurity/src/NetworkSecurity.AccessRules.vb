@@ -56,15 +56,15 @@ Partial Public Class NetworkSecurity
         ' With no user name there is nothing to grant, but impersonation is still ended and no
         ' error is raised.
         If Not identName Is Nothing AndAlso Not String.IsNullOrEmpty(identName) Then
-            Dim fiTempFile As FileInfo = Nothing
+            Dim fiFile As FileInfo = Nothing
             Dim fs As Security.AccessControl.FileSecurity = Nothing
             Try
                 ' If impersonation did not take effect, the file is left unchanged and no error is
                 ' raised.
                 If oImpersonateDomainUser.IsImpersonated = True Then
-                    fiTempFile = New FileInfo(sPath)
+                    fiFile = New FileInfo(sPath)
                     Try
-                        fs = fiTempFile.GetAccessControl
+                        fs = fiFile.GetAccessControl
                     Catch
                     End Try
                     ' If the current ACL cannot be read, a blank one is used and the rule is added
@@ -76,7 +76,7 @@ Partial Public Class NetworkSecurity
                     ' InheritanceFlags.None keeps the rule on this file only.
                     fs.AddAccessRule(New Security.AccessControl.FileSystemAccessRule(identName, Security.AccessControl.FileSystemRights.FullControl, Security.AccessControl.InheritanceFlags.None, Security.AccessControl.PropagationFlags.None, Security.AccessControl.AccessControlType.Allow))
 
-                    fiTempFile.SetAccessControl(fs)
+                    fiFile.SetAccessControl(fs)
                 End If
             Catch EX2 As Exception
                 ' The error is held rather than thrown, so the impersonation below is always ended
@@ -84,7 +84,7 @@ Partial Public Class NetworkSecurity
                 ex = ex2
             End Try
             fs = Nothing
-            fiTempFile = Nothing
+            fiFile = Nothing
         End If
 
 
@@ -261,15 +261,15 @@ Partial Public Class NetworkSecurity
             Exit Sub
         End If
 
-        Dim fiTempFile As FileInfo = Nothing
+        Dim fiFile As FileInfo = Nothing
         Dim fs As Security.AccessControl.FileSecurity = Nothing
         Try
             If oImpersonateDomainUser.IsImpersonated = True Then
-                fiTempFile = New FileInfo(sPath)
+                fiFile = New FileInfo(sPath)
 
                 Dim ar As Security.AccessControl.AuthorizationRuleCollection = Nothing
                 Try
-                    fs = fiTempFile.GetAccessControl
+                    fs = fiFile.GetAccessControl
                 Catch
                 End Try
                 If fs IsNot Nothing Then
@@ -282,32 +282,32 @@ Partial Public Class NetworkSecurity
                     End Try
                 End If
                 If ar IsNot Nothing AndAlso ar.Count > 0 Then
-                    Dim r As Integer
-                    r = ar.Count
+                    Dim nIndex As Integer
+                    nIndex = ar.Count
                     ' The loop walks from last to first. Removals change fs, while ar stays the
                     ' list read once above.
-                    While r > 0
-                        r -= 1
-                        Dim ar2 As Security.AccessControl.AccessRule = Nothing
+                    While nIndex > 0
+                        nIndex -= 1
+                        Dim oRule As Security.AccessControl.AccessRule = Nothing
                         Try
-                            ar2 = TryCast(ar(r), Security.AccessControl.AccessRule)
+                            oRule = TryCast(ar(nIndex), Security.AccessControl.AccessRule)
                         Catch
                         End Try
-                        If ar2 IsNot Nothing Then
-                            fs.RemoveAccessRule(DirectCast(ar2, Security.AccessControl.FileSystemAccessRule))
+                        If oRule IsNot Nothing Then
+                            fs.RemoveAccessRule(DirectCast(oRule, Security.AccessControl.FileSystemAccessRule))
                         End If
                     End While
                 End If
                 ' The ACL is written back whenever it could be read, even if no rule was removed.
                 If fs IsNot Nothing Then
-                    fiTempFile.SetAccessControl(fs)
+                    fiFile.SetAccessControl(fs)
                 End If
             End If
         Catch EX2 As Exception
             ex = ex2
         End Try
         fs = Nothing
-        fiTempFile = Nothing
+        fiFile = Nothing
 
 
         If oImpersonateDomainUser IsNot Nothing Then
@@ -410,20 +410,20 @@ Partial Public Class NetworkSecurity
                             End Try
                         End If
                         If ar IsNot Nothing AndAlso ar.Count > 0 Then
-                            Dim r As Integer
-                            r = ar.Count
-                            While r > 0
-                                r -= 1
-                                Dim ar2 As Security.AccessControl.AccessRule = Nothing
+                            Dim nIndex As Integer
+                            nIndex = ar.Count
+                            While nIndex > 0
+                                nIndex -= 1
+                                Dim oRule As Security.AccessControl.AccessRule = Nothing
                                 Try
-                                    ar2 = TryCast(ar(r), Security.AccessControl.AccessRule)
+                                    oRule = TryCast(ar(nIndex), Security.AccessControl.AccessRule)
                                 Catch
                                 End Try
-                                If ar2 IsNot Nothing AndAlso TypeOf ar2 Is Security.AccessControl.FileSystemAccessRule Then
+                                If oRule IsNot Nothing AndAlso TypeOf oRule Is Security.AccessControl.FileSystemAccessRule Then
                                     ' Only rules whose account text equals the name captured at
                                     ' the start are removed. Rules for other accounts stay.
-                                    If TryCast(ar2, Security.AccessControl.FileSystemAccessRule).IdentityReference.Value = identName Then
-                                        ds.RemoveAccessRule(DirectCast(ar2, Security.AccessControl.FileSystemAccessRule))
+                                    If oRule.IdentityReference.Value = identName Then
+                                        ds.RemoveAccessRule(DirectCast(oRule, Security.AccessControl.FileSystemAccessRule))
                                     End If
                                 End If
                             End While
