@@ -13,15 +13,15 @@ Partial Public Class NetworkSecurity
     ''' </summary>
     Public Shared Function FileCheckout(ByVal sFile As String, ByVal oOwnerWindow As Object, ByVal sCurrentHandler As String, ByRef npTrackReference As Integer, ByRef npCurrentVersion As Integer) As String
 
-        Dim oParam1, oParam2 As System.Data.OleDb.OleDbParameter
+        Dim oHandlerParam, oHomeIdentifierParam As System.Data.OleDb.OleDbParameter
         Dim oDataSet As DataSet = Nothing
         Dim oData As KHData = Nothing
         Dim oParameters() As System.Data.OleDb.OleDbParameter
-        Dim oParam3, oParam4, oParam5, oParam6 As System.Data.OleDb.OleDbParameter
+        Dim oTrackReferenceParam, oLastWriteTimeParam, oLocalHostParam, oLocalPathParam As System.Data.OleDb.OleDbParameter
         Dim nTrackReference As Integer
-        Dim bFlag As Boolean
+        Dim bSuccess As Boolean
         Dim bFoundFile As Boolean
-        Dim oTable As DataRow
+        Dim oRow As DataRow
         Dim sLocalPath As String
         Dim nResponse As Integer
 
@@ -57,10 +57,10 @@ Partial Public Class NetworkSecurity
                 End If
                 oDataSet = Nothing
 
-                oParam2 = New System.Data.OleDb.OleDbParameter("HomeIdentifier", OleDb.OleDbType.VarChar, 500)
-                oParam2.Value = sFile
+                oHomeIdentifierParam = New System.Data.OleDb.OleDbParameter("HomeIdentifier", OleDb.OleDbType.VarChar, 500)
+                oHomeIdentifierParam.Value = sFile
 
-                oParameters = {oParam2}
+                oParameters = {oHomeIdentifierParam}
 
                 ' Reset first, so the caller sees 0 and 0 when the lookup fails, returns no row,
                 ' or returns a TrackReference of 0.
@@ -76,16 +76,16 @@ Partial Public Class NetworkSecurity
                 If oDataSet IsNot Nothing Then
                     If oDataSet.Tables IsNot Nothing AndAlso oDataSet.Tables.Count > 0 AndAlso _
                        oDataSet.Tables(0).Rows IsNot Nothing AndAlso oDataSet.Tables(0).Rows.Count > 0 Then
-                        oTable = oDataSet.Tables(0).Rows.Item(0)
+                        oRow = oDataSet.Tables(0).Rows.Item(0)
 
                         ' A TrackReference of 0 means the document is untracked, and
                         ' CurrentVersion is not read for it.
-                        If oTable("TrackReference") <> 0 Then
-                            npTrackReference = oTable("TrackReference")
-                            npCurrentVersion = oTable("CurrentVersion")
+                        If oRow("TrackReference") <> 0 Then
+                            npTrackReference = oRow("TrackReference")
+                            npCurrentVersion = oRow("CurrentVersion")
                         End If
 
-                        oTable = Nothing
+                        oRow = Nothing
                     End If
 
                     Try
@@ -144,10 +144,10 @@ Partial Public Class NetworkSecurity
             End If
             oDataSet = Nothing
 
-            oParam2 = New System.Data.OleDb.OleDbParameter("HomeIdentifier", OleDb.OleDbType.VarChar, 500)
-            oParam2.Value = sFile
+            oHomeIdentifierParam = New System.Data.OleDb.OleDbParameter("HomeIdentifier", OleDb.OleDbType.VarChar, 500)
+            oHomeIdentifierParam.Value = sFile
 
-            oParameters = {oParam2}
+            oParameters = {oHomeIdentifierParam}
 
             npTrackReference = 0
             npCurrentVersion = 0
@@ -161,14 +161,14 @@ Partial Public Class NetworkSecurity
             If oDataSet IsNot Nothing Then
                 If oDataSet.Tables IsNot Nothing AndAlso oDataSet.Tables.Count > 0 AndAlso _
                    oDataSet.Tables(0).Rows IsNot Nothing AndAlso oDataSet.Tables(0).Rows.Count > 0 Then
-                    oTable = oDataSet.Tables(0).Rows.Item(0)
+                    oRow = oDataSet.Tables(0).Rows.Item(0)
 
-                    If oTable("TrackReference") <> 0 Then
-                        npTrackReference = oTable("TrackReference")
-                        npCurrentVersion = oTable("CurrentVersion")
+                    If oRow("TrackReference") <> 0 Then
+                        npTrackReference = oRow("TrackReference")
+                        npCurrentVersion = oRow("CurrentVersion")
                     End If
 
-                    oTable = Nothing
+                    oRow = Nothing
                 End If
 
                 Try
@@ -195,19 +195,19 @@ Partial Public Class NetworkSecurity
         End If
 
         Try
-            oParam3 = New System.Data.OleDb.OleDbParameter("TrackReference", OleDb.OleDbType.Integer)
+            oTrackReferenceParam = New System.Data.OleDb.OleDbParameter("TrackReference", OleDb.OleDbType.Integer)
             ' The checkout call is made with 0; the real reference comes back in the result row.
-            oParam3.Value = 0
-            oParam2 = New System.Data.OleDb.OleDbParameter("HomeIdentifier", OleDb.OleDbType.VarChar, 500)
-            oParam2.Value = sFile
-            oParam1 = New System.Data.OleDb.OleDbParameter("Handler", OleDb.OleDbType.VarChar, 10)
-            oParam1.Value = sCurrentHandler
+            oTrackReferenceParam.Value = 0
+            oHomeIdentifierParam = New System.Data.OleDb.OleDbParameter("HomeIdentifier", OleDb.OleDbType.VarChar, 500)
+            oHomeIdentifierParam.Value = sFile
+            oHandlerParam = New System.Data.OleDb.OleDbParameter("Handler", OleDb.OleDbType.VarChar, 10)
+            oHandlerParam.Value = sCurrentHandler
 
-            oParam4 = New System.Data.OleDb.OleDbParameter("LastWriteTime", OleDb.OleDbType.Date)
+            oLastWriteTimeParam = New System.Data.OleDb.OleDbParameter("LastWriteTime", OleDb.OleDbType.Date)
             ' Captured once, before the checkout call. Both later comparisons of the stored
             ' LastWriteTime use this value, not the local copy's.
-            oParam4.Value = FileGetLastWriteTime(sFile)
-            oParameters = {oParam3, oParam2, oParam1, oParam4}
+            oLastWriteTimeParam.Value = FileGetLastWriteTime(sFile)
+            oParameters = {oTrackReferenceParam, oHomeIdentifierParam, oHandlerParam, oLastWriteTimeParam}
         Catch e As Exception
             If oData IsNot Nothing Then
                 Try
@@ -247,39 +247,39 @@ Partial Public Class NetworkSecurity
             End Try
             Return String.Empty
         End Try
-        ' bFlag starts True and is cleared only when the returned row shows a conflicting
+        ' bSuccess starts True and is cleared only when the returned row shows a conflicting
         ' checkout.
-        bFlag = True
+        bSuccess = True
         bFoundFile = False
         If oDataSet IsNot Nothing Then
             If oDataSet.Tables IsNot Nothing AndAlso oDataSet.Tables.Count > 0 AndAlso _
                        oDataSet.Tables(0).Rows IsNot Nothing AndAlso oDataSet.Tables(0).Rows.Count > 0 Then
-                oTable = oDataSet.Tables(0).Rows.Item(0)
+                oRow = oDataSet.Tables(0).Rows.Item(0)
 
-                If oTable("TrackReference") <> 0 Then
-                    nTrackReference = oTable("TrackReference")
+                If oRow("TrackReference") <> 0 Then
+                    nTrackReference = oRow("TrackReference")
                     bFoundFile = True
 
                     ' Times match when they differ by less than 2 seconds. For example, a stored
                     ' 10:00:00 and a file time of 10:00:01 differ by 1 and match, while 10:00:02
                     ' differs by 2 and does not.
-                    If oTable("HomeIdentifier") <> sFile Or _
-                      oTable("Handler") <> sCurrentHandler Or _
-                      (Math.Abs(DateDiff(DateInterval.Second, oTable("LastWriteTime"), oParam4.Value))) >= 2 Or (Not String.IsNullOrEmpty(oTable("LocalPath"))) Then 'cos who cares who checks it out so long as theres no local copy
+                    If oRow("HomeIdentifier") <> sFile Or _
+                      oRow("Handler") <> sCurrentHandler Or _
+                      (Math.Abs(DateDiff(DateInterval.Second, oRow("LastWriteTime"), oLastWriteTimeParam.Value))) >= 2 Or (Not String.IsNullOrEmpty(oRow("LocalPath"))) Then 'cos who cares who checks it out so long as theres no local copy
                         ' Same handler and same file time means this user already has it open, so
                         ' the existing local copy is shown instead of a new checkout.
-                        If oTable("Handler") = sCurrentHandler And Math.Abs(DateDiff(DateInterval.Second, oTable("LastWriteTime"), oParam4.Value)) < 2 Then
-                            RaiseEvent NavigateToOpenDocument(oTable.Item("LocalPath"), oOwnerWindow)
+                        If oRow("Handler") = sCurrentHandler And Math.Abs(DateDiff(DateInterval.Second, oRow("LastWriteTime"), oLastWriteTimeParam.Value)) < 2 Then
+                            RaiseEvent NavigateToOpenDocument(oRow.Item("LocalPath"), oOwnerWindow)
                         Else
                             ' The holder's name and checkout time come from the existing checkout
                             ' row.
-                            RaiseEvent DocumentAlreadyCheckedOut(oOwnerWindow, sFile, oTable("HandlerName"), oTable("CheckedOutAt"), nResponse)
+                            RaiseEvent DocumentAlreadyCheckedOut(oOwnerWindow, sFile, oRow("HandlerName"), oRow("CheckedOutAt"), nResponse)
                         End If
-                        bFlag = False
+                        bSuccess = False
                     End If
                 End If
 
-                oTable = Nothing
+                oRow = Nothing
             End If
 
             Try
@@ -311,7 +311,7 @@ Partial Public Class NetworkSecurity
             Return sFile
         End If
 
-        If Not bFlag Then
+        If Not bSuccess Then
             If oData IsNot Nothing Then
                 Try
                     oData.CloseConnection()
@@ -515,18 +515,18 @@ Partial Public Class NetworkSecurity
 
         ' The local path is recorded against the track reference and handler returned by the
         ' checkout, together with this machine's name.
-        oParam3 = New System.Data.OleDb.OleDbParameter("TrackReference", OleDb.OleDbType.Integer)
-        oParam3.Value = nTrackReference
-        oParam1 = New System.Data.OleDb.OleDbParameter("Handler", OleDb.OleDbType.VarChar, 10)
-        oParam1.Value = sCurrentHandler
-        oParam5 = New System.Data.OleDb.OleDbParameter("LocalHost", OleDb.OleDbType.VarChar, 100)
-        oParam5.Value = Environment.MachineName
-        oParam6 = New System.Data.OleDb.OleDbParameter("LocalPath", OleDb.OleDbType.VarChar, 500)
-        oParam6.Value = sLocalPath
-        oParameters = {oParam3, oParam1, oParam5, oParam6}
+        oTrackReferenceParam = New System.Data.OleDb.OleDbParameter("TrackReference", OleDb.OleDbType.Integer)
+        oTrackReferenceParam.Value = nTrackReference
+        oHandlerParam = New System.Data.OleDb.OleDbParameter("Handler", OleDb.OleDbType.VarChar, 10)
+        oHandlerParam.Value = sCurrentHandler
+        oLocalHostParam = New System.Data.OleDb.OleDbParameter("LocalHost", OleDb.OleDbType.VarChar, 100)
+        oLocalHostParam.Value = Environment.MachineName
+        oLocalPathParam = New System.Data.OleDb.OleDbParameter("LocalPath", OleDb.OleDbType.VarChar, 500)
+        oLocalPathParam.Value = sLocalPath
+        oParameters = {oTrackReferenceParam, oHandlerParam, oLocalHostParam, oLocalPathParam}
 
-        ' bFlag now marks success and is set only if the stored row matches what was sent.
-        bFlag = False
+        ' bSuccess is reset here and set again only if the stored row matches what was sent.
+        bSuccess = False
 
         Try
             If oData Is Nothing Then
@@ -536,7 +536,7 @@ Partial Public Class NetworkSecurity
 
                 End Try
             End If
-            ' A failed call leaves oDataSet as Nothing, so bFlag stays False, the checkout is
+            ' A failed call leaves oDataSet as Nothing, so bSuccess stays False, the checkout is
             ' undone and String.Empty is returned.
             oDataSet = oData.FillDataSet("[dbo].[ky_NETSPCheckoutDocumentSetLocalPath]", oParameters, True)
         Catch ex As Exception
@@ -546,16 +546,16 @@ Partial Public Class NetworkSecurity
         If oDataSet IsNot Nothing Then
             If oDataSet.Tables IsNot Nothing AndAlso oDataSet.Tables.Count > 0 AndAlso _
                    oDataSet.Tables(0).Rows IsNot Nothing AndAlso oDataSet.Tables(0).Rows.Count > 0 Then
-                oTable = oDataSet.Tables(0).Rows.Item(0)
+                oRow = oDataSet.Tables(0).Rows.Item(0)
 
                 ' Success needs the row to match the original path, the handler, the file time
                 ' captured before checkout (within 2 seconds) and the exact local path just
                 ' written. Otherwise String.Empty is returned even though the local copy exists.
-                If oTable("HomeIdentifier") = sFile And oTable("Handler") = sCurrentHandler And Math.Abs(DateDiff(DateInterval.Second, oTable("LastWriteTime"), oParam4.Value)) < 2 And oTable("LocalPath") = sLocalPath Then
-                    bFlag = True
+                If oRow("HomeIdentifier") = sFile And oRow("Handler") = sCurrentHandler And Math.Abs(DateDiff(DateInterval.Second, oRow("LastWriteTime"), oLastWriteTimeParam.Value)) < 2 And oRow("LocalPath") = sLocalPath Then
+                    bSuccess = True
                 End If
 
-                oTable = Nothing
+                oRow = Nothing
             End If
 
             Try
@@ -581,7 +581,7 @@ Partial Public Class NetworkSecurity
             oData = Nothing
         End If
 
-        If bFlag Then
+        If bSuccess Then
             Return sLocalPath
         End If
 
