@@ -189,11 +189,11 @@ Partial Public Class NetworkSecurity
     ''' ignored.
     ''' </summary>
     Public Shared Sub UndoCheckoutByTrackReference(ByVal nTrackReference As Integer, ByVal sCurrentHandler As String)
-        Dim param1 As New OleDbParameter("TrackReference", OleDbType.Integer)
-        param1.Value = nTrackReference
-        Dim param2 As New OleDbParameter("Handler", OleDbType.VarChar, 10)
-        param2.Value = sCurrentHandler
-        Dim params() As OleDbParameter = {param1, param2}
+        Dim oTrackReferenceParam As New OleDbParameter("TrackReference", OleDbType.Integer)
+        oTrackReferenceParam.Value = nTrackReference
+        Dim oHandlerParam As New OleDbParameter("Handler", OleDbType.VarChar, 10)
+        oHandlerParam.Value = sCurrentHandler
+        Dim params() As OleDbParameter = {oTrackReferenceParam, oHandlerParam}
 
         Dim oData As New KHData()
         oData.ExecuteNonQuery("[dbo].[ky_NETSPUndoCheckout]", params, True)
@@ -217,9 +217,9 @@ Partial Public Class NetworkSecurity
             Exit Sub
         End If
 
-        Dim param2 As New OleDbParameter("Handler", OleDbType.VarChar, 10)
-        param2.Value = sCurrentHandler
-        Dim params() As OleDbParameter = {param2}
+        Dim oHandlerParam As New OleDbParameter("Handler", OleDbType.VarChar, 10)
+        oHandlerParam.Value = sCurrentHandler
+        Dim params() As OleDbParameter = {oHandlerParam}
         Dim oData As KHData = Nothing
         Dim rsCheckouts As DataSet = Nothing
         Try
