@@ -23,16 +23,16 @@ Partial Public Class NetworkSecurity
         ' is released.
         If String.IsNullOrEmpty(sPath) = True Then
             Try
-                Dim nErr As New Exception("No path specified")
+                Dim oErr As New Exception("No path specified")
 
                 ' Logging is wrapped so that a logging failure cannot replace the No path
                 ' specified error.
                 Try
-                    LogError(nErr, String.Empty)
+                    LogError(oErr, String.Empty)
                 Catch
                 End Try
 
-                oEx = nErr
+                oEx = oErr
             Catch
             End Try
 
@@ -94,14 +94,14 @@ Partial Public Class NetworkSecurity
 
         If String.IsNullOrEmpty(sPath) = True Then
             Try
-                Dim nErr As New Exception("No path specified")
+                Dim oErr As New Exception("No path specified")
 
                 Try
-                    LogError(nErr, String.Empty)
+                    LogError(oErr, String.Empty)
                 Catch
                 End Try
 
-                oEx = nErr
+                oEx = oErr
             Catch
             End Try
 
@@ -154,14 +154,14 @@ Partial Public Class NetworkSecurity
 
         If String.IsNullOrEmpty(sPath) = True Then
             Try
-                Dim nErr As New Exception("No path specified")
+                Dim oErr As New Exception("No path specified")
 
                 Try
-                    LogError(nErr, String.Empty)
+                    LogError(oErr, String.Empty)
                 Catch
                 End Try
 
-                oEx = nErr
+                oEx = oErr
             Catch
             End Try
 
@@ -213,14 +213,14 @@ Partial Public Class NetworkSecurity
 
         If String.IsNullOrEmpty(sPath) = True Then
             Try
-                Dim nErr As New Exception("No path specified")
+                Dim oErr As New Exception("No path specified")
 
                 Try
-                    LogError(nErr, String.Empty)
+                    LogError(oErr, String.Empty)
                 Catch
                 End Try
 
-                oEx = nErr
+                oEx = oErr
             Catch
             End Try
 
@@ -268,14 +268,14 @@ Partial Public Class NetworkSecurity
 
         If String.IsNullOrEmpty(sPath) = True Then
             Try
-                Dim nErr As New Exception("No path specified")
+                Dim oErr As New Exception("No path specified")
 
                 Try
-                    LogError(nErr, String.Empty)
+                    LogError(oErr, String.Empty)
                 Catch
                 End Try
 
-                oEx = nErr
+                oEx = oErr
             Catch
             End Try
 
@@ -328,14 +328,14 @@ Partial Public Class NetworkSecurity
 
         If String.IsNullOrEmpty(sPath) = True Then
             Try
-                Dim nErr As New Exception("No path specified")
+                Dim oErr As New Exception("No path specified")
 
                 Try
-                    LogError(nErr, String.Empty)
+                    LogError(oErr, String.Empty)
                 Catch
                 End Try
 
-                oEx = nErr
+                oEx = oErr
             Catch
             End Try
 
@@ -383,14 +383,14 @@ Partial Public Class NetworkSecurity
 
         If String.IsNullOrEmpty(sPath) = True Then
             Try
-                Dim nErr As New Exception("No path specified")
+                Dim oErr As New Exception("No path specified")
 
                 Try
-                    LogError(nErr, String.Empty)
+                    LogError(oErr, String.Empty)
                 Catch
                 End Try
 
-                oEx = nErr
+                oEx = oErr
             Catch
             End Try
 
@@ -437,14 +437,14 @@ Partial Public Class NetworkSecurity
 
         If String.IsNullOrEmpty(sPath) = True Then
             Try
-                Dim nErr As New Exception("No path specified")
+                Dim oErr As New Exception("No path specified")
 
                 Try
-                    LogError(nErr, String.Empty)
+                    LogError(oErr, String.Empty)
                 Catch
                 End Try
 
-                oEx = nErr
+                oEx = oErr
             Catch
             End Try
 
@@ -491,14 +491,14 @@ Partial Public Class NetworkSecurity
 
         If String.IsNullOrEmpty(sPath) = True Then
             Try
-                Dim nErr As New Exception("No path specified")
+                Dim oErr As New Exception("No path specified")
 
                 Try
-                    LogError(nErr, String.Empty)
+                    LogError(oErr, String.Empty)
                 Catch
                 End Try
 
-                oEx = nErr
+                oEx = oErr
             Catch
             End Try
 
@@ -550,14 +550,14 @@ Partial Public Class NetworkSecurity
 
         If String.IsNullOrEmpty(sPath) = True Then
             Try
-                Dim nErr As New Exception("No path specified")
+                Dim oErr As New Exception("No path specified")
 
                 Try
-                    LogError(nErr, String.Empty)
+                    LogError(oErr, String.Empty)
                 Catch
                 End Try
 
-                oEx = nErr
+                oEx = oErr
             Catch
             End Try
 
@@ -605,14 +605,14 @@ Partial Public Class NetworkSecurity
 
         If String.IsNullOrEmpty(sPath) = True Then
             Try
-                Dim nErr As New Exception("No path specified")
+                Dim oErr As New Exception("No path specified")
 
                 Try
-                    LogError(nErr, String.Empty)
+                    LogError(oErr, String.Empty)
                 Catch
                 End Try
 
-                oEx = nErr
+                oEx = oErr
             Catch
             End Try
 
@@ -659,14 +659,14 @@ Partial Public Class NetworkSecurity
 
         If String.IsNullOrEmpty(sPath) = True Then
             Try
-                Dim nErr As New Exception("No path specified")
+                Dim oErr As New Exception("No path specified")
 
                 Try
-                    LogError(nErr, String.Empty)
+                    LogError(oErr, String.Empty)
                 Catch
                 End Try
 
-                oEx = nErr
+                oEx = oErr
             Catch
             End Try
 
@@ -715,14 +715,14 @@ Partial Public Class NetworkSecurity
 
         If String.IsNullOrEmpty(sPath) = True Then
             Try
-                Dim nErr As New Exception("No path specified")
+                Dim oErr As New Exception("No path specified")
 
                 Try
-                    LogError(nErr, String.Empty)
+                    LogError(oErr, String.Empty)
                 Catch
                 End Try
 
-                oEx = nErr
+                oEx = oErr
             Catch
             End Try
 
@@ -774,14 +774,14 @@ Partial Public Class NetworkSecurity
 
         If String.IsNullOrEmpty(sPath) = True Then
             Try
-                Dim nErr As New Exception("No path specified")
+                Dim oErr As New Exception("No path specified")
 
                 Try
-                    LogError(nErr, String.Empty)
+                    LogError(oErr, String.Empty)
                 Catch
                 End Try
 
-                oEx = nErr
+                oEx = oErr
             Catch
             End Try
 
@@ -815,7 +815,7 @@ Partial Public Class NetworkSecurity
                 ' with ReadWrite succeeds only when no other handle is open and the caller may
                 ' write.
                 oStream = oFi.Open(FileMode.Open, FileAccess.ReadWrite, FileShare.None)
-            Catch nErr As Exception
+            Catch oErr As Exception
                 rValue = True
             Finally
                 ' The stream must be released in Finally. A handle left open would make the
@@ -864,14 +864,14 @@ Partial Public Class NetworkSecurity
 
         If String.IsNullOrEmpty(sPath) = True Then
             Try
-                Dim nErr As New Exception("No path specified")
+                Dim oErr As New Exception("No path specified")
 
                 Try
-                    LogError(nErr, String.Empty)
+                    LogError(oErr, String.Empty)
                 Catch
                 End Try
 
-                oEx = nErr
+                oEx = oErr
             Catch
             End Try
 
