@@ -489,14 +489,14 @@ Partial Public Class NetworkSecurity
             Return Nothing
         End If
 
-        Dim sArr() As String
-        sArr = New String() {}
+        Dim sDirs() As String
+        sDirs = New String() {}
 
         Try
 
             ' A missing folder makes this call throw. The error is held and rethrown after
             ' disposal rather than returning the empty array above.
-            sArr = IO.Directory.GetDirectories(sPath)
+            sDirs = IO.Directory.GetDirectories(sPath)
 
         Catch ex As Exception
             oException = ex
@@ -514,7 +514,7 @@ Partial Public Class NetworkSecurity
             Throw oException
         End If
 
-        Return sArr
+        Return sDirs
 
     End Function
 
@@ -556,14 +556,14 @@ Partial Public Class NetworkSecurity
             Return Nothing
         End If
 
-        Dim sArr() As String
-        sArr = New String() {}
+        Dim sDirs() As String
+        sDirs = New String() {}
 
         Try
 
             ' Like the overload above, a missing folder raises an error here instead of giving an
             ' empty result.
-            sArr = IO.Directory.GetDirectories(sPath, searchPattern)
+            sDirs = IO.Directory.GetDirectories(sPath, searchPattern)
 
         Catch ex As Exception
             oException = ex
@@ -581,7 +581,7 @@ Partial Public Class NetworkSecurity
             Throw oException
         End If
 
-        Return sArr
+        Return sDirs
 
     End Function
 
@@ -625,10 +625,10 @@ Partial Public Class NetworkSecurity
             Return Nothing
         End If
 
-        Dim sArr() As String
+        Dim sDirs() As String
         ' This empty array is what callers get when DirectoryExists returns False. It is not
         ' Nothing, so the result can be looped over without a null check.
-        sArr = New String() {}
+        sDirs = New String() {}
 
         Try
 
@@ -637,7 +637,7 @@ Partial Public Class NetworkSecurity
             ' DirectoryGetDirectories overloads let Directory.GetDirectories throw for a missing
             ' folder.
             If DirectoryExists(sPath) Then
-                sArr = IO.Directory.GetDirectories(sPath, searchPattern, searchOption)
+                sDirs = IO.Directory.GetDirectories(sPath, searchPattern, searchOption)
             End If
 
         Catch ex As Exception
@@ -656,7 +656,7 @@ Partial Public Class NetworkSecurity
             Throw oException
         End If
 
-        Return sArr
+        Return sDirs
 
     End Function
 
