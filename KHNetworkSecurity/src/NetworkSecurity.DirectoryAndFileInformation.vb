@@ -625,7 +625,6 @@ Partial Public Class NetworkSecurity
     ''' path gives False, because FileInfo reports only files.
     ''' </summary>
     Public Shared Function FileExists(ByVal sPath As String) As Boolean
-        Dim sPrefix As String = String.Empty
         Dim bReturn As Boolean
         If String.IsNullOrEmpty(sPath) Then Return False
         ' The literal about:blank is treated as no file and never reaches the file system.
